@@ -1,0 +1,41 @@
+Option Strict On
+Option Explicit On
+
+'''<summary>
+'''  用于本地化等的强类型资源类，等等。
+'''</summary>
+<Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Resources.Tools.StronglyTypedResourceBuilder", "16.0.0.0"),  _
+ Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+ Global.Microsoft.VisualBasic.HideModuleNameAttribute()>  _
+Friend Module ResourceAccessor
+    
+    Private resourceMan As Global.System.Resources.ResourceManager
+    
+    Private resourceCulture As Global.System.Globalization.CultureInfo
+    
+    '''<summary>
+    '''  返回该类使用的缓存的 ResourceManager  实例。
+    '''</summary>
+    Friend Function GetResourceManager() As Global.System.Resources.ResourceManager
+        If Object.ReferenceEquals(resourceMan, Nothing) Then
+            Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager(StringDecoder.GetString(-2143502055), GetType(ResourceAccessor).Assembly)
+            resourceMan = temp
+        End If
+        Return resourceMan
+    End Function
+    
+    '''<summary>
+    '''  返回为资源查找所设置的区域性。
+    '''</summary>
+    Friend Function GetResourceCulture() As Global.System.Globalization.CultureInfo
+        Return resourceCulture
+    End Function
+    
+    '''<summary>
+    '''  使用此强类型资源类，为所有资源查找
+    '''  重写当前线程的 CurrentUICulture 属性。
+    '''</summary>
+    Friend Sub SetResourceCulture(a As Global.System.Globalization.CultureInfo)
+        resourceCulture = a
+    End Sub
+End Module

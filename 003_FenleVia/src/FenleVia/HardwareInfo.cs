@@ -1,0 +1,78 @@
+using OpenHardwareMonitor.Hardware;
+
+namespace FenleVia
+{
+    public class HardwareInfo
+    {
+        UpdateVisitor updateVisitor = new UpdateVisitor();
+        private Computer computer = new Computer();
+
+        public HardwareInfo()
+        {
+            computer.Open();
+            computer.CPUEnabled = true;
+            computer.MainboardEnabled = true;
+            computer.Accept(updateVisitor);
+        }
+
+        public string GetCPUTemperature()
+        {
+            //找CPU
+            var temprature = string.Empty;
+            foreach (var hardwareItem in computer.Hardware)
+            {
+                if (hardwareItem.HardwareType == HardwareType.CPU)
+                {
+                    foreach (var sensor in hardwareItem.Sensors)
+                    {
+                        if (sensor.SensorType == SensorType.Temperature && sensor.Name == "CPU Package")
+                        {
+                            temprature = sensor.Value.ToString();
+                        }
+                    }
+                }
+            }
+
+            if (!string.IsNullOrEmpty(temprature))
+            {
+                return temprature;
+            }
+
+            //找主板
+            foreach (var hardwareItem in computer.Hardware)
+            {
+                if (hardwareItem.HardwareType == HardwareType.Mainboard)
+                {
+                    foreach (var subHardware in hardwareItem.SubHardware)
+                    {
+                        foreach (var sensor in subHardware.Sensors)
+                        {
+                            if (sensor.SensorType == SensorType.Temperature && sensor.Name == "CPU")
+                            {
+                                temprature = sensor.Value.ToString();
+                            }
+                        }
+                    }
+                }
+            }
+            return temprature;
+        }
+    }
+
+    public class UpdateVisitor : IVisitor
+    {
+        public void VisitComputer(IComputer computer)
+        {
+            computer.Traverse(this);
+        }
+        public void VisitHardware(IHardware hardware)
+        {
+            hardware.Update();
+            foreach (IHardware subHardware in hardware.SubHardware)
+                subHardware.Accept(this);
+        }
+        public void VisitSensor(ISensor sensor) { }
+        public void VisitParameter(IParameter parameter) { }
+    }
+
+}
