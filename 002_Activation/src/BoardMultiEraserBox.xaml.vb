@@ -191,7 +191,7 @@ Public NotInheritable Partial Class ToolbarWindow2
                     If MainViewModel.Current.UtilitySlideshowCommand.CanExecute(Nothing) Then
                         MainViewModel.Current.PlaySlideshowFile(file)
                     End If
-                ElseIf kind <> ResourceType.None Then
+                ElseIf kind <> ResourceType.Unkonwn Then
                     MainViewModel.Current.Insert(file, Nothing, Nothing, kind)
                 End If
             Next

@@ -38,7 +38,7 @@ Public NotInheritable Class CommandDispatcher
                             End If
 
                             Dim webType As ResourceType = UiHelpers.GetFileKind(webpage)
-                            If webType = ResourceType.None Then
+                            If webType = ResourceType.Unkonwn Then
                                 Return True
                             End If
 

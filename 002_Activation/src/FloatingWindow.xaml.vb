@@ -326,7 +326,7 @@ Partial Public Class ToolbarWindow
     Private Sub OnRootPreviewStylusDown(ByVal sender As Object, ByVal e As StylusDownEventArgs)
         ' Flipping the stylus to its eraser end switches to Select only when palm recognition is
         ' not Off and the current tool can draw.
-        If e.Inverted AndAlso MainViewModel.Current.IDrawBoard IsNot Nothing AndAlso MainViewModel.Current.PalmRecognition <> PalmRejectionMode.Off AndAlso
+        If e.Inverted AndAlso MainViewModel.Current.IDrawBoard IsNot Nothing AndAlso MainViewModel.Current.PalmRecognition <> PalmRejectionMode.Disable AndAlso
             ActionRunner.CanEnterDraw(MainViewModel.Current.IDrawBoard.CurrentTool) Then
             MainViewModel.Current.SetDrawingTool(Evdenex.DrawingInterface.ToolType.Select, False)
         End If
@@ -335,7 +335,7 @@ Partial Public Class ToolbarWindow
     Private Sub OnRootStylusUp(ByVal sender As Object, ByVal e As StylusEventArgs)
         ' The previous tool is restored only if the board is still in Select when the inverted
         ' stylus lifts.
-        If e.Inverted AndAlso MainViewModel.Current.IDrawBoard IsNot Nothing AndAlso MainViewModel.Current.PalmRecognition <> PalmRejectionMode.Off AndAlso
+        If e.Inverted AndAlso MainViewModel.Current.IDrawBoard IsNot Nothing AndAlso MainViewModel.Current.PalmRecognition <> PalmRejectionMode.Disable AndAlso
             MainViewModel.Current.IDrawBoard.CurrentTool = Evdenex.DrawingInterface.ToolType.Select Then
             MainViewModel.Current.SetPrevTool()
         End If
