@@ -73,6 +73,13 @@ Partial Public Class InkBoardWindow
     End Sub
 
     ''' <summary>
+    ''' The ink the user wrote, which StrokeCollected keeps in InkEraser.
+    ''' </summary>
+    Public Function GetInkCanvas() As InkEraser
+        Return Me.InkEraser
+    End Function
+
+    ''' <summary>
     ''' 设置笔记颜色
     ''' </summary>
     ''' <param name="hex"></param>
