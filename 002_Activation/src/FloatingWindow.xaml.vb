@@ -350,9 +350,9 @@ Partial Public Class ToolbarWindow
     End Sub
 
     Private Sub RegisterFileRequest()
-        ' The handler returns the path of a temp file named from the current time, or an empty
+        ' The handler hands back the path of a temp file named from the current time, or an empty
         ' string if saving fails. The file is not deleted here.
-        AddHandler SharePanel.RequestFile, Function(s)
+        AddHandler SharePanel.RequestFile, Sub(s, e)
                                                Dim getPath = Function() As String
                                                                  Dim result As String
                                                                  Dim tempFile As String = IO.Path.Combine(IO.Path.GetTempPath(), DateTime.Now.ToString(StringDecoder.GetString(-2143492103)) & StringDecoder.GetString(-2143492206))
@@ -363,8 +363,8 @@ Partial Public Class ToolbarWindow
                                                                  End If
                                                                  Return result
                                                              End Function
-                                               Return getPath()
-                                           End Function
+                                               e.FilePath = getPath()
+                                           End Sub
     End Sub
 
     Friend Sub OpenMenuPopup()
