@@ -127,7 +127,7 @@ Public NotInheritable Class UiHelpers
     ''' </summary>
     Public Shared Function CreateTileBrush(size As Double) As ImageBrush
         Dim bitmap As New System.Windows.Media.Imaging.BitmapImage()
-        Using stream = Application.GetResourceStream(New Uri("pack://application:,,,/Evdenex.Board;component/Theme/Default/Img/grid/1.jpg", UriKind.RelativeOrAbsolute)).Stream
+        Using stream = Application.GetResourceStream(New Uri("pack://application:,,,/Theme/Default/Img/grid/1.jpg", UriKind.RelativeOrAbsolute)).Stream
             bitmap = Evdenex.Ex.Extensions.BitmapSourceExtension.FromStream(stream)
             bitmap.Freeze()
         End Using
@@ -320,7 +320,7 @@ Public NotInheritable Class UiHelpers
     Public Shared Sub RunDelayed(ms As Integer, act As System.Action)
         ' The wait runs on a pool thread, and act usually runs on one too, so UI work inside act
         ' must go through the Dispatcher; exceptions from act stay in the returned task.
-        Dim ootd = Task.Factory.StartNew(Sub() Threading.Thread.Sleep(ms)).ContinueWith(Sub(t) act())
+        Dim ootd = Task.Factory.StartNew(Sub() System.Threading.Thread.Sleep(ms)).ContinueWith(Sub(t) act())
     End Sub
 
 End Class

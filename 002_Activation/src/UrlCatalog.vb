@@ -81,7 +81,7 @@ Friend NotInheritable Class UrlCatalog
     Public Sub FillFiltered(accelerators() As String, ByVal excludeInstalled As Boolean)
         Dim oImpl = From accelerator In accelerators
                     Where Not excludeInstalled OrElse Not AppUrlSchemaExtension.IsInstalled(AppUrlSchema.Create(accelerator), True)
-                    Select accelerator.ToLower()
+                    Select New AppEntry(accelerator).Url
 
         NotifyList.Clear()
 
