@@ -38,55 +38,9 @@ Partial Public NotInheritable Class ActivationPanel
 
 
 
-    ''' <summary>
-    ''' 获取上次保存的SN
-    ''' </summary>
-    Private Function ReadSavedSn() As String
-        Dim sn As String = String.Empty
-
-        If File.Exists(sn_file_path) Then
-            Dim fStream As FileStream = New FileStream(sn_file_path, FileMode.Open)
-
-            Try
-                Dim xmlReader As XmlTextReader = New XmlTextReader(fStream)
-                xmlReader.ReadToFollowing("SN")
-                sn = xmlReader.ReadElementContentAsString()
-            Catch
-            Finally
-                fStream.Dispose()
-            End Try
-        End If
-
-        Return sn
-    End Function
-
-    ''' <summary>
-    ''' 保存SN到本地
-    ''' </summary>
-    Private Sub SaveSn(ByVal sn_str As String)
-
-        Dim sn_dir As String = System.IO.Path.GetDirectoryName(sn_file_path)
-
-        If Not Directory.Exists(sn_dir) Then Directory.CreateDirectory(sn_dir)
-
-        Dim doc As XmlDocument = New XmlDocument()
-
-        Try
-            doc.Load(sn_file_path)
-        Catch
-            doc.AppendChild(doc.CreateElement("UserCenter"))
-        End Try
-
-        Dim nd As XmlNode = doc.SelectSingleNode("//UserCenter")
-        If nd Is Nothing Then nd = doc.DocumentElement.AppendChild(doc.CreateElement("SN"))
-
-        nd.InnerText = sn_str
-        doc.Save(sn_file_path)
-    End Sub
-
     Friend Function IsStoredKeyValid() As Boolean
 
-        Return IsKeyValid(ReadSavedSn())
+        Return IsKeyValid(LicenseChecker.ReadSavedSn(sn_file_path))
     End Function
 
     Friend Function ApplyEnteredKey() As Boolean
@@ -106,7 +60,7 @@ Partial Public NotInheritable Class ActivationPanel
                 res = UiHelpers.GetResourceString("SnInvalid")
             Else
                 '序列号校验通过后保存到本地
-                SaveSn(sn)
+                LicenseChecker.SaveSn(sn_file_path, sn)
 
                 res = String.Empty
             End If
@@ -115,90 +69,6 @@ Partial Public NotInheritable Class ActivationPanel
         End If
 
         Return res
-    End Function
-
-    Private Shared Function ComputeKey(ByVal sn As String, ByVal za As Integer) As String
-        Dim f_add As Integer()
-        Select Case za
-            Case 1000
-                f_add = New Integer() {7, 4, 9, 4, 7, 7, 5, 9, 4, 6, 5, 4, 9, 5, 3, 4, 3, 5, 7, 7}
-            Case Else
-                f_add = New Integer() {7, 4, 8, 4, 7, 7, 5, 9, 4, 5, 5, 4, 9, 5, 3, 4, 3, 5, 7, 7}
-        End Select
-
-        Return ComputeKeyWithTable(sn, f_add)
-    End Function
-
-    Private Shared Function ComputeKeyWithTable(ByVal sn As String, ByVal tt As Integer()) As String
-        Dim tmp_sn As String = String.Empty    '临时序列号
-        Dim s1 As String = String.Empty    '序列号前面部分
-        Dim s2 As String = String.Empty    '序列号后面部分
-        Dim i As Integer    '循环变量
-
-        If sn.Trim().Length = 20 Then
-            If tt.Length = 20 Then
-                For i = 0 To 19
-                    Dim tmp_add As Integer = (CInt(Mid(sn, i + 1, 1)) + tt(i)) Mod 10
-                    tmp_sn = tmp_sn & tmp_add.ToString()
-                Next i
-
-                s1 = Left(tmp_sn, 10)
-                For i = 0 To 9
-                    Dim tmp_add As Integer = i + 2
-                    If tmp_add > 10 Then
-                        tmp_add = tmp_add Mod 10
-                    End If
-                    s2 = s2 & Mid(s1, tmp_add, 1)
-                Next i
-
-                s1 = Mid(tmp_sn, 11, 10)
-                For i = 0 To 9
-                    s2 = s2 & Mid(s1, 10 - i, 1)
-                Next i
-            End If
-        Else
-            sn = sn.Replace("-", String.Empty)
-
-            If sn.Length = 33 AndAlso tt.Length = 20 Then
-                '一类校验码
-                For i = 0 To sn.Length - 1
-                    Dim sn_ascii As Integer = Asc(Mid(sn, i + 1, 1))
-                    Dim tmp_i As Integer = i
-                    If tmp_i >= tt.Length Then
-                        tmp_i = tmp_i Mod (tt.Length - 1)
-                    End If
-                    Dim tmp_add As Integer = sn_ascii + tt(tmp_i)
-                    tmp_sn = tmp_sn & tmp_add.ToString()
-                Next i
-
-                s1 = Left(tmp_sn, 10)
-                For i = 0 To 9
-                    Dim tmp_add As Integer = i + 2
-                    If tmp_add > 10 Then
-                        tmp_add = tmp_add Mod 10
-                    End If
-                    s2 = s2 & Mid(s1, tmp_add, 1)
-                Next i
-                s1 = Mid(tmp_sn, 11, 10)
-
-                For i = 0 To 9
-                    s2 = s2 & Mid(s1, 10 - i, 1)
-                Next i
-                s2 = s2 & tmp_sn.Substring(20)
-
-                Dim md5 As New System.Security.Cryptography.MD5CryptoServiceProvider()
-                Dim hashArray As Byte() = md5.ComputeHash(System.Text.Encoding.ASCII.GetBytes(s2))
-
-                Dim result As String = String.Empty
-                For i = 0 To hashArray.Length - 1
-                    result = result & hashArray(i).ToString("X").PadLeft(2, "0"c).ToUpper()
-                Next i
-                s2 = result
-            End If
-
-        End If
-
-        Return s2
     End Function
 
     Private Function IsKeyValid(ByVal sn As String) As Boolean
@@ -232,7 +102,7 @@ Partial Public NotInheritable Class ActivationPanel
 
     Private Function MatchesKey(ByVal za As String, ByVal sn As String) As Boolean
         Dim result As Boolean = False
-        If ComputeKey(za, 1000) = sn Then
+        If LicenseChecker.MatchesKey(za, sn, 1000) Then
             result = True
         End If
         Return result
@@ -257,7 +127,7 @@ Partial Public NotInheritable Class ActivationPanel
 
                 If IsKeyValid(checkle) Then
                     '序列号校验通过后保存到本地
-                    SaveSn(checkle)
+                    LicenseChecker.SaveSn(sn_file_path, checkle)
 
                     Return String.Empty
                 End If
@@ -279,7 +149,7 @@ Partial Public NotInheritable Class ActivationPanel
                                 Dim check = IsKeyValid(key)
                                 If check Then
                                     '序列号校验通过后保存到本地
-                                    SaveSn(key)
+                                    LicenseChecker.SaveSn(sn_file_path, key)
 
                                     Return String.Empty
                                 Else

@@ -119,7 +119,7 @@ Public NotInheritable Class LauncherApplication
             moInf = New SettingsStore
             AppState.CurrentPath = moInf.GetTertiaryValue()
             AppState.Mode = CInt(moInf.GetQuaternaryValue())
-            AppState.ShareName = AppInfo.jk().GetAssemblyInfo().Version.ToString(4)
+            AppState.ShareName = AppInfo.GetApplication().GetAssemblyInfo().Version.ToString(4)
             AppState.LastMessage = moInf.GetOctonaryValue()
             isSpecialOrg = moInf.ReadFlagG()
             AppState.IsBusy = moInf.GetEnabled()
@@ -170,7 +170,7 @@ Public NotInheritable Class LauncherApplication
         End If
         If Not result Then
             Dim statistics = New LicenseChecker
-            statistics.aip(AppState.Mode)
+            statistics.LoadSection(AppState.Mode)
             If Not statistics.buv() Then
                 Dim limitApp As New ActivationWindow
                 Dim dvalue As Integer = 1

@@ -192,7 +192,7 @@ Friend NotInheritable Class MachineIdProvider
         For i As Integer = 0 To chars.Length - 2 Step 2
             Array.Reverse(chars, i, 2)
         Next
-        result = chars.ToString()
+        result = New String(chars)
         Return result
     End Function
 
