@@ -495,8 +495,8 @@ Partial Friend NotInheritable Class MainViewModel
         Dim mcol = New System.Collections.Generic.List(Of Evdenex.Show.MediaAlbum)()
         ' Both arrays are iterated without a Nothing check, so callers must pass arrays, which
         ' may be empty. Plain files come first in the album collection, then image media.
-        For Each fileName In fileNames
-            mcol.Add(New Evdenex.Show.MediaAlbum(fileName, String.Empty, String.Empty))
+        For Each mediaFile In fileNames
+            mcol.Add(New Evdenex.Show.MediaAlbum(mediaFile, String.Empty, String.Empty))
         Next
         For Each imageMedia In imageMedias
             mcol.Add(New Evdenex.Show.MediaAlbum(imageMedia, String.Empty, String.Empty))

@@ -202,10 +202,10 @@ Partial Friend NotInheritable Class MainViewModel
                                                         If qindex > -1 Then
                                                             Dim listS = lotteryControl.TextList.ToList
                                                             listS.RemoveAt(qindex)
-                                                            SettingsStore2.GetInstance().SaveList(AppSettings.CacheMaxCapacityKey, listS)
+                                                            SettingsStore2.GetInstance().SetSetting(AppSettings.CacheMaxCapacityKey, String.Join(vbCrLf, listS))
                                                         Else
                                                             Dim listS = lotteryControl.TextList.ToList
-                                                            SettingsStore2.GetInstance().SaveList(AppSettings.CacheMaxCapacityKey, listS)
+                                                            SettingsStore2.GetInstance().SetSetting(AppSettings.CacheMaxCapacityKey, String.Join(vbCrLf, listS))
                                                         End If
                                                     End Sub
                 lotteryWindow.Content = lotteryControl
@@ -233,6 +233,8 @@ Partial Friend NotInheritable Class MainViewModel
                         MainController2.GetInstance().Notify(ex.Message)
                     End Try
                 End If
+            Case Else
+                ShowToolWindow(obj, True, param)
         End Select
     End Sub
 
