@@ -85,7 +85,7 @@ Partial Public NotInheritable Class PaperBackgroundPicker
         For i As Integer = 0 To names.Count - 1
             ' Every enum name needs a matching png resource; Freeze lets the bitmap be shared
             ' without change tracking.
-            Dim cover As BitmapSource = UiHelpers.LoadBitmapResized(String.Format("/UI.Resources;component/Images/{0}.png", names(i)), -1, -1)
+            Dim cover As BitmapSource = UiHelpers.LoadBitmapResized(String.Format("/Images/{0}.png", names(i)), -1, -1)
             cover.Freeze()
             Dim image = New Controls.Image()
             image.Source = cover
