@@ -9,7 +9,7 @@ Imports Evdenex.Ex
 Imports System.Windows.Threading
 
 Partial Public Class ToolbarWindow
-    Private windowMode As ToolbarWindow.WindowMode
+    Private currentWindowMode As ToolbarWindow.WindowMode
     Private palmTimer As DispatcherTimer = New DispatcherTimer()
     Private frameReportedAttached As Boolean = False
     Private palmTouchId As Integer
@@ -137,7 +137,7 @@ Partial Public Class ToolbarWindow
     End Sub
 
     Friend Function GetWindowMode() As ToolbarWindow.WindowMode
-        Return windowMode
+        Return currentWindowMode
     End Function
 
     ''' <summary>
@@ -146,7 +146,7 @@ Partial Public Class ToolbarWindow
     ''' does.
     ''' </summary>
     Friend Sub SetWindowMode(ByVal value As ToolbarWindow.WindowMode)
-        windowMode = value
+        currentWindowMode = value
         Select Case value
             Case ToolbarWindow.WindowMode.FullScreen
                 ' Full screen is topmost only once AppState.IsLoaded; the widget is always topmost

@@ -395,7 +395,7 @@ Partial Friend NotInheritable Class MainViewModel
         ' PagePrevCommand and PageNextCommand (for example through Commands) have been read.
         If System.Windows.Application.Current IsNot Nothing Then
             System.Windows.Application.Current.Dispatcher.BeginInvoke(
-                New Trigger(
+                New Callback(
                     Sub()
                         _setPaperBackgroundCommand.RaiseCanExecuteChanged()
                         _pageSelectCommand.RaiseCanExecuteChanged()
@@ -495,7 +495,7 @@ Partial Friend NotInheritable Class MainViewModel
         Dim mcol = New System.Collections.Generic.List(Of Evdenex.Show.MediaAlbum)()
         ' Both arrays are iterated without a Nothing check, so callers must pass arrays, which
         ' may be empty. Plain files come first in the album collection, then image media.
-        For Each fileName In fileNames
+        For Each fileName As String In fileNames
             mcol.Add(New Evdenex.Show.MediaAlbum(fileName, String.Empty, String.Empty))
         Next
         For Each imageMedia In imageMedias

@@ -324,7 +324,7 @@ Partial Friend NotInheritable Class MainViewModel
         Public ProgressSignal As AutoResetEvent
         Public ProgressDialog As IProgressDialog
         Public OpenState As OpenFileState2
-        Public Callback As Trigger
+        Public Callback As Callback
 
         ''' <summary>
         ''' OpenState and Callback are not copied and must be set before ImportFiles or
@@ -346,9 +346,9 @@ Partial Friend NotInheritable Class MainViewModel
         End Sub
 
         Friend Sub BeginProgressUpdate()
-            Dim handler As Trigger = Callback
+            Dim handler As Callback = Callback
             If handler Is Nothing Then
-                handler = New Trigger(AddressOf ImportFiles)
+                handler = New Callback(AddressOf ImportFiles)
                 Callback = handler
             End If
             ' Queues ImportFiles on the UI dispatcher without waiting. The delegate is created

@@ -696,7 +696,7 @@ Partial Public NotInheritable Class PageToolbar
                                                  ' runs after this Checked handler returns. The
                                                  ' background list, custom tools and pen catalog are
                                                  ' rebuilt for the new language.
-                                                 Application.Current.Dispatcher.BeginInvoke(New Trigger(Sub()
+                                                 Application.Current.Dispatcher.BeginInvoke(New Callback(Sub()
                                                                                                             ' The watermark text is refreshed only when
                                                                                                             ' AppState.IsDirty is set.
                                                                                                             If AppState.IsDirty Then
@@ -955,7 +955,7 @@ Partial Public NotInheritable Class PageToolbar
             Return
 
         End If
-        Me.Dispatcher.BeginInvoke(New Trigger(
+        Me.Dispatcher.BeginInvoke(New Callback(
         Sub()
             Me.isLoadingBuiltIn_PenType = True
             ' Each pass rebuilds the pen-type catalog from scratch. The loop ends only after a

@@ -81,7 +81,7 @@ Friend NotInheritable Class SendingWindowManager
             ' command for the sent file.
             AddHandler oSend.SpecialAction,
                   Sub(s)
-                      Dim oAction As Trigger = Sub()
+                      Dim oAction As Callback = Sub()
                                                    MainController2.GetInstance().SetMode(DisplayMode.NohingMode)
                                                    Activation.MainViewModel.Current.ExecuteToolCommand(ActionNumberSpace.AutoPasteSendFileAction, Rect.Empty)
                                                End Sub
