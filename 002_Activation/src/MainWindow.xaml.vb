@@ -483,7 +483,7 @@ Partial Friend NotInheritable Class MainViewModel
                     Next
                     Context.Owner._drawingBoard.FileSavePackage(Context.PackagePath, pages, True)
                     MainController2.GetInstance().NotifyWithKind(UiHelpers.GetResourceString(StringDecoder.GetString(-2143494092)), String.Empty, 3)
-                    NotificationWindow.ShowNotifications(Context.Owner._drawingBoard.Apps(Nothing), False)
+                    NotificationWindow.ShowNotificationsFromText(Context.Owner._drawingBoard.Apps(Nothing), False)
                 Else
                     ' A single page is written straight to PackagePath. Several pages go into
                     ' OutputFolder as prefix + 1-based page number + Format, with Format appended
@@ -717,7 +717,7 @@ Partial Friend NotInheritable Class MainViewModel
                 Owner._drawingBoard.FileSavePackage(FilePathToSave, Owner.GetSelectedPages(), False)
                 Owner.FileName = FilePathToSave
                 MainController2.GetInstance().NotifyWithKind(UiHelpers.GetResourceString(StringDecoder.GetString(-2143493953)), String.Empty, 3)
-                NotificationWindow.ShowNotifications(Owner._drawingBoard.Apps(Nothing), False)
+                NotificationWindow.ShowNotificationsFromText(Owner._drawingBoard.Apps(Nothing), False)
             Catch ex As Exception
                 MainController2.GetInstance().ShowMessage(ex.Message, UiHelpers.GetResourceString(StringDecoder.GetString(-2143494047)))
             End Try

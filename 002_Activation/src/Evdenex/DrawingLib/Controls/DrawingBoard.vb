@@ -55,6 +55,7 @@ Partial Public Class DrawingBoard
         _overlay.Children.Add(_lassoRect)
         Children.Add(_overlay)
         AddHandler _papers.PropertyChanged, AddressOf OnPapersPropertyChanged
+        InitElements()
     End Sub
 
 #Region "Properties"
@@ -306,6 +307,7 @@ Partial Public Class DrawingBoard
             Case Else
                 ink.EditingMode = InkCanvasEditingMode.None
         End Select
+        ApplyCursor(ink)
     End Sub
 
     ''' <summary>

@@ -38,6 +38,7 @@ Partial Public Class DrawingPaper
         ' Laid out at once, so that a page that is not shown still paints in a VisualBrush.
         Measure(New Size(width, height))
         Arrange(New Rect(0, 0, width, height))
+        InitContent()
     End Sub
 
     Public ReadOnly Property Index As Integer Implements IDrawingPaper.Index
@@ -85,6 +86,8 @@ Partial Public Class DrawingPaper
             End If
             brush.Opacity = _bg.Opacity
             Background = brush
+            ' A change of background is an undo step of its own.
+            Commit()
         End Set
     End Property
 
