@@ -9,7 +9,7 @@ Imports Evdenex.DrawingInterface
 
 Namespace Global.Evdenex.DrawingLib.Controls
 ''' <summary>
-''' Editing the current page's selection. The clipboard holds the board's own copy as a package file in the working
+''' Editing the current page's selection. The clipboard holds the board's own copy as a package file in the temporary
 ''' folder (named by the FragmentFormat data) beside a picture of it, for other programs.
 ''' </summary>
 Partial Public Class DrawingBoard
@@ -76,7 +76,8 @@ Partial Public Class DrawingBoard
     Public Sub Copy() Implements IDrawingBoard.Copy
         Dim paper = CurrentDrawingPaper()
         If paper Is Nothing OrElse Not HasSelection() Then Return
-        Dim fragment As String = IO.Path.Combine(WorkingFolder(), "clipboard.zip")
+        ' Outside the working folder, which goes when another document opens; the package holds its own files.
+        Dim fragment As String = IO.Path.Combine(IO.Path.GetTempPath(), "DrawingBoard.clipboard.zip")
         BoardPackage.Save(fragment, {paper.SelectionData()})
         Dim data As New DataObject()
         data.SetData(FragmentFormat, fragment)

@@ -175,9 +175,11 @@ Partial Public Class DrawingBoard
                     paper.Ink.Strokes.Replace(e.Stroke, New StrokeCollection({New BrushStroke(e.Stroke.StylusPoints, e.Stroke.DrawingAttributes, source)}))
                 End If
             Case ToolType.InkAnalysis, ToolType.Icaros_GeoMagic, ToolType.Icaros_Lineament
+                ' Off the page while the host looks at it, so that a shape put in its place is one undo step.
                 Dim before As Integer = paper.Ink.Children.Count
+                paper.Ink.Strokes.Remove(e.Stroke)
                 RaiseEvent StrokeAnalyzingRequest(e.Stroke)
-                If paper.Ink.Children.Count > before Then paper.Ink.Strokes.Remove(e.Stroke)
+                If paper.Ink.Children.Count = before Then paper.Ink.Strokes.Add(e.Stroke)
         End Select
         paper.Commit()
     End Sub
@@ -201,7 +203,7 @@ Partial Public Class DrawingBoard
         Dim data = Clipboard.GetDataObject()
         If paper Is Nothing OrElse data Is Nothing Then Return
         Dim has = Function(f As String) (String.IsNullOrEmpty(format) OrElse format = f) AndAlso data.GetDataPresent(f)
-        If has(FragmentFormat) Then
+        If has(FragmentFormat) AndAlso File.Exists(CStr(data.GetData(FragmentFormat))) Then
             Dim pages = BoardPackage.Load(CStr(data.GetData(FragmentFormat)), WorkingFolder())
             If pages Is Nothing OrElse pages.Count = 0 Then Return
             Dim shift As Matrix = Matrix.Identity
