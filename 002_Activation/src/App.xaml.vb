@@ -81,7 +81,7 @@ Public NotInheritable Class LauncherApplication
             Dim proc As Process = Extensions.ProcessExtension.GetCurrentRunningInstance()
             Dim count = 0
             While proc IsNot Nothing
-                Threading.Thread.Sleep(300)
+                System.Threading.Thread.Sleep(300)
                 proc = Extensions.ProcessExtension.GetCurrentRunningInstance
                 count += 1
                 If count > 20 Then

@@ -1,16 +1,15 @@
 Imports System.Windows
 
 ''' <summary>
-''' The running application: the LauncherApplication of App.xaml.vb, whose GetAssemblyInfo the callers
-''' read. Typed Object while App.xaml.vb is not in the build.
+''' The running application: the LauncherApplication of App.xaml.vb, whose GetAssemblyInfo the callers read.
 ''' </summary>
 Friend NotInheritable Class AppInfo
 
-    Public Shared Function GetApplication() As Object
-        Return Application.Current
+    Public Shared Function GetApplication() As LauncherApplication
+        Return CType(Application.Current, LauncherApplication)
     End Function
 
-    Public Shared Function jk() As Object
+    Public Shared Function jk() As LauncherApplication
         Return GetApplication()
     End Function
 

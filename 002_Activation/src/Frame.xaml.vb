@@ -336,7 +336,7 @@ Partial Friend NotInheritable Class MainViewModel
                                                                            Return True
                                                                        End Function
 
-                            Dim thread = New Threading.Thread(Sub()
+                            Dim thread = New System.Threading.Thread(Sub()
                                                                   ' Saving the current page is blocked for the whole
                                                                   ' import and unblocked after all waits below.
                                                                   If _drawingBoard IsNot Nothing AndAlso _drawingBoard.DrawingPapers.CurrentPaper IsNot Nothing Then

@@ -566,14 +566,14 @@ Partial Friend NotInheritable Class MainController2
         ' handlers are therefore attached only once.
         If (Me.mDrawingBoardFullScreenHostUI Is Nothing) Then
             Me.mDrawingBoardFullScreenHostUI = New PageToolbar()
-            Me.mDrawingBoardFullScreenHostUI.AddCommandHandler(New PageToolbar.CommandHandler(Sub(sender As Object, mode As DisplayMode)
+            AddHandler Me.mDrawingBoardFullScreenHostUI.CommandRequested, New PageToolbar.CommandHandler(Sub(sender As Object, mode As DisplayMode)
                                                                                                   Me.SetMode(mode)
-                                                                                              End Sub))
-            Me.mDrawingBoardFullScreenHostUI.AddPositionHandler(New PageToolbar.PositionHandler(Sub(position As Point, side As PageToolbar.DockSide)
+                                                                                              End Sub)
+            AddHandler Me.mDrawingBoardFullScreenHostUI.PopupPlacementChanged, New PageToolbar.PositionHandler(Sub(position As Point, side As PageToolbar.DockSide)
                                                                                                     Me.SetLastPoint(position)
                                                                                                     Me.mDrawingBoardUI.ApplyPanelLayout(position, side)
                                                                                                     Me.ShowOnScreens(DisplayMode.HomeScreen)
-                                                                                                End Sub))
+                                                                                                End Sub)
         End If
         host.GetClosePopupButton().Children.Clear()
         host.GetClosePopupButton().Children.Add(Me.mDrawingBoardFullScreenHostUI)
@@ -644,7 +644,7 @@ Partial Friend NotInheritable Class MainController2
 
     Private Function CreateInvisibleWindow() As ToolbarWindow2
         Dim invisibleWindow As New ToolbarWindow2() With {.Owner = Me.mFilePostionIndicator}
-        invisibleWindow.AddStateChanged(New ToolbarWindow2.StateChangedHandler(Sub(sender As Object, noteMode As ToolbarWindow2.ToolbarAction)
+        AddHandler invisibleWindow.StateChanged, New ToolbarWindow2.StateChangedHandler(Sub(sender As Object, noteMode As ToolbarWindow2.ToolbarAction)
                                                                                    Dim invisibleWindowUI As ToolbarWindow2 = CType(sender, ToolbarWindow2)
                                                                                    Select Case noteMode
                                                                                        ' The page-add type is set before SetMode, because
@@ -668,7 +668,7 @@ Partial Friend NotInheritable Class MainController2
                                                                                        Case ToolbarWindow2.ToolbarAction.[Exit]
                                                                                            MainViewModel.Current.FileExitCommand.Execute(Nothing)
                                                                                    End Select
-                                                                               End Sub))
+                                                                               End Sub)
         Return invisibleWindow
     End Function
 

@@ -48,7 +48,7 @@ Partial Friend NotInheritable Class MainViewModel
             ' IsDualScreenMode without losing the user's setting.
             _isLoading = IsDualScreenMode
             MainController2.GetInstance().SetScreenBounds(Evdenex.Ex.WpfScreen.Primary.VirtualDeviceBounds)
-            MainController2.GetInstance().GetCanvasOverlay().SetCover(StringDecoder.GetString(-2143492012))
+            MainController2.GetInstance().GetCanvasOverlay().DockToEdge(StringDecoder.GetString(-2143492012))
 
             _drawingHost = New AppContext(IntPtr.Zero)
             _drawingHost.Initialize(
@@ -69,11 +69,11 @@ Partial Friend NotInheritable Class MainViewModel
                                         End Sub)
                                 End Sub) With {.IsBackground = True}
                         bw.Start()
-                        MainController2.GetInstance().GetCanvasOverlay().SetCover(True)
+                        MainController2.GetInstance().GetCanvasOverlay().SetToolbarEnabled(True)
                         Current.SetDrawingTool(ToolType.Pointer, False)
                     ElseIf reason = SlideshowState.AlreadyInitialized Then
                         AppState.IsLoaded = False
-                        MainController2.GetInstance().GetCanvasOverlay().SetCover(False)
+                        MainController2.GetInstance().GetCanvasOverlay().SetToolbarEnabled(False)
                         _drawingHost = Nothing
                         Current.SetDrawingTool(_drawingBoard.CurrentTool, False)
 
@@ -162,8 +162,8 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property HelpContentCommand As ICommand
         Get
-            If _helpContentCommand Is Nothing Then
-                _helpContentCommand = New DelegateCommand(
+            If _toolOptionsCommand Is Nothing Then
+                _toolOptionsCommand = New DelegateCommand(
                 Sub()
                     ' The message key decides between opening the process target and switching
                     ' to Desktop mode, or launching the companion app.
@@ -176,7 +176,7 @@ Partial Friend NotInheritable Class MainViewModel
                     End If
                 End Sub)
             End If
-            Return _helpContentCommand
+            Return _toolOptionsCommand
         End Get
     End Property
 
@@ -364,7 +364,7 @@ Partial Friend NotInheritable Class MainViewModel
         RaisePropertyChanged(e.PropertyName)
         Select Case e.PropertyName
             Case StringDecoder.GetString(-2143496547), StringDecoder.GetString(-2143488216)
-                MainController2.GetInstance().GetCanvasOverlay().RefreshToolbar()
+                MainController2.GetInstance().GetCanvasOverlay().RefreshToolStates()
                 MainController2.GetInstance().ApplyBackgroundMode()
             Case StringDecoder.GetString(-2143496525)
                 RaiseCommandsCanExecuteChanged()
@@ -411,7 +411,7 @@ Partial Friend NotInheritable Class MainViewModel
 
     Private Sub BindCurrentPaper()
         If IDrawBoard.DrawingPapers.CurrentPaper IsNot Nothing Then
-            MainController2.GetInstance().GetMainWindow().GetPaperPresenter().DataContext = IDrawBoard.DrawingPapers.CurrentPaper
+            MainController2.GetInstance().GetMainWindow().GetOverlayGrid().DataContext = IDrawBoard.DrawingPapers.CurrentPaper
             MainController2.GetInstance().ApplyBackgroundMode()
             IsDualScreenMode = IDrawBoard.DrawingPapers.CurrentPaper.DualScreenMode
         End If
@@ -621,12 +621,12 @@ Partial Friend NotInheritable Class MainViewModel
                     Sub(bg)
                         ' Prevent the re entry to this command execution.
                         ' Return if the previous add operation is not finished yet.
-                        If m_setAddingPageStatus = True Then Return
+                        If _isBusy = True Then Return
 
                         ' The flag is set before any work so that a second execution arriving
                         ' mid-add returns at the check above. The can-execute change is raised
                         ' at once so bound controls re-query their state.
-                        m_setAddingPageStatus = True
+                        _isBusy = True
                         _setPaperBackgroundCommand.RaiseCanExecuteChanged()
                         Try
                             Dim bgg = bg
@@ -682,7 +682,7 @@ Partial Friend NotInheritable Class MainViewModel
                             Task.Factory.StartNew(
                                 Sub()
                                     System.Threading.Thread.Sleep(500)
-                                    m_setAddingPageStatus = False
+                                    _isBusy = False
                                     RaiseCommandsCanExecuteChanged()
                                 End Sub)
                         End Try

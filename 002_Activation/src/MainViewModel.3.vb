@@ -252,7 +252,7 @@ Partial Friend NotInheritable Class MainViewModel
         If Not _isDirty AndAlso IO.File.Exists(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Microsoft.WindowsAPICodePack.dll")) Then
             ' Clearing the menu panel is what lets EnsureControlPanel add a fresh control panel
             ' when the next recording starts.
-            MainController2.GetInstance().GetCanvasOverlay().GetMenuPanel().Children.Clear()
+            MainController2.GetInstance().GetCanvasOverlay().GetPopupContentPanel().Children.Clear()
             GC.Collect()
             Dim win As Evdenex.Utilities.ScreenRecord.Core.ScreenRecorderWindow = Nothing
             ' An existing window is reused so its handlers are not attached twice. The tag must
@@ -307,7 +307,7 @@ Partial Friend NotInheritable Class MainViewModel
         End If
     End Sub
     Private Function EnsureControlPanel() As Boolean
-        Dim menuitemsvp = MainController2.GetInstance().GetCanvasOverlay().GetMenuPanel()
+        Dim menuitemsvp = MainController2.GetInstance().GetCanvasOverlay().GetPopupContentPanel()
         If menuitemsvp.Children.Count = 0 Then
             menuitemsvp.Children.Add(New Separator)
             Dim videocontrol As Evdenex.Utilities.ScreenRecord.Core.ScreenRecordControlPanel = New Evdenex.Utilities.ScreenRecord.Core.ScreenRecordControlPanel

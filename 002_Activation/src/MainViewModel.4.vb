@@ -330,11 +330,12 @@ Partial Friend NotInheritable Class MainViewModel
         AppState.IsEnabled = False
         Dim bounds = New List(Of Rect)
         Dim texts = New List(Of String)
+        Dim state As New AnnotationExportState(Nothing) With {.InsertRects = bounds, .ImagePaths = texts, .Owner = Me}
         ' The appends are queued with BeginInvoke, so they run later on the UI thread in queue
-        ' order. The lists can still be empty when ProcessAnnotationToOffice returns.
+        ' order. The lists can still be empty when ProcessAnnotationToOffice returns; the last
+        ' item inserts them all into the Office window.
         Dim p As AnnotationToPPFCallback = Sub(pageIndex, itemIndex, itemCount, location, width, height, imagePath) System.Windows.Application.Current.Dispatcher.BeginInvoke(New Action(Sub()
-                                                                                                                                                                                             bounds.Add(New Rect(location, New Size(width, height)))
-                                                                                                                                                                                             texts.Add(imagePath)
+                                                                                                                                                                                             state.InsertPicturesAtRects(itemIndex, itemCount, pageIndex, location, width, height, imagePath)
                                                                                                                                                                                          End Sub))
         ' Only the current page is exported, identified by its Index.
         IDrawBoard.ProcessAnnotationToOffice(Current.IDrawBoard.DrawingPapers.CurrentPaper.Index, p)

@@ -62,7 +62,7 @@ Partial Friend NotInheritable Class MainViewModel
             MainController2.GetInstance().SetMode(DisplayMode.Cursor)
             MainController2.GetInstance().SetScreenBounds(WpfScreen.Primary.VirtualDeviceBounds)
 
-            MainController2.GetInstance().GetCanvasOverlay().Show(StringDecoder.GetString(-2143492012))
+            MainController2.GetInstance().GetCanvasOverlay().DockToEdge(StringDecoder.GetString(-2143492012))
 
 
         End If
@@ -464,6 +464,9 @@ Partial Friend NotInheritable Class MainViewModel
         Public FileNamePrefix As String
         Public Context As ExportContext
 
+        Public Sub New()
+        End Sub
+
         Public Sub New(ByVal other As ExportPagesWorker)
             If other IsNot Nothing Then
                 Format = other.Format
@@ -595,6 +598,9 @@ Partial Friend NotInheritable Class MainViewModel
         Public PackagePath As String
         Public Owner As MainViewModel
 
+        Public Sub New()
+        End Sub
+
         Public Sub New(ByVal other As ExportContext)
             If other IsNot Nothing Then
                 PageNumbers = other.PageNumbers
@@ -671,7 +677,7 @@ Partial Friend NotInheritable Class MainViewModel
                         button.IsChecked = True
                     End If
                     If MainController2.GetInstance().GetCanvasOverlay() IsNot Nothing Then
-                        MainController2.GetInstance().GetCanvasOverlay().Show(button)
+                        MainController2.GetInstance().GetCanvasOverlay().AddBackgroundItem(button)
                     End If
                 End If
                 If BackgroundSource.Background().Type = BgType.ImgFile Then

@@ -11,4 +11,5 @@ Public Enum ResourceType
 
     PPT
     CBF
+    Drawing
 End Enum
