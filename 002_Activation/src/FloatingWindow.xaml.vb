@@ -190,6 +190,41 @@ Partial Public Class ToolbarWindow
     End Function
 
     ''' <summary>
+    ''' The canvas that holds the PageToolbar, placed on it by Canvas.Left and Canvas.Top.
+    ''' </summary>
+    Friend Function GetClosePopupButton() As Canvas
+        Return IndicatorCanvas
+    End Function
+
+    ''' <summary>
+    ''' The notification area that shows MainController2's growl messages.
+    ''' </summary>
+    Friend Function GetCanvasLayer() As WPFGrowlNotification.GrowlNotifications
+        Return Notifications
+    End Function
+
+    ''' <summary>
+    ''' The canvas layer, hidden while a slideshow plays on the board.
+    ''' </summary>
+    Friend Function GetOverviewCanvas() As Canvas
+        Return CanvasLayer
+    End Function
+
+    ''' <summary>
+    ''' Brings the board back: the program switches to the HomeScreen mode, which shows this window.
+    ''' </summary>
+    Friend Sub ShowBoard()
+        MainController2.GetInstance().SetMode(DisplayMode.HomeScreen)
+    End Sub
+
+    ''' <summary>
+    ''' Closes the menu popup when the toolbar selects a pen, so the board is free to draw on.
+    ''' </summary>
+    Friend Sub bfn()
+        MenuPopup.IsOpen = False
+    End Sub
+
+    ''' <summary>
     ''' The timer is one-shot because each tick disables it before detaching the frame handler.
     ''' </summary>
     Private Sub InitPalmTimer()

@@ -306,6 +306,23 @@ Partial Public NotInheritable Class PageToolbar
         End If
     End Sub
 
+    ''' <summary>
+    ''' Shows the toolbar at the given scale, first moving it so that it stays on its screen at that size.
+    ''' </summary>
+    Friend Sub RefreshToolbarScale(scale As Double)
+        ClampToScreen(scale)
+        toolbarScale.ScaleX = scale
+        toolbarScale.ScaleY = scale
+    End Sub
+
+    ''' <summary>
+    ''' Names the dual-screen item of the settings menu by the resource key given (OpenDualScreenMode or
+    ''' CloseDualScreenMode).
+    ''' </summary>
+    Friend Sub UpdateText(resourceKey As String)
+        menuOption119.SetResourceReference(HeaderedItemsControl.HeaderProperty, resourceKey)
+    End Sub
+
     Private Sub LocalFloatToolBar_MouseMove(ByVal sender As Object, ByVal e As MouseButtonEventArgs)
 
     End Sub
@@ -599,6 +616,9 @@ Partial Public NotInheritable Class PageToolbar
                                              MainViewModel.Current.EditClearCommand.Execute(Nothing)
                                          End Sub
 
+        ' The sizes are listed in the XAML; the two lasso entries carry the keys compared below.
+        eraseSize.Items.Add(New Evdenex.Controls.SplitButtonWithPopupList.ButtonInfo With {.Tag = StringDecoder.GetString(-2143496242)})
+        eraseSize.Items.Add(New Evdenex.Controls.SplitButtonWithPopupList.ButtonInfo With {.Tag = StringDecoder.GetString(-2143500985)})
         AddHandler eraseSize.SendCommand, Sub(sender As Object, e As Evdenex.Controls.SplitButtonWithPopupList.ButtonInfo)
                                               ' An integer tag sets a square eraser: tag "20"
                                               ' gives 20 × 20. Any other tag must match one of the
