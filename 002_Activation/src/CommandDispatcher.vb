@@ -43,7 +43,7 @@ Public NotInheritable Class CommandDispatcher
                             End If
 
                             If MainController2.GetInstance().GetMode() = DisplayMode.Annotation Then
-                                MainController2.GetInstance().GetStrokeWindow().RaiseAction(ToolbarWindow2.ToolbarAction.Screen)
+                                MainController2.GetInstance().GetStrokeWindow().RaiseAction(ToolbarWindow2.ToolbarAction.Exit)
                             End If
                             If isNewPage Then
                                 MainViewModel.Current.PageAddCommand.Execute(Nothing)
@@ -98,7 +98,7 @@ Public NotInheritable Class CommandDispatcher
                     Select Case package.Action
                         Case StringDecoder.GetString(-2143487836)
                             If MainController2.GetInstance().GetMode() = DisplayMode.Annotation Then
-                                MainController2.GetInstance().GetStrokeWindow().RaiseAction(ToolbarWindow2.ToolbarAction.Screen)
+                                MainController2.GetInstance().GetStrokeWindow().RaiseAction(ToolbarWindow2.ToolbarAction.Exit)
                             End If
                             MainController2.GetInstance().GetMainWindow().ShowBoard()
                     End Select
