@@ -62,7 +62,8 @@ End Enum
 ''' </summary>
 Public Enum BgType
     SolidColor
-    Color
+    ''' <summary>The page-background picker's names for a colour and a picture: the toolbar's SolidColor and Image.</summary>
+    Color = SolidColor
     SingleColor
     DarkColor
     Whiteboard
@@ -78,7 +79,7 @@ Public Enum BgType
     ''' <summary>The page that MainController2 adds over a fresh screen capture: the same kind.</summary>
     Automaric = ImageFileBase
     UserDefinedImage
-    Picture
+    Picture = Image
     PictureTile
     Video
 End Enum
