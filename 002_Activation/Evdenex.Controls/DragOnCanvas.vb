@@ -42,11 +42,7 @@ Namespace Global.Evdenex.Controls
         End Function
 
         Private Sub OnDown(sender As Object, e As MouseButtonEventArgs)
-            Dim parent = GetCanvas()
-            If parent Is Nothing Then
-                Return
-            End If
-            _start = e.GetPosition(parent)
+            _start = e.GetPosition(GetCanvas())
             _startLeft = Canvas.GetLeft(_element)
             _startTop = Canvas.GetTop(_element)
             If Double.IsNaN(_startLeft) Then _startLeft = 0

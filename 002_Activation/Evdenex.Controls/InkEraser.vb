@@ -27,9 +27,6 @@ Namespace Global.Evdenex.Controls
         End Property
 
         Private Sub ErasePointsChanged(sender As Object, e As EventArgs)
-            If _erasePoints.Count = 0 Then
-                Return
-            End If
             Dim last = _erasePoints(_erasePoints.Count - 1)
             Strokes.Erase(New Point() {PointFromScreen(New Point(last.X, last.Y))}, EraserShape)
         End Sub

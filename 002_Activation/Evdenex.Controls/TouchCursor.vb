@@ -24,19 +24,15 @@ Namespace Global.Evdenex.Controls
 
         Private Sub MoveTo(position As Point)
             If _adorner Is Nothing Then
-                Dim layer = AdornerLayer.GetAdornerLayer(_element)
-                If layer Is Nothing Then
-                    Return
-                End If
                 _adorner = New CursorAdorner(_element, _factory(_element, CursorSize))
-                layer.Add(_adorner)
+                AdornerLayer.GetAdornerLayer(_element).Add(_adorner)
             End If
             _adorner.MoveTo(position)
         End Sub
 
         Private Sub Hide()
             If _adorner IsNot Nothing Then
-                AdornerLayer.GetAdornerLayer(_element)?.Remove(_adorner)
+                AdornerLayer.GetAdornerLayer(_element).Remove(_adorner)
                 _adorner = Nothing
             End If
         End Sub

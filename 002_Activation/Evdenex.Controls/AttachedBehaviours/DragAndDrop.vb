@@ -10,10 +10,6 @@ Namespace Global.Evdenex.Controls.AttachedBehaviours
 
         Public Shared Event MoveItem(sourceIndex As Integer, targetIndex As Integer)
 
-        Public Shared Function GetIsEnabled(list As ListBox) As Boolean
-            Return list.GetValue(IsEnabledProperty)
-        End Function
-
         Public Shared Sub SetIsEnabled(list As ListBox, value As Boolean)
             list.SetValue(IsEnabledProperty, value)
         End Sub
@@ -52,11 +48,7 @@ Namespace Global.Evdenex.Controls.AttachedBehaviours
                                                   End If
                                               End Sub
             AddHandler list.Drop, Sub(s, a)
-                                      Dim formats = a.Data.GetFormats()
-                                      If formats.Length = 0 Then
-                                          Return
-                                      End If
-                                      Dim sourceIndex = list.Items.IndexOf(a.Data.GetData(formats(0)))
+                                      Dim sourceIndex = list.Items.IndexOf(a.Data.GetData(a.Data.GetFormats()(0)))
                                       Dim targetIndex = list.Items.IndexOf(GetObjectDataFromPoint(list, a.GetPosition(list)))
                                       If sourceIndex >= 0 AndAlso targetIndex >= 0 AndAlso sourceIndex <> targetIndex Then
                                           RaiseEvent MoveItem(sourceIndex, targetIndex)

@@ -10,12 +10,10 @@ Namespace Global.Evdenex.Controls.FolderTree
         Public Shared ReadOnly Property CustomFolderNameDictionary As New Dictionary(Of String, String)
 
         Private ReadOnly _path As String
-        Private ReadOnly _parent As FileSystemObjectViewModel
         Private _isExpanded As Boolean
 
         Public Sub New(path As String, parent As FileSystemObjectViewModel)
             _path = path
-            _parent = parent
         End Sub
 
         Public ReadOnly Property Folders As New ObservableCollection(Of FileSystemObjectViewModel)
