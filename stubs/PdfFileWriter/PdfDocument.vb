@@ -20,9 +20,6 @@ Namespace PdfFileWriter
         Friend ReadOnly Pages As New List(Of PdfPage)()
         Friend ReadOnly Images As New List(Of PdfImage)()
 
-        ''' <summary>The user unit in points; a point is the PDF's own unit.</summary>
-        Friend ReadOnly Property ScaleFactor As Double = 1.0
-
         ''' <summary>
         ''' Width and height are the default page size, for pages made without one; every page here gives its own.
         ''' </summary>

@@ -10,11 +10,11 @@ Namespace PdfFileWriter
         Private ReadOnly _width As Double
         Private ReadOnly _height As Double
 
-        ''' <summary>A new page at the end of the document, width × height in the document's unit.</summary>
+        ''' <summary>A new page at the end of the document, width × height in points.</summary>
         Public Sub New(document As PdfDocument, width As Double, height As Double)
             Me.Document = document
-            _width = width * document.ScaleFactor
-            _height = height * document.ScaleFactor
+            _width = width
+            _height = height
             ObjectNumber = document.NewObjectNumber()
             document.Pages.Add(Me)
         End Sub
@@ -39,22 +39,19 @@ Namespace PdfFileWriter
         Friend ReadOnly Property ObjectNumber As Integer
         Friend ReadOnly Operators As New StringBuilder()
         Friend ReadOnly Images As New List(Of PdfImage)()
-        Private ReadOnly _scale As Double
 
         Public Sub New(page As PdfPage)
-            Dim document = page.Document
-            _scale = document.ScaleFactor
-            ObjectNumber = document.NewObjectNumber()
+            ObjectNumber = page.Document.NewObjectNumber()
             page.Contents.Add(Me)
         End Sub
 
         ''' <summary>
         ''' Draws the picture stretched over the rectangle whose lower left corner is x, y (from the page's lower left
-        ''' corner), width × height in the document's unit.
+        ''' corner), width × height in points.
         ''' </summary>
         Public Sub DrawImage(image As PdfImage, x As Double, y As Double, width As Double, height As Double)
-            Operators.AppendFormat("q {0} 0 0 {1} {2} {3} cm {4} Do Q" & vbLf, PdfDocument.Number(width * _scale), PdfDocument.Number(height * _scale),
-                PdfDocument.Number(x * _scale), PdfDocument.Number(y * _scale), image.ResourceName)
+            Operators.AppendFormat("q {0} 0 0 {1} {2} {3} cm {4} Do Q" & vbLf, PdfDocument.Number(width), PdfDocument.Number(height),
+                PdfDocument.Number(x), PdfDocument.Number(y), image.ResourceName)
             If Not Images.Contains(image) Then Images.Add(image)
         End Sub
 
