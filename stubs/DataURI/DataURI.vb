@@ -8,19 +8,13 @@ Public Class DataURI
 
     ''' <summary>
     ''' Parses "data:[type/subtype][;parameter...][;base64],data". The data is percent-decoded, and then
-    ''' base64-decoded when the header says base64. Without a media type, text/plain applies.
+    ''' base64-decoded when the header says base64.
     ''' </summary>
     Public Shared Function Parse(uri As String) As DataURI
-        If uri Is Nothing OrElse Not uri.StartsWith("data:", StringComparison.OrdinalIgnoreCase) Then
-            Throw New FormatException("Not a data URI.")
-        End If
         Dim comma As Integer = uri.IndexOf(","c)
-        If comma < 0 Then Throw New FormatException("A data URI has no comma before its data.")
-
         Dim header As String() = uri.Substring(5, comma - 5).Split(";"c)
         Dim isBase64 As Boolean = header.Length > 1 AndAlso header(header.Length - 1).Trim().Equals("base64", StringComparison.OrdinalIgnoreCase)
         Dim mediaType As String = header(0).Trim()
-        If mediaType.Length = 0 Then mediaType = "text/plain"
         Dim slash As Integer = mediaType.IndexOf("/"c)
 
         Dim data As Byte() = PercentDecode(uri.Substring(comma + 1))
