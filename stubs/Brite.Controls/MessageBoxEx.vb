@@ -92,17 +92,15 @@ Public NotInheritable Class MessageBoxEx
         End If
 
         Dim row As New StackPanel With {.Orientation = Orientation.Horizontal, .HorizontalAlignment = HorizontalAlignment.Right}
-        If buttons IsNot Nothing Then
-            For Each choice In buttons
-                Dim button As New Button With {.Content = choice.Text, .MinWidth = 80, .Margin = New Thickness(8, 0, 0, 0), .Padding = New Thickness(8, 4, 8, 4)}
-                Dim name = choice.Name
-                AddHandler button.Click, Sub(s, e)
-                                             answer = name
-                                             window.Close()
-                                         End Sub
-                row.Children.Add(button)
-            Next
-        End If
+        For Each choice In buttons
+            Dim button As New Button With {.Content = choice.Text, .MinWidth = 80, .Margin = New Thickness(8, 0, 0, 0), .Padding = New Thickness(8, 4, 8, 4)}
+            Dim name = choice.Name
+            AddHandler button.Click, Sub(s, e)
+                                         answer = name
+                                         window.Close()
+                                     End Sub
+            row.Children.Add(button)
+        Next
         body.Children.Add(row)
         window.Content = body
 

@@ -1,8 +1,7 @@
 ' A small working replacement of WPFGrowlNotification, an outside library that is not served here, written from
 ' its callers: the element, placed in a window, that shows notifications in its top right corner.
 
-''' <summary>Stacks each added notification in the top right corner and takes it away after a few seconds, or
-''' when it is clicked.</summary>
+''' <summary>Stacks each added notification in the top right corner and takes it away after a few seconds.</summary>
 Public Class GrowlNotifications
     Inherits StackPanel
 
@@ -35,10 +34,6 @@ Public Class GrowlNotifications
                                    timer.Stop()
                                    Children.Remove(item)
                                End Sub
-        AddHandler item.MouseLeftButtonUp, Sub(s, e)
-                                               timer.Stop()
-                                               Children.Remove(item)
-                                           End Sub
         timer.Start()
     End Sub
 
