@@ -24,7 +24,6 @@ Public NotInheritable Class HotKey
 
     Private ReadOnly _window As IntPtr
     Private ReadOnly _id As Integer
-    Private _disposed As Boolean
 
     Public Event HotKeyPressed As EventHandler
 
@@ -49,8 +48,6 @@ Public NotInheritable Class HotKey
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If _disposed Then Return
-        _disposed = True
         RemoveHandler ComponentDispatcher.ThreadFilterMessage, AddressOf OnThreadFilterMessage
         UnregisterHotKey(_window, _id)
     End Sub

@@ -57,7 +57,6 @@ Public Class DrawingPaperCollection
     End Function
 
     Public Function InsertPaper(index As Integer, width As Double, height As Double, bg As PaperBackground, margin As Thickness, dualScreen As Boolean) As IDrawingPaper Implements IDrawingPapers.InsertPaper
-        index = Math.Max(0, Math.Min(index, _papers.Count))
         Dim paper As New DrawingPaper(_board, width, height, If(bg, _board.DefaultBackground), margin, dualScreen)
         _papers.Insert(index, paper)
         Renumber()

@@ -87,7 +87,6 @@ Public Class DelegateCommand
 
     Public Sub New(executeMethod As Action, canExecuteMethod As Func(Of Boolean), isAutomaticRequeryDisabled As Boolean)
         MyBase.New(isAutomaticRequeryDisabled)
-        If executeMethod Is Nothing Then Throw New ArgumentNullException(NameOf(executeMethod))
         _executeMethod = executeMethod
         _canExecuteMethod = canExecuteMethod
     End Sub
@@ -116,7 +115,6 @@ Public Class DelegateCommand(Of T)
 
     Public Sub New(executeMethod As Action(Of T), canExecuteMethod As Func(Of T, Boolean), isAutomaticRequeryDisabled As Boolean)
         MyBase.New(isAutomaticRequeryDisabled)
-        If executeMethod Is Nothing Then Throw New ArgumentNullException(NameOf(executeMethod))
         _executeMethod = executeMethod
         _canExecuteMethod = canExecuteMethod
     End Sub
