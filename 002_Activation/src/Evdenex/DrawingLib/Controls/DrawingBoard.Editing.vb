@@ -59,10 +59,6 @@ Partial Public Class DrawingBoard
         CommandManager.InvalidateRequerySuggested()
     End Sub
 
-    Friend Sub ResetTool()
-        ApplyTool()
-    End Sub
-
     Public Sub Undo() Implements IDrawingBoard.Undo
         EndVertexEdit()
         CurrentDrawingPaper()?.Undo()
@@ -135,8 +131,7 @@ Partial Public Class DrawingBoard
         Dim paper = CurrentDrawingPaper()
         If paper Is Nothing Then Return
         EndVertexEdit()
-        paper.Ink.Strokes.Clear()
-        paper.Ink.Children.Clear()
+        paper.Clear()
         paper.Commit()
     End Sub
 

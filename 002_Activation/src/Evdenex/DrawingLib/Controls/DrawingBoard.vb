@@ -270,7 +270,7 @@ Partial Public Class DrawingBoard
     ''' <summary>
     ''' Sets the current page's ink canvas up for the current tool.
     ''' </summary>
-    Private Sub ApplyTool()
+    Friend Sub ApplyTool()
         Dim paper = CurrentDrawingPaper()
         If paper Is Nothing Then Return
         Dim ink As InkCanvas = paper.Ink

@@ -316,7 +316,7 @@ Partial Public Class DrawingPaper
             AddHandler box.LostKeyboardFocus, Sub()
                                                   box.IsReadOnly = True
                                                   If box.Text.Length = 0 Then Ink.Children.Remove(box)
-                                                  _board.ResetTool()
+                                                  _board.ApplyTool()
                                                   Commit()
                                               End Sub
         End If

@@ -18,8 +18,6 @@ Partial Public Class DrawingPaper
     Private _bg As PaperBackground
 
     Friend ReadOnly Property Ink As New InkAnalysisInkCanvas() With {.Background = Brushes.Transparent}
-    ''' <summary>Utilities pinned to the page.</summary>
-    Friend ReadOnly Property PinnedTools As New List(Of UIElement)()
     Friend Property PaperIndex As Integer
 
     Friend Sub New(board As DrawingBoard, width As Double, height As Double, bg As PaperBackground, margin As Thickness, dualScreen As Boolean)
@@ -63,9 +61,10 @@ Partial Public Class DrawingPaper
         End Get
     End Property
 
+    ''' <summary>Nothing pins a utility to a page of this board.</summary>
     Public ReadOnly Property PinnedToolCount As Integer Implements IDrawingPaper.PinnedToolCount
         Get
-            Return PinnedTools.Count
+            Return 0
         End Get
     End Property
 
@@ -133,12 +132,11 @@ Partial Public Class DrawingPaper
     End Function
 
     ''' <summary>
-    ''' Removes the page's ink, elements and pinned tools.
+    ''' Removes the page's ink and elements.
     ''' </summary>
     Friend Sub Clear()
         Ink.Strokes.Clear()
         Ink.Children.Clear()
-        PinnedTools.Clear()
     End Sub
 End Class
 End Namespace
