@@ -1,8 +1,8 @@
 Imports System.IO
 Imports System.IO.Compression
-Imports System.Security.Cryptography
 Imports System.Xml.Linq
 Imports Evdenex.DrawingInterface
+Imports Evdenex.Ex
 
 Namespace Global.Evdenex.DrawingLib
 ''' <summary>
@@ -62,9 +62,7 @@ Public Module BoardPackage
                            Dim entry As String = Nothing
                            If Not packed.TryGetValue(source, entry) Then
                                Dim data = File.ReadAllBytes(source)
-                               Using md5 As MD5 = MD5.Create()
-                                   entry = "files/" & BitConverter.ToString(md5.ComputeHash(data)).Replace("-", "").ToLowerInvariant() & System.IO.Path.GetExtension(source)
-                               End Using
+                               entry = "files/" & CacheFilesManager.HashName(data) & System.IO.Path.GetExtension(source)
                                If Not packed.ContainsValue(entry) Then Write(zip, entry, data)
                                packed(source) = entry
                            End If
@@ -87,8 +85,8 @@ Public Module BoardPackage
     ''' </summary>
     Public Function Load(path As String, folder As String) As List(Of PaperData)
         Using zip = OpenPackage(path)
-            Dim manifest = If(zip Is Nothing, Nothing, zip.GetEntry(ManifestName))
-            If manifest Is Nothing Then Return Nothing
+            Dim root = Manifest(zip)
+            If root Is Nothing Then Return Nothing
             Directory.CreateDirectory(folder)
             Dim unpack = Function(entryName As String) As String
                              Dim target As String = System.IO.Path.Combine(folder, System.IO.Path.GetFileName(entryName))
@@ -100,10 +98,6 @@ Public Module BoardPackage
                              End If
                              Return target
                          End Function
-            Dim root As XElement
-            Using reader As New StreamReader(manifest.Open())
-                root = XElement.Load(reader)
-            End Using
             Return root.Elements("paper").Select(Function(p) FromXml(p, unpack, Function(name) Read(zip, name))).ToList()
         End Using
     End Function
@@ -112,11 +106,7 @@ Public Module BoardPackage
     Public Function ReadApps(path As String) As String
         If Not File.Exists(path) Then Return String.Empty
         Using zip = OpenPackage(path)
-            Dim manifest = If(zip Is Nothing, Nothing, zip.GetEntry(ManifestName))
-            If manifest Is Nothing Then Return String.Empty
-            Using reader As New StreamReader(manifest.Open())
-                Return If(XElement.Load(reader).Attribute("apps")?.Value, String.Empty)
-            End Using
+            Return If(Manifest(zip)?.Attribute("apps")?.Value, String.Empty)
         End Using
     End Function
 
@@ -143,6 +133,15 @@ Public Module BoardPackage
             stream.Dispose()
             Return Nothing
         End Try
+    End Function
+
+    ''' <summary>The package's board.xml; Nothing when zip is Nothing or holds none.</summary>
+    Private Function Manifest(zip As ZipArchive) As XElement
+        Dim entry = If(zip Is Nothing, Nothing, zip.GetEntry(ManifestName))
+        If entry Is Nothing Then Return Nothing
+        Using reader As New StreamReader(entry.Open())
+            Return XElement.Load(reader)
+        End Using
     End Function
 
     Private Sub Write(zip As ZipArchive, name As String, data As Byte())

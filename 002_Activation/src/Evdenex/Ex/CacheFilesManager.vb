@@ -28,16 +28,19 @@ Public Class CacheFilesManager
     ''' Stores data as folder\hash+extension unless that file is already there, and returns its path.
     ''' </summary>
     Public Shared Function SaveFileWithHashName(data As Byte(), folder As String, extension As String) As String
-        Dim name As String
-        Using md5 As MD5 = MD5.Create()
-            name = BitConverter.ToString(md5.ComputeHash(data)).Replace("-", "").ToLowerInvariant()
-        End Using
         Directory.CreateDirectory(folder)
-        Dim target As String = Path.Combine(folder, name & extension)
+        Dim target As String = Path.Combine(folder, HashName(data) & extension)
         If Not File.Exists(target) Then
             File.WriteAllBytes(target, data)
         End If
         Return target
+    End Function
+
+    ''' <summary>The MD5 hash of the content in lower-case hex: the name the content is stored under.</summary>
+    Friend Shared Function HashName(data As Byte()) As String
+        Using md5 As MD5 = MD5.Create()
+            Return BitConverter.ToString(md5.ComputeHash(data)).Replace("-", "").ToLowerInvariant()
+        End Using
     End Function
 
     Public Shared Function SaveFileWithHashName(sourcePath As String, folder As String, extension As String) As String
