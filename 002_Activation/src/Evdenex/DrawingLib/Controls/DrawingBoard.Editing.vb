@@ -302,7 +302,8 @@ Partial Public Class DrawingBoard
 
     Public ReadOnly Property CanUnLock As Boolean Implements IDrawingBoard.CanUnLock
         Get
-            Return SelectedStrokes().Any(Function(s) DrawingPaper.IsLocked(s)) OrElse SelectedElements().Any(Function(el) DrawingPaper.IsLocked(el))
+            Dim paper = CurrentDrawingPaper()
+            Return paper IsNot Nothing AndAlso paper.SelectionHasLocked()
         End Get
     End Property
 

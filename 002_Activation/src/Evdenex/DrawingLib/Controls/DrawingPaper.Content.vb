@@ -192,7 +192,7 @@ Partial Public Class DrawingPaper
         Return InfoOf(el)?.Group
     End Function
 
-    Private Function SelectionHasLocked() As Boolean
+    Friend Function SelectionHasLocked() As Boolean
         Return Ink.GetSelectedStrokes().Any(Function(s) IsLocked(s)) OrElse Ink.GetSelectedElements().Any(Function(el) IsLocked(el))
     End Function
 
