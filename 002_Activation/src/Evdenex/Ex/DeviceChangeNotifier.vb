@@ -1,7 +1,6 @@
 Imports System.Runtime.InteropServices
 Imports System.Windows
 Imports System.Windows.Interop
-Imports Microsoft.Win32
 Namespace Global.Evdenex.Ex
 ''' <summary>
 ''' Raises DeviceAttached and DeviceDetached when Windows reports a device interface arriving or leaving
@@ -112,8 +111,8 @@ Public NotInheritable Class DeviceChangeNotifier
     End Function
 
     ''' <summary>
-    ''' Reads a device interface notification: its class, its device path ("\\?\hid#vid_1234&amp;pid_5678#...#{class}")
-    ''' and the device's name as Device Manager shows it (empty when unknown). False for any other notification.
+    ''' Reads a device interface notification: its class and its device path ("\\?\hid#vid_1234&amp;pid_5678#...#{class}");
+    ''' friendlyName is not looked up and comes back empty. False for any other notification.
     ''' </summary>
     Public Shared Function TryGetDeviceInterface(handle As IntPtr, ByRef classGuid As Guid, ByRef deviceName As String, ByRef friendlyName As String) As Boolean
         If handle = IntPtr.Zero OrElse Marshal.ReadInt32(handle, 4) <> DBT_DEVTYP_DEVICEINTERFACE Then Return False
@@ -121,23 +120,8 @@ Public NotInheritable Class DeviceChangeNotifier
         Marshal.Copy(handle + ClassGuidOffset, guidBytes, 0, 16)
         classGuid = New Guid(guidBytes)
         deviceName = Marshal.PtrToStringUni(handle + NameOffset)
-        friendlyName = GetFriendlyName(deviceName)
+        friendlyName = String.Empty
         Return True
-    End Function
-
-    ''' <summary>
-    ''' "\\?\hid#vid_1234&amp;pid_5678#7&amp;abc&amp;0&amp;0000#{...}" is the device instance HID\VID_1234&amp;PID_5678\7&amp;abc&amp;0&amp;0000,
-    ''' whose FriendlyName or else DeviceDesc the registry holds.
-    ''' </summary>
-    Private Shared Function GetFriendlyName(deviceName As String) As String
-        Dim parts As String() = deviceName.Substring(If(deviceName.StartsWith("\\?\"), 4, 0)).Split("#"c)
-        If parts.Length < 3 Then Return String.Empty
-        Using key As RegistryKey = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Enum\" & String.Join("\", parts, 0, 3))
-            If key Is Nothing Then Return String.Empty
-            Dim name As String = TryCast(If(key.GetValue("FriendlyName"), key.GetValue("DeviceDesc")), String)
-            ' DeviceDesc may be "@file.inf,%key%;Text": the text follows the last ';'.
-            Return If(name, String.Empty).Substring(If(name, String.Empty).LastIndexOf(";"c) + 1)
-        End Using
     End Function
 End Class
 End Namespace
