@@ -59,10 +59,6 @@ Partial Public Class DrawingBoard
         CommandManager.InvalidateRequerySuggested()
     End Sub
 
-    Friend Sub ResetTool()
-        ApplyTool()
-    End Sub
-
     Public Sub Undo() Implements IDrawingBoard.Undo
         EndVertexEdit()
         CurrentDrawingPaper()?.Undo()
@@ -135,8 +131,7 @@ Partial Public Class DrawingBoard
         Dim paper = CurrentDrawingPaper()
         If paper Is Nothing Then Return
         EndVertexEdit()
-        paper.Ink.Strokes.Clear()
-        paper.Ink.Children.Clear()
+        paper.Clear()
         paper.Commit()
     End Sub
 
@@ -264,7 +259,7 @@ Partial Public Class DrawingBoard
 
     Public ReadOnly Property CanPaste As Boolean Implements IDrawingBoard.CanPaste
         Get
-            Return CurrentDrawingPaper() IsNot Nothing AndAlso (Clipboard.ContainsData(FragmentFormat) OrElse Clipboard.ContainsImage() OrElse Clipboard.ContainsFileDropList() OrElse Clipboard.ContainsText())
+            Return CurrentDrawingPaper() IsNot Nothing AndAlso (Clipboard.ContainsData(FragmentFormat) OrElse Clipboard.ContainsImage())
         End Get
     End Property
 
@@ -307,7 +302,8 @@ Partial Public Class DrawingBoard
 
     Public ReadOnly Property CanUnLock As Boolean Implements IDrawingBoard.CanUnLock
         Get
-            Return SelectedStrokes().Any(Function(s) DrawingPaper.IsLocked(s)) OrElse SelectedElements().Any(Function(el) DrawingPaper.IsLocked(el))
+            Dim paper = CurrentDrawingPaper()
+            Return paper IsNot Nothing AndAlso paper.SelectionHasLocked()
         End Get
     End Property
 
