@@ -26,8 +26,8 @@ Partial Public Interface IDrawingBoard
     ''' <summary>Asks for any file and links it on the current page.</summary>
     Sub InsertOther()
     ''' <summary>
-    ''' Pastes what the clipboard holds in the given format (empty: whatever it holds): the board's own copy or a
-    ''' picture.
+    ''' Pastes what the clipboard holds in the given format (empty: whatever it holds): the board's own copy, a
+    ''' picture, files or text.
     ''' </summary>
     Sub PasteFromClipboard(format As String)
     ''' <summary>

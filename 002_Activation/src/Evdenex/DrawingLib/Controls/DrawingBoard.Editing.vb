@@ -259,7 +259,7 @@ Partial Public Class DrawingBoard
 
     Public ReadOnly Property CanPaste As Boolean Implements IDrawingBoard.CanPaste
         Get
-            Return CurrentDrawingPaper() IsNot Nothing AndAlso (Clipboard.ContainsData(FragmentFormat) OrElse Clipboard.ContainsImage())
+            Return CurrentDrawingPaper() IsNot Nothing AndAlso (Clipboard.ContainsData(FragmentFormat) OrElse Clipboard.ContainsImage() OrElse Clipboard.ContainsFileDropList() OrElse Clipboard.ContainsText())
         End Get
     End Property
 

@@ -212,6 +212,14 @@ Partial Public Class DrawingBoard
         ElseIf has(DataFormats.Bitmap) Then
             Dim picture As String = CacheFilesManager.SaveFileWithHashName(Clipboard.GetImage().ToBytes(".png"), WorkingFolder(), ".png")
             paper.InsertImage(New Uri(picture), Nothing, Nothing, False, 0, True)
+        ElseIf has(DataFormats.FileDrop) Then
+            Dim at = paper.ViewCentre()
+            For Each f In CType(data.GetData(DataFormats.FileDrop), String())
+                paper.DoDrop(at, New FileInfo(f))
+                at.Offset(CopyOffset, CopyOffset)
+            Next
+        ElseIf has(DataFormats.UnicodeText) Then
+            paper.InsertText(CStr(data.GetData(DataFormats.UnicodeText)), Nothing)
         End If
     End Sub
 

@@ -346,7 +346,7 @@ Partial Public Class DrawingPaper
         Return New Point(centre.X - size.Width / 2, centre.Y - size.Height / 2)
     End Function
 
-    Private Function ViewCentre() As Point
+    Friend Function ViewCentre() As Point
         Dim view = NormalizeRect(New Rect(0, 0, _board.ActualWidth, _board.ActualHeight))
         If view.Width <= 0 OrElse view.Height <= 0 Then Return New Point(Width / 2, Height / 2)
         Return New Point(view.X + view.Width / 2, view.Y + view.Height / 2)
@@ -408,12 +408,14 @@ Partial Public Class DrawingPaper
         AddElement(shape, New PaperElement With {.Kind = "xaml", .X = bounds.X, .Y = bounds.Y, .Width = Math.Max(1, bounds.Width), .Height = Math.Max(1, bounds.Height), .Locked = Not movable}, selectAfter)
     End Sub
 
-    ''' <summary>An empty text at the point, typed into at once.</summary>
-    Private Sub InsertText(position As Point)
-        Dim box As New TextBox With {.MinWidth = 40, .FontSize = 24, .Foreground = New SolidColorBrush(_board.StrokeColor), .Background = Brushes.Transparent,
-                                     .BorderThickness = New Thickness(0, 0, 0, 1), .AcceptsReturn = True}
-        AddElement(box, New PaperElement With {.Kind = "xaml", .X = position.X, .Y = position.Y}, False)
-        EditText(box)
+    ''' <summary>A text at the position, typed into at once when it is empty.</summary>
+    Friend Sub InsertText(text As String, position As Point?)
+        Dim box As New TextBox With {.Text = text, .MinWidth = 40, .FontSize = 24, .Foreground = New SolidColorBrush(_board.StrokeColor), .Background = Brushes.Transparent,
+                                     .BorderThickness = New Thickness(0, 0, 0, 1), .AcceptsReturn = True, .IsReadOnly = text.Length > 0}
+        box.Measure(New Size(Double.PositiveInfinity, Double.PositiveInfinity))
+        Dim at = TopLeft(position, box.DesiredSize)
+        AddElement(box, New PaperElement With {.Kind = "xaml", .X = at.X, .Y = at.Y}, False)
+        If text.Length = 0 Then EditText(box)
     End Sub
 
     ''' <summary>Lets a text be typed into: the canvas leaves the clicks to it until it loses the focus.</summary>
@@ -569,7 +571,7 @@ Partial Public Class DrawingPaper
                     box = VisualTreeHelper.GetParent(box)
                 End While
                 If box Is Nothing Then
-                    InsertText(p)
+                    InsertText(String.Empty, p)
                     e.Handled = True
                 Else
                     EditText(CType(box, TextBox))
