@@ -40,10 +40,9 @@ Friend NotInheritable Class ActionRunner
 
     ''' <summary>
     ''' Starts taking commands at the key-input window (MainController2.GetKeyInputWindow), which lives as long as the
-    ''' program. A second call does nothing.
+    ''' program.
     ''' </summary>
     Public Sub Start()
-        If source IsNot Nothing Then Return
         source = HwndSource.FromHwnd(New WindowInteropHelper(MainController2.GetInstance().GetKeyInputWindow()).EnsureHandle())
         source.AddHook(AddressOf WndProc)
     End Sub
@@ -72,7 +71,6 @@ Friend NotInheritable Class ActionRunner
     ''' capture page of that switch; a JSON object goes to CommandDispatcher. Other text does nothing.
     ''' </summary>
     Public Sub ShowExe(command As String, show As Boolean)
-        If String.IsNullOrEmpty(command) Then Return
         runningCommands += 1
         Try
             If command.StartsWith(ForwardedFilePrefix) Then

@@ -20,7 +20,7 @@ Friend NotInheritable Class AppContext
     End Sub
 
     Public Sub Activate(fileName As String)
-        If _stateChanged IsNot Nothing Then _stateChanged(SlideshowState.Unavailable)
+        _stateChanged(SlideshowState.Unavailable)
     End Sub
 
     Public Function CanPrev() As Boolean

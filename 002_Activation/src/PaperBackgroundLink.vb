@@ -24,7 +24,7 @@ Friend NotInheritable Class PaperBackgroundLinkBox
     Friend ReadOnly Property HasText As Boolean
         Get
             Dim link = TryCast(Tag, PaperBackgroundLink)
-            If link Is Nothing OrElse link.PaperBackground Is Nothing Then Return False
+            If link Is Nothing Then Return False
             Dim bg = link.PaperBackground
             Return Not String.IsNullOrEmpty(If(bg.IsImage(), bg.ImageURIString, bg.ColorString))
         End Get

@@ -28,7 +28,6 @@ Friend NotInheritable Class UpdateChecker
     ''' such as a declined elevation prompt, is ignored.
     ''' </summary>
     Public Sub acf(ByVal runAsAdmin As Boolean)
-        If Not ace() Then Return
         Dim info As New ProcessStartInfo(UpdaterPath, StringDecoder.GetString(-2143499996)) With {.UseShellExecute = True}
         If runAsAdmin Then info.Verb = "runas"
         Try
