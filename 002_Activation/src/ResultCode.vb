@@ -1,8 +1,7 @@
 ''' <summary>
-''' State that the helper writes to shared memory; None is 0, and App lets the program start without
-''' the licence check when the state is Authorized.
+''' State that the helper writes to shared memory; None is 0. App compares it with the number 2, so
+''' no other value is named.
 ''' </summary>
 Public Enum ResultCode As Integer
     None = 0
-    Authorized = 2
 End Enum
