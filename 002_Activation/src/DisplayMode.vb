@@ -5,7 +5,7 @@
 ''' (the page action, the suppressed capture) or on dual-screen pages of the board. Desktop, Floating, Presentation
 ''' and ScreenShot are the desktop with the stroke toolbar: set after another program or file is started, or read to
 ''' size pages by the stroke window's screen. NohingMode and Annotation (the slideshow annotation, which CommandDispatcher
-''' leaves before it acts) are modes of their own that no switch sets or handles.
+''' leaves before it acts) are modes of their own that no case of the switch handles.
 ''' </summary>
 Public Enum DisplayMode
     HomeScreen
