@@ -49,6 +49,10 @@ Friend NotInheritable Class LicenseChecker
         End Get
     End Property
 
+    Public Sub aip(ByVal section As Integer)
+        LoadSection(section)
+    End Sub
+
     ''' <summary>
     ''' Selects the section, whose number picks the key table, and reads the stored key.
     ''' </summary>
