@@ -20,11 +20,11 @@ Partial Public NotInheritable Class ToolbarWindow2
     End Enum
 
     ''' <summary>
-    ''' The nCmdShow values of the Win32 ShowWindow call that the toolbar declares. Only the zero value is named:
-    ''' no caller in these sources passes one.
+    ''' The nCmdShow values of the Win32 ShowWindow call; the program passes these two.
     ''' </summary>
     Friend Enum ShowCommand
         Hide = 0
+        ShowNormal = 1
     End Enum
 
 End Class

@@ -1,7 +1,8 @@
 ''' <summary>
-''' State that the helper writes to shared memory; None is 0. App compares it with the number 2, so
-''' no other value is named.
+''' State that the helper writes to shared memory; None is 0, and App lets the program start without
+''' the licence check when the state is Authorized.
 ''' </summary>
 Public Enum ResultCode As Integer
     None = 0
+    Authorized = 2
 End Enum
