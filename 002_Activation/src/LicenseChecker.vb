@@ -9,6 +9,8 @@ Imports System.Xml
 ''' </summary>
 Friend NotInheritable Class LicenseChecker
     Private Shared ReadOnly SnFileRelativePath As String = "UserCenter\sn.xml"
+    ' The gate's key has an element of its own; <SN> holds ActivationPanel's key.
+    Friend Const TokenElement As String = "Token"
     Friend SnFilePath As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), SnFileRelativePath)
     Private _section As Integer
     Private _token As String = String.Empty
@@ -41,7 +43,7 @@ Friend NotInheritable Class LicenseChecker
     End Property
 
     ''' <summary>
-    ''' The key stored in sn.xml, read by LoadSection
+    ''' The key stored in sn.xml under TokenElement, read by LoadSection
     ''' </summary>
     Public ReadOnly Property Token As String
         Get
@@ -58,7 +60,7 @@ Friend NotInheritable Class LicenseChecker
     ''' </summary>
     Public Sub LoadSection(ByVal section As Integer)
         _section = section
-        _token = ReadSavedSn(SnFilePath)
+        _token = ReadSavedSn(SnFilePath, TokenElement)
     End Sub
 
     ''' <summary>
@@ -94,7 +96,7 @@ Friend NotInheritable Class LicenseChecker
     ''' </summary>
     Public Function CheckToken(ByVal key As String) As Boolean
         If Not CheckFlag(key) Then Return False
-        SaveSn(SnFilePath, key)
+        SaveSn(SnFilePath, key, TokenElement)
         _token = key
         Return True
     End Function
@@ -106,7 +108,7 @@ Friend NotInheritable Class LicenseChecker
     ''' <summary>
     ''' 获取上次保存的SN
     ''' </summary>
-    Friend Shared Function ReadSavedSn(ByVal sn_file_path As String) As String
+    Friend Shared Function ReadSavedSn(ByVal sn_file_path As String, Optional ByVal element As String = "SN") As String
         Dim sn As String = String.Empty
 
         If File.Exists(sn_file_path) Then
@@ -114,7 +116,7 @@ Friend NotInheritable Class LicenseChecker
 
             Try
                 Dim xmlReader As XmlTextReader = New XmlTextReader(fStream)
-                xmlReader.ReadToFollowing("SN")
+                xmlReader.ReadToFollowing(element)
                 sn = xmlReader.ReadElementContentAsString()
             Catch
             Finally
@@ -128,7 +130,7 @@ Friend NotInheritable Class LicenseChecker
     ''' <summary>
     ''' 保存SN到本地
     ''' </summary>
-    Friend Shared Sub SaveSn(ByVal sn_file_path As String, ByVal sn_str As String)
+    Friend Shared Sub SaveSn(ByVal sn_file_path As String, ByVal sn_str As String, Optional ByVal element As String = "SN")
 
         Dim sn_dir As String = System.IO.Path.GetDirectoryName(sn_file_path)
 
@@ -142,8 +144,8 @@ Friend NotInheritable Class LicenseChecker
             doc.AppendChild(doc.CreateElement("UserCenter"))
         End Try
 
-        Dim nd As XmlNode = doc.SelectSingleNode("//SN")
-        If nd Is Nothing Then nd = doc.DocumentElement.AppendChild(doc.CreateElement("SN"))
+        Dim nd As XmlNode = doc.SelectSingleNode("//" & element)
+        If nd Is Nothing Then nd = doc.DocumentElement.AppendChild(doc.CreateElement(element))
 
         nd.InnerText = sn_str
         doc.Save(sn_file_path)

@@ -345,7 +345,7 @@ Partial Friend NotInheritable Class MainViewModel
     ''' <summary>
     ''' The action runs at once when read-only, when the stored key is valid, or when the shared
     ''' value is 1, in that order of checks. Otherwise the activation panel is shown in a dialog,
-    ''' and the action runs only from OK.
+    ''' and the action runs only from an OK whose entered key the panel accepts.
     ''' </summary>
     Private Sub RunWithDualScreenCheck(action As Action)
         If _isReadOnly = True Then
@@ -365,7 +365,7 @@ Partial Friend NotInheritable Class MainViewModel
             End If
 
             Dim dialog = MainController2.GetInstance().GetDialogManager().CreateCustomContentDialog((saver), UiHelpers.GetResourceString("SavingAnnotation"), Technewlogic.WpfDialogManagement.DialogMode.OkCancel)
-            ' With ExplicitClose, the Cancel handler has to call Close itself.
+            ' With ExplicitClose, Cancel and an accepted OK call Close themselves.
             dialog.CloseBehavior = Technewlogic.WpfDialogManagement.DialogCloseBehavior.ExplicitClose
             dialog.OkText = UiHelpers.GetResourceString("DeleteAnnoAndQuit")
             dialog.CancelText = UiHelpers.GetResourceString("Cancel")
@@ -374,7 +374,8 @@ Partial Friend NotInheritable Class MainViewModel
                                 dialog.Close()
                             End Sub
             dialog.Ok = Sub()
-
+                            If Not saver.ApplyEnteredKey() Then Return
+                            dialog.Close()
                             action.Invoke()
                         End Sub
 

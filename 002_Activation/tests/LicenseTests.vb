@@ -8,15 +8,16 @@ Public Class LicenseTests
     End Function
 
     <Fact>
-    Public Sub StoredKeyIsReadBackAndReplacedButDoesNotLicense()
+    Public Sub PanelKeyAndGateKeyAreStoredApartAndAStoredKeyDoesNotLicense()
         Dim snFile As String = NewSnFile()
-        LicenseChecker.SaveSn(snFile, "first")
-        LicenseChecker.SaveSn(snFile, "second")
-        Assert.Equal("second", LicenseChecker.ReadSavedSn(snFile))
+        LicenseChecker.SaveSn(snFile, "panel-first")
+        LicenseChecker.SaveSn(snFile, "gate", LicenseChecker.TokenElement)
+        LicenseChecker.SaveSn(snFile, "panel-second")
+        Assert.Equal("panel-second", LicenseChecker.ReadSavedSn(snFile))
 
         Dim checker As New LicenseChecker With {.SnFilePath = snFile}
         checker.LoadSection(1000)
-        Assert.Equal("second", checker.Token)
+        Assert.Equal("gate", checker.Token)
         Assert.False(checker.buv())
         Directory.Delete(Path.GetDirectoryName(Path.GetDirectoryName(snFile)), True)
     End Sub
