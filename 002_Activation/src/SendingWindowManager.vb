@@ -61,7 +61,7 @@ Friend NotInheritable Class SendingWindowManager
             ' oStudentThumbnails as Nothing; My Documents is passed as the fallback folder value.
             Try
                 Dim oSendFolder As String = Evdenex.Ex.INI.GetStringValue(Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData), ConstValue.EVDENEX_PARENT_FOLDER), ConstValue.EVDENEX_INI_FILE, ConstValue.EVDENEX_INI_MEMBER_SELECT, System.Environment.GetFolderPath(System.Environment.SpecialFolder.MyDocuments))
-                oStudentThumbnails = Directory.GetFiles(oSendFolder, ConstValue.JPG)
+                oStudentThumbnails = Directory.GetFiles(oSendFolder, "*" & ConstValue.JPG)
             Catch
             End Try
             If kind = SendingKind.Board Then
