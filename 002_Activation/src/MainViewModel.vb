@@ -221,7 +221,10 @@ Partial Friend NotInheritable Class MainViewModel
     End Sub
 
     Private Sub CloseFile()
-        ConfirmUnsavedThen(Sub() ExitDocument())
+        ConfirmUnsavedThen(Sub()
+                               ExitDocument()
+                               ResetFileName()
+                           End Sub)
     End Sub
 
     Friend Sub SaveToDefaultPath()
