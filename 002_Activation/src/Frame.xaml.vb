@@ -87,13 +87,15 @@ Partial Friend NotInheritable Class MainViewModel
             Exit Sub
         End If
 
-        ' A CBF file replaces the document rather than adding to the page. Page action and display
-        ' mode are reset before the unsaved-changes prompt. The early Exit Sub also skips the Pen
-        ' reset at the end.
+        ' A CBF file replaces the document rather than adding to the page: after the unsaved-changes
+        ' prompt, ReopenFileWorker closes it, starts a new one with no file name and loads the pages.
+        ' Page action and display mode are reset before the prompt. The early Exit Sub also skips
+        ' the Pen reset at the end.
         If ftype = ResourceType.CBF Then
             MainController2.GetInstance().SetPageAction(MainController2.PageAction.Normal)
             MainController2.GetInstance().SetMode(DisplayMode.Normal)
-            ConfirmUnsavedThen(Sub() LoadPagesFromJson(FilePath))
+            Dim worker As New ReopenFileWorker With {.Owner = Me, .JsonPath = FilePath}
+            ConfirmUnsavedThen(AddressOf worker.ReopenFile)
             Exit Sub
         End If
 
