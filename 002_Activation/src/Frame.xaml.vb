@@ -120,10 +120,9 @@ Partial Friend NotInheritable Class MainViewModel
             End If
 
             ' The .ctt test comes before the kind tests, so a .ctt file is always dropped,
-            ' whatever ftype says. Position must have a value here, because Nullable.Value throws
-            ' when it is Nothing.
+            ' whatever ftype says. With no Position it is dropped at the middle of the board's view.
             If fileExt = ".ctt" Then
-                DoDrop(fileName, Position.Value)
+                DoDrop(fileName, If(Position, CType(_drawingBoard.DrawingPapers.CurrentPaper, Evdenex.DrawingLib.Controls.DrawingPaper).ViewCentre()))
             ElseIf ftype = ResourceType.Image Then
                 ' Position and Size may be Nothing and are passed through unchanged.
                 _drawingBoard.DrawingPapers.CurrentPaper.InsertImage(New Uri(fileName), Position, Size, False, 0, False)
