@@ -268,6 +268,8 @@ Partial Friend NotInheritable Class MainViewModel
                 AddHandler win.Closing, Sub(sender As Object, e As System.ComponentModel.CancelEventArgs)
                                             GC.Collect()
                                         End Sub
+                Dim context As New RecorderContext(Nothing) With {.Recorder = win, .Owner = Me}
+                AddHandler win.Closing, AddressOf context.OnRecorderClosing
                 Dim rsc As Evdenex.Utilities.ScreenRecord.Core.RecordStateChangedEventHandler = AddressOf OnRecorderWindowStateChanged
                 AddHandler win.RecordStateChanged, rsc
                 AddHandler win.OnButtonClick, Sub(o As Object, flag As String)
@@ -289,7 +291,8 @@ Partial Friend NotInheritable Class MainViewModel
             If a Then
                 win.ListVideos(True)
             End If
-            ' Set after every show, which blocks further opens until a recording stops.
+            ' Set after every show, which blocks further opens until the window is closed (its
+            ' RecorderContext clears it) or a recording stops.
             _isDirty = True
         End If
     End Sub
@@ -300,8 +303,8 @@ Partial Friend NotInheritable Class MainViewModel
             ' panel already holds children, the window stays open.
             If EnsureControlPanel() Then
                 CType(sender, Window).Close()
-                ' _isDirty stays True while recording, so the recorder cannot be reopened until
-                ' the control panel reports a stop.
+                ' Closing the window cleared _isDirty; it is set again while recording, so the
+                ' recorder cannot be reopened until the control panel reports a stop.
                 _isDirty = True
             End If
         End If
