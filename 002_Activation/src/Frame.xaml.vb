@@ -87,13 +87,15 @@ Partial Friend NotInheritable Class MainViewModel
             Exit Sub
         End If
 
-        ' A CBF file replaces the document rather than adding to the page. Page action and display
-        ' mode are reset before the unsaved-changes prompt. The early Exit Sub also skips the Pen
-        ' reset at the end.
+        ' A CBF file replaces the document rather than adding to the page: after the unsaved-changes
+        ' prompt, ReopenFileWorker closes it, starts a new one with no file name and loads the pages.
+        ' Page action and display mode are reset before the prompt. The early Exit Sub also skips
+        ' the Pen reset at the end.
         If ftype = ResourceType.CBF Then
             MainController2.GetInstance().SetPageAction(MainController2.PageAction.Normal)
             MainController2.GetInstance().SetMode(DisplayMode.Normal)
-            ConfirmUnsavedThen(Sub() LoadPagesFromJson(FilePath))
+            Dim worker As New ReopenFileWorker With {.Owner = Me, .JsonPath = FilePath}
+            ConfirmUnsavedThen(AddressOf worker.ReopenFile)
             Exit Sub
         End If
 
@@ -118,10 +120,9 @@ Partial Friend NotInheritable Class MainViewModel
             End If
 
             ' The .ctt test comes before the kind tests, so a .ctt file is always dropped,
-            ' whatever ftype says. Position must have a value here, because Nullable.Value throws
-            ' when it is Nothing.
+            ' whatever ftype says. With no Position it is dropped at the middle of the board's view.
             If fileExt = ".ctt" Then
-                DoDrop(fileName, Position.Value)
+                DoDrop(fileName, If(Position, CType(_drawingBoard.DrawingPapers.CurrentPaper, Evdenex.DrawingLib.Controls.DrawingPaper).ViewCentre()))
             ElseIf ftype = ResourceType.Image Then
                 ' Position and Size may be Nothing and are passed through unchanged.
                 _drawingBoard.DrawingPapers.CurrentPaper.InsertImage(New Uri(fileName), Position, Size, False, 0, False)
