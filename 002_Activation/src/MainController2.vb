@@ -682,7 +682,7 @@ Partial Friend NotInheritable Class MainController2
             mNotifyIcon.Icon = New System.Drawing.Icon(System.IO.Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "InputHook.ico"))
 
         Catch
-            mNotifyIcon.Icon = New System.Drawing.Icon(Application.GetResourceStream(New Uri("pack://application:,,,/DrawingBoard;component/Images/appicon.ico")).Stream)
+            mNotifyIcon.Icon = New System.Drawing.Icon(Application.GetResourceStream(New Uri("pack://application:,,,/Images/appicon.ico")).Stream)
 
         End Try
         ' The menu texts are left empty here. OnNotifysLanguageChanged fills them now and again on
