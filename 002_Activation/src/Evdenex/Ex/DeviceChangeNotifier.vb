@@ -47,7 +47,7 @@ Public NotInheritable Class DeviceChangeNotifier
     End Sub
 
     ''' <summary>
-    ''' True registers the window for device interface notifications (giving it a handle if it has none yet); False
+    ''' True registers the window for device interface notifications (on SourceInitialized if it has no handle yet); False
     ''' unregisters it.
     ''' </summary>
     Public Property IsEnabled As Boolean
@@ -56,6 +56,12 @@ Public NotInheritable Class DeviceChangeNotifier
         End Get
         Set(value As Boolean)
             If value = _isEnabled Then Return
+            ' A window with no handle yet registers when it gets one, so that its frame and transparency can still be
+            ' set before it is shown.
+            If value AndAlso New WindowInteropHelper(_window).Handle = IntPtr.Zero Then
+                AddHandler _window.SourceInitialized, Sub() IsEnabled = True
+                Return
+            End If
             If value Then
                 Dim handle As IntPtr = New WindowInteropHelper(_window).EnsureHandle()
                 _source = HwndSource.FromHwnd(handle)
