@@ -1455,7 +1455,22 @@ Partial Public NotInheritable Class PageToolbar
 
     Private Sub Initialize_SplitListBum()
 
-        Me.listBox_Pages_Bum.ItemsSource = MainViewModel.Current.IDrawBoard.DrawingPapers
+        ' The list holds a picture of each page, in the pages' order: a page itself can't stand in the list, it is
+        ' shown on the board.
+        Dim papers = MainViewModel.Current.IDrawBoard.DrawingPapers
+        Dim thumbnailOf = Function(paper As Visual) New VisualBrush(paper) With {.Stretch = Stretch.Uniform}
+        Dim thumbnails As New ObjectModel.ObservableCollection(Of VisualBrush)(papers.Cast(Of Visual)().Select(thumbnailOf))
+        AddHandler papers.CollectionChanged, Sub(sender, e)
+                                                 Select Case e.Action
+                                                     Case Specialized.NotifyCollectionChangedAction.Add
+                                                         thumbnails.Insert(e.NewStartingIndex, thumbnailOf(e.NewItems(0)))
+                                                     Case Specialized.NotifyCollectionChangedAction.Remove
+                                                         thumbnails.RemoveAt(e.OldStartingIndex)
+                                                     Case Specialized.NotifyCollectionChangedAction.Move
+                                                         thumbnails.Move(e.OldStartingIndex, e.NewStartingIndex)
+                                                 End Select
+                                             End Sub
+        Me.listBox_Pages_Bum.ItemsSource = thumbnails
         ' SelectedIndex binds two-way by default, so picking a thumbnail writes back to
         ' DrawingPapers.
         Dim bin As New Binding(StringDecoder.GetString(-2143496597))
