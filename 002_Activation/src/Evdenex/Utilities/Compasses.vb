@@ -110,10 +110,10 @@ Public Class Compasses
         ReleaseMouseCapture()
         Surface.Children.Remove(_preview)
         If Math.Abs(_sweep) >= 1 Then
-            Dim corner As New Vector(_radius, _radius)
+            Dim box As Rect = Arc(_center, _radius, _start, _sweep).Bounds
             Dim bounds As Rect
-            Dim points As List(Of Point) = Place({_center, AtAngle(_start, _radius), AtAngle(_start + _sweep, _radius), _center - corner, _center + corner}, 3, bounds)
-            Dim drawn As Path = Styled(New Path With {.Data = Arc(points(0), _radius, _start, _sweep)})
+            Dim points As List(Of Point) = Place({box.TopLeft, AtAngle(_start, _radius), AtAngle(_start + _sweep, _radius), box.BottomRight}, 3, bounds)
+            Dim drawn As Path = Styled(New Path With {.Data = Arc(points(0) + (_center - box.TopLeft), _radius, _start, _sweep)})
             RaiseEvent DrawingComplete(drawn, points, "Compass", _start, _start + _sweep, bounds, Me)
         End If
     End Sub

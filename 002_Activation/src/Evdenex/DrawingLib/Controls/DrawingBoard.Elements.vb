@@ -300,12 +300,12 @@ Partial Public Class DrawingBoard
     End Sub
 
     ''' <summary>
-    ''' A second contact makes the board multi-touching, a new first contact ends it. A contact of palm size or more
-    ''' erases, as large as the contact, until the last contact lifts.
+    ''' A second contact makes the board multi-touching; the end of a palm erase or another tool ends it. A contact of
+    ''' palm size or more erases, as large as the contact, until the last contact lifts.
     ''' </summary>
     Private Sub OnContactDown(sender As Object, e As TouchEventArgs)
         _touches.Add(e.TouchDevice.Id)
-        IsMultiTouching = _touches.Count > 1
+        If _touches.Count > 1 Then IsMultiTouching = True
         Dim paper = CurrentDrawingPaper()
         Dim contact As Size = e.GetTouchPoint(Nothing).Size
         Dim palm As Size = If(_defaultHandSizeInfo Is Nothing, Size.Empty, _defaultHandSizeInfo.PalmSize)

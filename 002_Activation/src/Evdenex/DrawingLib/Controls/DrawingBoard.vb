@@ -405,6 +405,8 @@ Partial Public Class DrawingBoard
         End If
         _lassoStart = p
         DrawRectangleLasso(p)
+        ' A save hides the overlay (HideUI).
+        _overlay.Visibility = Visibility.Visible
         _lassoRect.Visibility = Visibility.Visible
         Return True
     End Function

@@ -24,6 +24,8 @@ Public Class Calculator
         panel.Children.Add(_display)
         panel.Children.Add(pad)
         Content = panel
+        ' Its tool window (MainViewModel.CreateToolWindow) is transparent, and shows black with transparency off.
+        Background = Media.Brushes.White
         Focusable = True
         AddHandler Loaded, Sub() Focus()
     End Sub
