@@ -165,7 +165,8 @@ Partial Public Class DrawingBoard
 
     ''' <summary>
     ''' A stroke just written: ink of the picture pens is painted with their picture; a stroke of the analysing
-    ''' tools goes to the host, and gives way to the shape the host puts on the page for it.
+    ''' tools goes to the host, and gives way to the shape the host puts on the page for it; a stroke of the shape tools
+    ''' gives way to their shape.
     ''' </summary>
     Friend Sub OnStrokeTaken(paper As DrawingPaper, e As InkCanvasStrokeCollectedEventArgs)
         Select Case _currentTool
@@ -174,11 +175,18 @@ Partial Public Class DrawingBoard
                 If Not String.IsNullOrEmpty(source) Then
                     paper.Ink.Strokes.Replace(e.Stroke, New StrokeCollection({New BrushStroke(e.Stroke.StylusPoints, e.Stroke.DrawingAttributes, source)}))
                 End If
-            Case ToolType.InkAnalysis, ToolType.Icaros_GeoMagic, ToolType.Icaros_Lineament
-                ' Off the page while the host looks at it, so that a shape put in its place is one undo step.
+            Case ToolType.InkAnalysis, ToolType.Icaros_GeoMagic, ToolType.Icaros_Lineament, ToolType.Rectangle To ToolType.RegularPolygon
+                ' Off the page while the host looks at it or the shape tool makes its shape, so that a shape put in its
+                ' place is one undo step.
                 Dim before As Integer = paper.Ink.Children.Count
                 paper.Ink.Strokes.Remove(e.Stroke)
-                RaiseEvent StrokeAnalyzingRequest(e.Stroke)
+                If _currentTool < ToolType.Rectangle Then
+                    RaiseEvent StrokeAnalyzingRequest(e.Stroke)
+                Else
+                    Dim box As Rect
+                    Dim shape = ShapeOf(e.Stroke, box)
+                    paper.InsertShape(shape, box, 0, False)
+                End If
                 If paper.Ink.Children.Count = before Then paper.Ink.Strokes.Add(e.Stroke)
         End Select
         paper.Commit()

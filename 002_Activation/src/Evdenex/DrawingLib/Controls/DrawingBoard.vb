@@ -13,8 +13,10 @@ Namespace Global.Evdenex.DrawingLib.Controls
 ''' Pen types write ink in StrokeColor, StrokeThickness and ElementOpacity (the highlighter as
 ''' highlighter ink); the erasers erase by point in EraseSize and EraseShape, or whole strokes in
 ''' the Object eraser mode; Select selects with a freeform lasso, or with a rectangle dragged
-''' outside the selection; Fill and ColorPot fill the shape that is clicked with FillColor. Other
-''' tools (Stamp among them) write nothing.
+''' outside the selection; the shape tools (Rectangle to RegularPolygon) write a stroke that becomes
+''' their shape; Fill fills the shape that is pressed with FillColor, ColorPot with StrokeColor;
+''' ColorSuck takes the colour on the screen under the press as StrokeColor. Other tools (Stamp
+''' among them) write nothing.
 ''' </summary>
 Partial Public Class DrawingBoard
     Inherits Grid
@@ -278,7 +280,7 @@ Partial Public Class DrawingBoard
         Dim eraseWidth As Double = Math.Max(1, _eraseSize.Width)
         Dim eraseHeight As Double = Math.Max(1, _eraseSize.Height)
         Select Case _currentTool
-            Case ToolType.Pen, ToolType.Brush To ToolType.PersonalPen, ToolType.InkAnalysis To ToolType.Stroke
+            Case ToolType.Pen, ToolType.Brush To ToolType.PersonalPen, ToolType.InkAnalysis To ToolType.Stroke, ToolType.Rectangle To ToolType.RegularPolygon
                 If _currentTool = ToolType.HighLighter Then
                     attributes.IsHighlighter = True
                     attributes.StylusTip = StylusTip.Rectangle
@@ -320,6 +322,46 @@ Partial Public Class DrawingBoard
             s.DrawingAttributes.Color = WithOpacity(_strokeColor)
         Next
     End Sub
+
+    ''' <summary>
+    ''' The shape that the current shape tool makes of a stroke (ShapeOutline), in the stroke colour, thickness, style
+    ''' and opacity, drawn from the top left corner of box, its place on the page.
+    ''' </summary>
+    Private Function ShapeOf(stroke As Stroke, ByRef box As Rect) As Shape
+        Dim points = ShapeOutline.PointsOf(_currentTool, stroke.StylusPoints.Select(Function(p) p.ToPoint()).ToList())
+        box = New Rect(points(0), points(0))
+        For Each p In points
+            box.Union(p)
+        Next
+        Dim at As Vector = box.TopLeft - New Point()
+        Dim local = points.Select(Function(p) p - at).ToList()
+        Dim shape As Shape
+        Select Case _currentTool
+            Case ToolType.Line
+                shape = New Line With {.X1 = local(0).X, .Y1 = local(0).Y, .X2 = local(1).X, .Y2 = local(1).Y}
+            Case ToolType.Bezier
+                Dim curve As New PathFigure With {.StartPoint = local(0)}
+                curve.Segments.Add(New PolyQuadraticBezierSegment(local.Skip(1), True))
+                shape = New Path With {.Data = New PathGeometry({curve})}
+            Case ToolType.CircleQuarant
+                Dim radius As Double = (local(1) - local(0)).Length
+                Dim sector As New PathFigure With {.StartPoint = local(0), .IsClosed = True}
+                sector.Segments.Add(New LineSegment(local(1), True))
+                sector.Segments.Add(New ArcSegment(local(2), New Size(radius, radius), 0, False, SweepDirection.Clockwise, True))
+                shape = New Path With {.Data = New PathGeometry({sector})}
+            Case ToolType.Triangle, ToolType.RegularPolygon
+                shape = New Polygon With {.Points = New PointCollection(local)}
+            Case ToolType.Ellipse, ToolType.Circle
+                shape = New Ellipse()
+            Case Else
+                shape = New Rectangle()
+        End Select
+        shape.Stroke = New SolidColorBrush(WithOpacity(_strokeColor))
+        shape.StrokeThickness = _strokeThickness
+        shape.StrokeDashArray = _strokeStyle
+        If _currentTool = ToolType.RectangleOpacity Then shape.Fill = shape.Stroke
+        Return shape
+    End Function
 
 #Region "Input"
 
@@ -363,14 +405,22 @@ Partial Public Class DrawingBoard
 
     Protected Overrides Sub OnPreviewMouseLeftButtonDown(e As MouseButtonEventArgs)
         MyBase.OnPreviewMouseLeftButtonDown(e)
+        If (_currentTool = ToolType.Fill OrElse _currentTool = ToolType.ColorPot) AndAlso TypeOf e.OriginalSource Is Shape Then
+            CType(e.OriginalSource, Shape).Fill = New SolidColorBrush(WithOpacity(If(_currentTool = ToolType.Fill, _fillColor, _strokeColor)))
+            CurrentDrawingPaper()?.Commit()
+        ElseIf _currentTool = ToolType.ColorSuck Then
+            Dim at As Point = PointToScreen(e.GetPosition(Me))
+            Using pixel = Evdenex.Ex.ScreenShot.CopyScreen(CInt(at.X), CInt(at.Y), 1, 1)
+                Dim c = pixel.GetPixel(0, 0)
+                StrokeColor = Color.FromRgb(c.R, c.G, c.B)
+            End Using
+        End If
         ' Mouse events that come from a stylus were taken care of as stylus events.
         If e.StylusDevice IsNot Nothing Then Return
         _finePenContact = False
         If BeginRectangleLasso(e.GetPosition(_overlay)) Then
             CaptureMouse()
             e.Handled = True
-        ElseIf (_currentTool = ToolType.Fill OrElse _currentTool = ToolType.ColorPot) AndAlso TypeOf e.OriginalSource Is Shape Then
-            CType(e.OriginalSource, Shape).Fill = New SolidColorBrush(WithOpacity(_fillColor))
         End If
     End Sub
 
