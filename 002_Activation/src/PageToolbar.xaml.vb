@@ -115,6 +115,8 @@ Partial Public NotInheritable Class PageToolbar
 
         ' 在 InitializeComponent() 调用之后添加任何初始化。
         RenderOptions.SetBitmapScalingMode(Me, BitmapScalingMode.HighQuality)
+        ' The toolbar starts at the saved scale; the ToolbarScale setting applies later changes.
+        Me.RefreshToolbarScale(AppSettings.Current.View_ToolbarScaleFactor)
     End Sub
 
     ''' <summary>

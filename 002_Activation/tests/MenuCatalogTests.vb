@@ -36,4 +36,20 @@ Public Class MenuCatalogTests
         Assert.All(headers, Sub(k) Assert.Contains(k, english))
     End Sub
 
+    <Fact>
+    Public Sub EveryBindingOfTheToolbarNamesAViewModelProperty()
+        ' The views' DataContext is MainViewModel.Current; a path it lacks fails only at run time. Indexes are dropped.
+        Dim doc = Load("PageToolbar.xaml")
+        Dim paths = {"IsChecked", "Command", "CommandParameter"}.SelectMany(Function(a) AttributeValues(doc, a, "^\{Binding ([^,}]+)"))
+        Assert.Contains("ToolbarScale", paths)
+        For Each bindingPath In paths
+            Dim type = GetType(MainViewModel)
+            For Each part In Regex.Replace(bindingPath, "\[[^\]]*\]", "").Split("."c)
+                Dim [property] = type.GetProperty(part)
+                Assert.True([property] IsNot Nothing, bindingPath)
+                type = [property].PropertyType
+            Next
+        Next
+    End Sub
+
 End Class
