@@ -19,10 +19,12 @@ Public Class MenuCatalogTests
         ' ApplyCommand leaves a button whose key is not in Commands without a command, and a binding to a missing key
         ' fails only at run time.
         Dim groups = {ButtonManager.GetStrokesButtonInfo(), ButtonManager.GetDrawingButtonInfo(), ButtonManager.GetUtilitiesButtonInfo(), ButtonManager.GetBackgroundButtonInfo()}
-        Dim buttonKeys = groups.SelectMany(Function(g) g.Children.Concat(g.Children.SelectMany(Function(c) c.Children))).Select(Function(b) b.Command)
+        Dim buttons = groups.SelectMany(Function(g) g.Children.Concat(g.Children.SelectMany(Function(c) c.Children))).ToList()
         Dim menuKeys = AttributeValues(Load("PageToolbar.xaml"), "Command", "^\{Binding Commands\[(.+)\]\}$")
         Assert.NotEmpty(menuKeys)
-        Assert.All(buttonKeys.Where(Function(k) k IsNot Nothing).Concat(menuKeys), Sub(k) Assert.True(MainViewModel.Current.Commands.ContainsKey(k), k))
+        Assert.All(buttons.Select(Function(b) b.Command).Where(Function(k) k IsNot Nothing).Concat(menuKeys), Sub(k) Assert.True(MainViewModel.Current.Commands.ContainsKey(k), k))
+        ' A utility button without a name would pass itself to OpenUtilitiesCommand, which takes a String.
+        Assert.All(buttons.Where(Function(b) b.Command = "utility.openutils"), Sub(b) Assert.IsType(Of String)(b.CommandParameter))
     End Sub
 
     <Fact>
