@@ -39,11 +39,12 @@ Public Class MenuCatalogTests
     End Sub
 
     <Fact>
-    Public Sub EveryBindingOfTheToolbarNamesAViewModelProperty()
+    Public Sub EveryBindingOfTheToolbarAndTheBoardWindowNamesAViewModelProperty()
         ' The views' DataContext is MainViewModel.Current; a path it lacks fails only at run time. Indexes are dropped.
-        Dim doc = Load("PageToolbar.xaml")
-        Dim paths = {"IsChecked", "Command", "CommandParameter"}.SelectMany(Function(a) AttributeValues(doc, a, "^\{Binding ([^,}]+)"))
+        Dim docs = {Load("PageToolbar.xaml"), Load("FloatingWindow.xaml")}
+        Dim paths = docs.SelectMany(Function(d) {"IsChecked", "Command", "CommandParameter", "Text"}.SelectMany(Function(a) AttributeValues(d, a, "^\{Binding ([^,}]+)"))).ToList()
         Assert.Contains("ToolbarScale", paths)
+        Assert.Contains("WaterMark", paths)
         For Each bindingPath In paths
             Dim type = GetType(MainViewModel)
             For Each part In Regex.Replace(bindingPath, "\[[^\]]*\]", "").Split("."c)
