@@ -34,6 +34,6 @@ Public Class BoardToolTests
         Next
         Dim offered = {Evdenex.UI.Buttons.ButtonManager.GetStrokesButtonInfo(), Evdenex.UI.Buttons.ButtonManager.GetDrawingButtonInfo(),
                        Evdenex.UI.Buttons.ButtonManager.GetUtilitiesButtonInfo()}.SelectMany(Function(g) g.Children).Select(Function(b) b.ID)
-        Xunit.Assert.Empty(offered.Intersect({"Measurer", "Wand", "ImageSnipper", "ColorFilterShot", "TemporaryBoard"}))
+        Xunit.Assert.Empty(offered.Intersect({"Measurer", "Wand", "ImageSnipper", "ColorFilterShot", "TemporaryBoard", "ShowResourceDialog", "CarbonCopy"}))
     End Sub
 End Class

@@ -9,7 +9,7 @@ Namespace Global.Evdenex.DrawingInterface
 ''' events return nothing, so a handler's return value does not reach the board.
 ''' </summary>
 Partial Public Interface IDrawingBoard
-    ''' <summary>Raised for each stroke written with InkAnalysis, Icaros_GeoMagic or Icaros_Lineament.</summary>
+    ''' <summary>Raised for each stroke written with Icaros_GeoMagic or Icaros_Lineament.</summary>
     Event StrokeAnalyzingRequest As Action(Of Stroke)
     ''' <summary>Raised with the sender and the name of a file the board wants.</summary>
     Event FileNameRequest As Action(Of Object, String)

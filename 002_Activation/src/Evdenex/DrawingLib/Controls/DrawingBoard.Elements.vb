@@ -164,9 +164,9 @@ Partial Public Class DrawingBoard
     End Sub
 
     ''' <summary>
-    ''' A stroke just written: ink of the picture pens is painted with their picture; a stroke of the analysing
-    ''' tools goes to the host, and gives way to the shape the host puts on the page for it; a stroke of the shape tools
-    ''' gives way to their shape.
+    ''' A stroke just written: ink of the picture pens is painted with their picture; an ink-analysis stroke gives way to
+    ''' the shape the recogniser finds in it; a stroke of the other analysing tools goes to the host, and gives way to the
+    ''' shape the host puts on the page for it; a stroke of the shape tools gives way to their shape.
     ''' </summary>
     Friend Sub OnStrokeTaken(paper As DrawingPaper, e As InkCanvasStrokeCollectedEventArgs)
         Select Case _currentTool
@@ -180,7 +180,10 @@ Partial Public Class DrawingBoard
                 ' place is one undo step.
                 Dim before As Integer = paper.Ink.Children.Count
                 paper.Ink.Strokes.Remove(e.Stroke)
-                If _currentTool < ToolType.Rectangle Then
+                If _currentTool = ToolType.InkAnalysis Then
+                    Dim found = IAExtender.SimpleShapeRecognition.AnalyzeStroke(e.Stroke)
+                    If found IsNot Nothing Then paper.InsertShape(Outlined(found.shape), found.bounds, 0, False)
+                ElseIf _currentTool < ToolType.Rectangle Then
                     RaiseEvent StrokeAnalyzingRequest(e.Stroke)
                 Else
                     Dim box As Rect

@@ -356,6 +356,11 @@ Partial Public Class DrawingBoard
             Case Else
                 shape = New Rectangle()
         End Select
+        Return Outlined(shape)
+    End Function
+
+    ''' <summary>The shape in the stroke colour, thickness and dash style; the see-through rectangle is filled with it.</summary>
+    Private Function Outlined(shape As Shape) As Shape
         shape.Stroke = New SolidColorBrush(WithOpacity(_strokeColor))
         shape.StrokeThickness = _strokeThickness
         shape.StrokeDashArray = _strokeStyle
