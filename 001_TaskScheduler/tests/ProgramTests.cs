@@ -59,7 +59,7 @@ public class ProgramTests
     }
 
     [Fact]
-    public void BadArgumentIsLoggedThenDeletesAndNoArgumentDoesNothing()
+    public void BadArgumentIsLoggedAndLeavesTheTasksAndNoArgumentDoesNothing()
     {
         Run();
         Assert.False(Directory.Exists(Dir + "Log"));
@@ -68,6 +68,6 @@ public class ProgramTests
         Run("maybe");
 
         Assert.Contains("String was not recognized as a valid Boolean", Log("Exception"));
-        Assert.Empty(Directory.GetFiles(Path.Combine(Dir, "Tasks")));
+        Assert.Equal(3, Directory.GetFiles(Path.Combine(Dir, "Tasks")).Length);
     }
 }

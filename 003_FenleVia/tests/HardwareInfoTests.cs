@@ -43,6 +43,22 @@ namespace FenleVia.Tests
         }
 
         [Fact]
+        public void EachRequestReadsTheSensorAgain()
+        {
+            var folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName(), "hwmon0")).FullName;
+            File.WriteAllText(Path.Combine(folder, "name"), "coretemp\n");
+            File.WriteAllText(Path.Combine(folder, "temp1_label"), "Package id 0\n");
+            File.WriteAllText(Path.Combine(folder, "temp1_input"), "52500\n");
+            Environment.SetEnvironmentVariable("OPENHARDWAREMONITOR_HWMON", Path.GetDirectoryName(folder));
+            var info = new HardwareInfo();
+            Assert.Equal(52.5f.ToString(), info.GetCPUTemperature());
+
+            File.WriteAllText(Path.Combine(folder, "temp1_input"), "70000\n");
+            Assert.Equal(70f.ToString(), info.GetCPUTemperature());
+            Directory.Delete(Path.GetDirectoryName(folder), true);
+        }
+
+        [Fact]
         public void NoCpuSensorGivesEmpty()
         {
             Assert.Equal("", GetCPUTemperature(new[] { "acpitz", "temp1", "27800" }));

@@ -20,6 +20,7 @@ namespace TaskScheduler
             catch (Exception ex)
             {
                 Util.WriteLogFile(Util.LogType.Exception, ex.Message + ex.StackTrace);
+                return;
             }
 
             CreateClientPlatformScheduler(isAdd);

@@ -1,4 +1,5 @@
 using System;
+using System.IO;
 using System.IO.Pipes;
 using System.Security.AccessControl;
 using System.Security.Principal;
@@ -22,8 +23,7 @@ namespace CommNamePipe
             try
             {
                 var pipeAc = new PipeAccessRule(
-                    new SecurityIdentifier(
-                        WellKnownSidType.WorldSid, null),
+                    WindowsIdentity.GetCurrent().User,
                     PipeAccessRights.ReadWrite,
                     AccessControlType.Allow);
                 var pipeSec = new PipeSecurity();
@@ -76,7 +76,12 @@ namespace CommNamePipe
                 var dataCount = _pipe.Read(data, 0, data.Length);
                 if (dataCount <= 0) return;
 
-                var msg = encoding.GetString(data, 0, dataCount);
+                var message = new MemoryStream();
+                message.Write(data, 0, dataCount);
+                while (!_pipe.IsMessageComplete && (dataCount = _pipe.Read(data, 0, data.Length)) > 0)
+                    message.Write(data, 0, dataCount);
+
+                var msg = encoding.GetString(message.ToArray());
                 var response = ConnectHandle?.Invoke(msg);
                 if (string.IsNullOrWhiteSpace(response)) return;
 
@@ -114,7 +119,14 @@ namespace CommNamePipe
             }
             finally
             {
-                _pipe.Disconnect();
+                try
+                {
+                    _pipe.Disconnect();
+                }
+                catch (InvalidOperationException)
+                {
+                    // not connected, or ReadData has already disconnected it
+                }
                 Listen();
             }
         }

@@ -17,6 +17,8 @@ namespace FenleVia
 
         public string GetCPUTemperature()
         {
+            computer.Accept(updateVisitor);
+
             //找CPU
             var temprature = string.Empty;
             foreach (var hardwareItem in computer.Hardware)

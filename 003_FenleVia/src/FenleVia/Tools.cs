@@ -38,16 +38,17 @@ namespace FenleVia
             {
                 WriteLock.EnterWriteLock();
 
-                var writer = new FileStream(fileName.ToString(), FileMode.Append, FileAccess.Write, FileShare.Read);
-                var streamWriter = new StreamWriter(writer);
-
-                var sb = new StringBuilder();
-                sb.AppendFormat("{0}----{1}\r\n", DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss"),
-                    string.Format(format, args));
-                streamWriter.Write(sb);
-                streamWriter.Flush();
-                streamWriter.Close();
-                writer.Close();
+                using (var writer = new FileStream(fileName.ToString(), FileMode.Append, FileAccess.Write, FileShare.Read))
+                using (var streamWriter = new StreamWriter(writer))
+                {
+                    var sb = new StringBuilder();
+                    sb.AppendFormat("{0}----{1}\r\n", DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss"),
+                        string.Format(format, args));
+                    streamWriter.Write(sb);
+                    streamWriter.Flush();
+                    streamWriter.Close();
+                    writer.Close();
+                }
             }
             catch (IOException ex)
             {
