@@ -23,11 +23,10 @@ Public NotInheritable Class LauncherApplication
                 .FileName = entryAssembly.Location
             }
             If runAsAdmin Then info.Verb = "runas"
-            ' Assumes the command line starts with the executable path wrapped in quotes:
-            ' skipping its length plus the two quote characters leaves the original arguments
-            ' with their leading space, e.g. "C:\a\x.exe" /q keeps " /q". Any failure to start
-            ' is swallowed, including the user declining the elevation prompt.
-            info.Arguments = Environment.CommandLine.Substring(info.FileName.Length + 2) + IIf(String.IsNullOrWhiteSpace(arg), String.Empty, " " + arg)
+            ' The original arguments are passed on, quoted where they hold a space, except "/u",
+            ' which would show the sync dialog again. Any failure to start is swallowed,
+            ' including the user declining the elevation prompt.
+            info.Arguments = String.Join(" ", Environment.GetCommandLineArgs().Skip(1).Where(Function(a) a.ToLower() <> "/u").Select(Function(a) If(a.Contains(" "), """" & a & """", a))) + IIf(String.IsNullOrWhiteSpace(arg), String.Empty, " " + arg)
             Process.Start(info)
         Catch
         End Try

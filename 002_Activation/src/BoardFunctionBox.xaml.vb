@@ -39,10 +39,11 @@ Public NotInheritable Class CatalogPanel
     End Sub
 
     Private Sub LoadButton_Click(sender As Object, e As RoutedEventArgs) Handles LoadButton.Click
-        SaveCatalog()
+        CatalogPanel_Loaded(sender, e)
     End Sub
 
     Private Sub SaveButton_Click(sender As Object, e As RoutedEventArgs) Handles SaveButton.Click
+        SaveCatalog()
     End Sub
 
 End Class

@@ -45,10 +45,7 @@ Public NotInheritable Class AboutPanel
     Private Sub LoadDocument()
         Try
             Dim i As Integer
-            Dim resourceAssembly As Assembly = Assembly.Load(StringDecoder.GetString(-2143489702))
-            If AppState.IsBusy Then
-                resourceAssembly = Assembly.GetExecutingAssembly()
-            End If
+            Dim resourceAssembly As Assembly = If(AppState.IsBusy, Assembly.GetExecutingAssembly(), Assembly.Load(StringDecoder.GetString(-2143489702)))
             If resourceAssembly Is Nothing Then
                 Return
             End If
@@ -88,7 +85,9 @@ Public NotInheritable Class AboutPanel
     ''' </summary>
     Private Function ReadRegistryValue(keyPath As String, valueName As String) As String
         Try
-            Return RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Registry32).OpenSubKey(keyPath).GetValue(valueName).ToString()
+            Using baseKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Registry32), subKey As RegistryKey = baseKey.OpenSubKey(keyPath)
+                Return subKey.GetValue(valueName).ToString()
+            End Using
         Catch ex As Exception
         End Try
         Return String.Empty

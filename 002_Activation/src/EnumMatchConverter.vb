@@ -26,11 +26,14 @@ Public NotInheritable Class EnumMatchConverter
     End Function
 
     ''' <summary>
-    ''' value is ignored. The parameter alone decides the result, and it falls back to Disable when
-    ''' it does not parse.
+    ''' An unchecked control leaves the source as it is. A checked one sets the mode its parameter
+    ''' names, falling back to Disable when the parameter does not parse.
     ''' </summary>
     Public Function ConvertBack(value As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.ConvertBack
         Dim parsed As PalmRejectionMode
+        If Not CBool(value) Then
+            Return Binding.DoNothing
+        End If
         If [Enum].TryParse(CType(parameter, String), parsed) Then
             Return parsed
         Else

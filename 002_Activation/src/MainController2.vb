@@ -366,11 +366,10 @@ Partial Friend NotInheritable Class MainController2
                                                                                     End Sub) With {.IsBackground = True}
                                                        saveThread.Start()
                                                    End Sub)
-        ' This runs after the settings replay above. The trigger therefore starts disabled with a
-        ' 10-minute interval whatever the saved AutoSave settings are, until one of those settings
-        ' changes.
-        PeriodicTrigger.GetInstance().SetIntervalMinutes(10.0)
-        PeriodicTrigger.GetInstance().SetEnabled(False)
+        ' This runs after the settings replay above and applies the saved AutoSave interval and
+        ' switch, the interval first so that the timer starts with it.
+        PeriodicTrigger.GetInstance().SetIntervalMinutes(CDbl(AppSettings.Current.AutoSave_Interval))
+        PeriodicTrigger.GetInstance().SetEnabled(AppSettings.Current.AutoSave_IsEnabled)
 
         AddHandler AppState.CacheFiles.MaxCapacityNow, AddressOf CapturePageCacheFilesManager_MaxCapacityNow
 

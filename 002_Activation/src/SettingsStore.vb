@@ -192,15 +192,13 @@ Public NotInheritable Class SettingsStore
     End Function
 
     Private Sub ExecuteNonQuery(ByVal connectionString As String, ByVal sql As String)
-        Try
-            Dim connection As New SQLiteConnection(connectionString)
+        Using connection As New SQLiteConnection(connectionString)
             connection.Open()
-            Dim command As New SQLiteCommand(sql, connection)
-            command.ExecuteNonQuery()
+            Using command As New SQLiteCommand(sql, connection)
+                command.ExecuteNonQuery()
+            End Using
             connection.Close()
-        Catch ex As Exception
-
-        End Try
+        End Using
     End Sub
 
     ''' <summary>
@@ -217,11 +215,13 @@ Public NotInheritable Class SettingsStore
     ''' </summary>
     Private Function ExecuteQueryOn(ByVal connectionString As String, ByVal sql As String) As DataTable
         Dim table As New DataTable()
-        Dim connection As New SQLiteConnection(connectionString)
-        connection.Open()
-        Dim adapter As New SQLiteDataAdapter() With {.SelectCommand = New SQLiteCommand(sql, connection)}
-        adapter.Fill(table)
-        connection.Close()
+        Using connection As New SQLiteConnection(connectionString)
+            connection.Open()
+            Using command As New SQLiteCommand(sql, connection), adapter As New SQLiteDataAdapter() With {.SelectCommand = command}
+                adapter.Fill(table)
+            End Using
+            connection.Close()
+        End Using
         Return table
     End Function
 

@@ -117,15 +117,13 @@ Public NotInheritable Class SqliteDatabase
     End Sub
 
     Private Sub ExecuteNonQuery(ByVal connectionString As String, ByVal sql As String)
-        Try
-            Dim connection As New SQLiteConnection(connectionString)
+        Using connection As New SQLiteConnection(connectionString)
             connection.Open()
-            Dim command As New SQLiteCommand(sql, connection)
-            command.ExecuteNonQuery()
+            Using command As New SQLiteCommand(sql, connection)
+                command.ExecuteNonQuery()
+            End Using
             connection.Close()
-        Catch ex As Exception
-
-        End Try
+        End Using
     End Sub
 
     ''' <summary>
@@ -142,11 +140,13 @@ Public NotInheritable Class SqliteDatabase
         ' Failures while opening or reading are swallowed. A missing file or a bad query returns
         ' an empty table, so callers see an empty string or an empty array.
         Try
-            Dim connection As New SQLiteConnection(connectionString)
-            connection.Open()
-            Dim adapter As New SQLiteDataAdapter() With {.SelectCommand = New SQLiteCommand(sql, connection)}
-            adapter.Fill(table)
-            connection.Close()
+            Using connection As New SQLiteConnection(connectionString)
+                connection.Open()
+                Using command As New SQLiteCommand(sql, connection), adapter As New SQLiteDataAdapter() With {.SelectCommand = command}
+                    adapter.Fill(table)
+                End Using
+                connection.Close()
+            End Using
         Catch ex As Exception
 
         End Try

@@ -175,7 +175,7 @@ Public NotInheritable Class UiHelpers
     ''' <returns></returns>
     Friend Shared Function OpenFile(filePath As String) As Boolean
         ' Three attempts in order: open by file association, then the program in the PowerPoint
-        ' file-type command, then Explorer. The first that does not throw returns True.
+        ' file-type command, then Explorer. The first that launches without an error returns True.
         Try
             Process.Start(filePath)
             Return True
@@ -189,14 +189,14 @@ Public NotInheritable Class UiHelpers
             Dim oRegex = New Regex("""([^""]+)""")
             Dim oMatchs = oRegex.Matches(sAppName)
             If oMatchs.Count > 0 Then
-                Process.[Start](oMatchs(0).Groups(1).Value, filePath)
+                Process.[Start](oMatchs(0).Groups(1).Value, """" & filePath & """")
+                Return True
             End If
-            Return True
         Catch
 
         End Try
         Try
-            Process.Start("explorer.exe", filePath)
+            Process.Start("explorer.exe", """" & filePath & """")
             Return True
         Catch
 
