@@ -26,11 +26,12 @@ Partial Friend NotInheritable Class MainViewModel
     ''' </param>
     ''' <remarks></remarks>
     Private Sub OpenFileForInsert(ByVal Param As Integer)
+        ' Guard against re-entry: a second insert request while the file dialog is open
+        ' returns at once, outside the Try. The Finally below clears the flag, even when the
+        ' dialog or the insert throws, only for the request that set it, so the menu is never
+        ' left locked.
+        If Me._isInstanceCreated = True Then Exit Sub
         Try
-            ' Guard against re-entry: a second insert request while the file dialog is open
-            ' returns at once. The Finally below clears the flag even when the dialog or the
-            ' insert throws, so the menu is never left locked.
-            If Me._isInstanceCreated = True Then Exit Sub
             Me._isInstanceCreated = True
 
             Dim fileName As String = String.Empty
@@ -83,7 +84,7 @@ Partial Friend NotInheritable Class MainViewModel
         ' A Drawing resource is accepted only as a .ctt file. Any other extension shows a message
         ' and inserts nothing.
         If ftype = ResourceType.Drawing AndAlso Not fileExt = ".ctt" Then
-            MainController2.GetInstance().ShowMessage(String.Format("Invalid file type %1 cannot be opened in {0}", fileExt, UiHelpers.GetResourceString("Drawing")), String.Empty)
+            MainController2.GetInstance().ShowMessage(String.Format("Invalid file type {0} cannot be opened in {1}", fileExt, UiHelpers.GetResourceString("Drawing")), String.Empty)
             Exit Sub
         End If
 
@@ -299,8 +300,8 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property FileSaveAsCommand() As ICommand
         Get
-            If fileSaveAsCommand Is Nothing Then fileSaveAsCommand = New DelegateCommand(AddressOf SaveTemplate)
-            Return fileSaveAsCommand
+            If _fileSaveAsCommand Is Nothing Then _fileSaveAsCommand = New DelegateCommand(AddressOf SaveTemplate)
+            Return _fileSaveAsCommand
         End Get
     End Property
 
@@ -348,35 +349,25 @@ Partial Friend NotInheritable Class MainViewModel
 
                                                                       If Not String.IsNullOrEmpty(fileName) Then
                                                                           ' Each enabled importer reports whether it started
-                                                                          ' work that will later signal mark.
+                                                                          ' work that will later signal mark. The thread waits
+                                                                          ' for that signal before the next import starts, so
+                                                                          ' each Set on the AutoResetEvent meets its own WaitOne
+                                                                          ' and every file of the selection is waited for.
                                                                           If fileImportWindow.WordDoc = True Then
                                                                               fileImportWindow.WordDocHave = fileImportWindow.ImportOffice(Of DocHandle)(fileName, mark)
+                                                                              If fileImportWindow.WordDocHave Then mark.WaitOne()
                                                                           End If
 
                                                                           If fileImportWindow.PptDoc = True Then
                                                                               fileImportWindow.PptDocHave = fileImportWindow.ImportOffice(Of PptHandle)(fileName, mark)
+                                                                              If fileImportWindow.PptDocHave Then mark.WaitOne()
                                                                           End If
 
                                                                           If fileImportWindow.Flash = True Then
                                                                               fileImportWindow.FlashHave = fileImportWindow.ImportFlash(fileName, mark)
+                                                                              If fileImportWindow.FlashHave Then mark.WaitOne()
                                                                           End If
                                                                       End If
-                                                                  Next
-
-                                                                  ' The thread waits on mark once for each kind that
-                                                                  ' reported True, so at most three times. For
-                                                                  ' example, Word True, PPT False and Flash True give
-                                                                  ' two waits. Each WaitOne on an AutoResetEvent
-                                                                  ' consumes one Set, so every importer that reported
-                                                                  ' True must set mark exactly once, or the thread
-                                                                  ' blocks here.
-                                                                  Dim obj() As Boolean = {fileImportWindow.WordDocHave, fileImportWindow.PptDocHave, fileImportWindow.FlashHave}
-                                                                  For Each item As Boolean In obj
-                                                                      If item = False Then
-                                                                          Continue For
-                                                                      End If
-
-                                                                      mark.WaitOne()
                                                                   Next
 
                                                                   If _drawingBoard IsNot Nothing AndAlso _drawingBoard.DrawingPapers.CurrentPaper IsNot Nothing Then
@@ -450,10 +441,10 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property EditUndoCommand() As ICommand
         Get
-            If editUndoCommand Is Nothing Then editUndoCommand = New DelegateCommand(
+            If _editUndoCommand Is Nothing Then _editUndoCommand = New DelegateCommand(
                                             Sub() _drawingBoard.Undo(),
                                             Function() True)
-            Return editUndoCommand
+            Return _editUndoCommand
         End Get
     End Property
 

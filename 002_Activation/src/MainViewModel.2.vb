@@ -448,10 +448,10 @@ Partial Friend NotInheritable Class MainViewModel
                 shapeRect.Offset(offset.X, offset.Y)
                 Select Case shape.name
                     Case StringDecoder.GetString(-2143496242), StringDecoder.GetString(-2143496226)
-                        ExecuteToolCommand(StringDecoder.GetString(-2143496314), shape.bounds)
+                        ExecuteToolCommand(StringDecoder.GetString(-2143496314), shapeRect)
                         Return True
                     Case StringDecoder.GetString(-2143496213), StringDecoder.GetString(-2143496203)
-                        ExecuteToolCommand(StringDecoder.GetString(-2143496298), shape.bounds)
+                        ExecuteToolCommand(StringDecoder.GetString(-2143496298), shapeRect)
                         Return True
                 End Select
             End If

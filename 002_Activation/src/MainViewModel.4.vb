@@ -173,8 +173,8 @@ Partial Friend NotInheritable Class MainViewModel
                 window.Owner = MainController2.GetInstance().GetMainWindow()
                 window.SizeToContent = SizeToContent.WidthAndHeight
                 window.WindowStartupLocation = WindowStartupLocation.CenterScreen
-                window.WindowStyle = System.Windows.WindowStyle.ToolWindow
                 window.AllowsTransparency = False
+                window.WindowStyle = System.Windows.WindowStyle.ToolWindow
                 window.Show()
             Case "ProtractorButton"
                 ' A delegate is passed rather than a value, so each call reads the board's stroke

@@ -14,11 +14,13 @@ Partial Friend NotInheritable Class MainViewModel
     Private _openFileCommand As DelegateCommand
     Private _saveCommand As DelegateCommand
     Private _saveAsCommand As DelegateCommand
+    Private _fileSaveAsCommand As DelegateCommand
     Private _exportWordCommand As DelegateCommand
     Private _exportPowerPointCommand As DelegateCommand
     Private _exportSpreadsheetCommand As DelegateCommand
     Private _printCommand As DelegateCommand
     Private _undoCommand As DelegateCommand
+    Private _editUndoCommand As DelegateCommand
     Private _redoCommand As DelegateCommand
     Private _copyCommand As DelegateCommand
     Private _pasteCommand As DelegateCommand
@@ -278,10 +280,13 @@ Partial Friend NotInheritable Class MainViewModel
                 FileName = state.FilePathToSave
                 NotificationWindow.ShowNotificationsFromText(_drawingBoard.Apps(Nothing), False)
             Catch ex As Exception
+                ' A failed save is shown, and the pending action (open, close, exit) does not run,
+                ' so the unsaved work stays open.
                 MainController2.GetInstance().ShowMessage(ex.Message, UiHelpers.GetResourceString(StringDecoder.GetString(-2143494047)))
+                Exit Sub
             End Try
 
-            ' Runs even when the save above threw, because the exception is caught and only shown.
+            ' Runs only after the save above succeeded.
             If state.OnSaved IsNot Nothing Then state.OnSaved.Invoke()
         End If
     End Sub
@@ -361,6 +366,7 @@ Partial Friend NotInheritable Class MainViewModel
         Dim dir As String = System.IO.Path.GetDirectoryName(a)
         Dim nameWithoutExtension As String = System.IO.Path.GetFileNameWithoutExtension(a)
         Dim extension As String = System.IO.Path.GetExtension(a).ToLower
+        Dim tempFolder As String = Nothing
         Try
             If extension = StringDecoder.GetString(-2143488826) OrElse extension = StringDecoder.GetString(-2143493592) Then
                 _drawingBoard.FileSavePackage(a, Nothing, True)
@@ -371,7 +377,7 @@ Partial Friend NotInheritable Class MainViewModel
             Dim list = New ArrayList
             Dim INoise As String = StringDecoder.GetString(-2143488172)
             ' A random folder name under the temp path keeps separate exports apart.
-            Dim tempFolder As String = Path.Combine(System.IO.Path.GetTempPath, System.IO.Path.GetRandomFileName())
+            tempFolder = Path.Combine(System.IO.Path.GetTempPath, System.IO.Path.GetRandomFileName())
             If Not Directory.Exists(tempFolder) Then Directory.CreateDirectory(tempFolder)
 
             ' Page numbers are zero-padded to the width of the page count. For example, 12 pages
@@ -401,17 +407,17 @@ Partial Friend NotInheritable Class MainViewModel
                 Case StringDecoder.GetString(-2143493157), StringDecoder.GetString(-2143493146), StringDecoder.GetString(-2143493139)
                     result = ExportPowerPointFile(splitImages, a)
             End Select
-
-            ' A failure to delete the temporary folder is ignored, so it never changes the
-            ' returned result.
-            Try
-                If Directory.Exists(tempFolder) Then Directory.Delete(tempFolder, True)
-            Catch
-            End Try
             Return result
         Catch ex As Exception
             MainController2.GetInstance().ShowMessage(ex.Message, String.Empty)
             Return False
+        Finally
+            ' The temporary folder is deleted also when a page export or the writing throws. A
+            ' failure to delete it is ignored, so it never changes the returned result.
+            Try
+                If Directory.Exists(tempFolder) Then Directory.Delete(tempFolder, True)
+            Catch
+            End Try
         End Try
 
     End Function

@@ -58,7 +58,8 @@ Friend NotInheritable Class SendingWindowManager
                 thumbnails.Add(thumbnailTemplPath)
             Next
             ' Errors reading the setting or listing the folder are swallowed, leaving
-            ' oStudentThumbnails as Nothing; My Documents is passed as the fallback folder value.
+            ' oStudentThumbnails as Nothing, so nothing of it is preselected; My Documents is
+            ' passed as the fallback folder value.
             Try
                 Dim oSendFolder As String = Evdenex.Ex.INI.GetStringValue(Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData), ConstValue.EVDENEX_PARENT_FOLDER), ConstValue.EVDENEX_INI_FILE, ConstValue.EVDENEX_INI_MEMBER_SELECT, System.Environment.GetFolderPath(System.Environment.SpecialFolder.MyDocuments))
                 oStudentThumbnails = Directory.GetFiles(oSendFolder, "*" & ConstValue.JPG)
@@ -66,7 +67,7 @@ Friend NotInheritable Class SendingWindowManager
             End Try
             If kind = SendingKind.Board Then
                 selectIndex = Activation.MainViewModel.Current.IDrawBoard.DrawingPapers.SelectedIndex
-            ElseIf kind = SendingKind.Book AndAlso Not String.IsNullOrWhiteSpace(thumbnailPath) Then
+            ElseIf kind = SendingKind.Book AndAlso Not String.IsNullOrWhiteSpace(thumbnailPath) AndAlso oStudentThumbnails IsNot Nothing Then
                 Dim AddIndex As Integer
                 ' AddIndex indexes the send-folder file list, not the board papers.
                 For AddIndex = 0 To oStudentThumbnails.Length - 1
@@ -95,6 +96,8 @@ Friend NotInheritable Class SendingWindowManager
                 MainController2.GetInstance().NotifyWithKind(PenMode.NohingMode, String.Empty, 3)
             End If
         Catch ex As Exception
+            ' A failure while rendering, building or showing the dialog is shown as a message.
+            MainController2.GetInstance().ShowMessage(ex.Message, String.Empty)
         End Try
     End Sub
 End Class
