@@ -36,7 +36,7 @@ Partial Public Class ToolbarWindow
                                   RegisterFileRequest()
                               End Sub
         AddHandler Me.Closing, Sub(sender, e)
-                                   If (Keyboard.Modifiers Or ModifierKeys.Alt) AndAlso Keyboard.IsKeyDown(Key.F4) Then
+                                   If (Keyboard.Modifiers And ModifierKeys.Alt) AndAlso Keyboard.IsKeyDown(Key.F4) Then
                                        MainViewModel.Current.Exit()
                                    End If
                                    ' Closing is cancelled for as long as AppState.IsReady is

@@ -366,9 +366,9 @@ Partial Friend NotInheritable Class MainViewModel
             Case ToolType.LaserPen
                 _drawingBoard.CurrentTool = ToolType.LaserPen
             Case ToolType.WhiteBoardBrush
-                _drawingBoard.CurrentTool = ToolType.ChalkBrush
-            Case ToolType.ChalkBrush
                 _drawingBoard.CurrentTool = ToolType.WhiteBoardBrush
+            Case ToolType.ChalkBrush
+                _drawingBoard.CurrentTool = ToolType.ChalkBrush
             Case ToolType.BallopoinPen
                 _drawingBoard.CurrentTool = ToolType.BallopoinPen
             Case ToolType.ColorFilterShot
@@ -626,7 +626,7 @@ Partial Friend NotInheritable Class MainViewModel
         If bph Is Nothing Then
             Return Nothing
         End If
-        For i = 0 To bph.Count
+        For i = 0 To bph.Count - 1
             ' Entries that are not FrameworkElements, or whose Tag is not a PaperBackground, throw
             ' inside this Try and are skipped.
             Try

@@ -518,14 +518,15 @@ Partial Friend NotInheritable Class MainViewModel
 
         Friend Sub ReopenFile()
             ' The current document is closed and a new one started before loading. FileName is
-            ' cleared, so the loaded pages have no file path. Load errors are swallowed, which
-            ' keeps any pages loaded before the failure.
+            ' cleared, so the loaded pages have no file path. Load errors are shown as a message,
+            ' and any pages loaded before the failure stay.
             Owner.ExitDocument()
             Owner._drawingBoard.FileNew()
             Owner.FileName = String.Empty
             Try
                 Owner.LoadPagesFromJson(JsonPath)
-            Catch
+            Catch ex As Exception
+                MainController2.GetInstance().ShowMessage(ex.Message, String.Empty)
             End Try
         End Sub
     End Class
@@ -765,7 +766,7 @@ Partial Friend NotInheritable Class MainViewModel
             Try
                 ' The position is scaled by DPI and then offset by the window's top-left corner,
                 ' giving screen coordinates.
-                Dim target As New Rect(New Point(position.X * ScreenDPI.ScaleX, position.Y * ScreenDPI.ScaleY), New Size(width * ScreenDPI.ScaleX, height * ScreenDPI.ScaleX))
+                Dim target As New Rect(New Point(position.X * ScreenDPI.ScaleX, position.Y * ScreenDPI.ScaleY), New Size(width * ScreenDPI.ScaleX, height * ScreenDPI.ScaleY))
                 target.Offset(AppState.WindowRect.Left, AppState.WindowRect.Top)
                 InsertRects.Add(target)
                 ImagePaths.Add(imagePath)
@@ -789,7 +790,10 @@ Partial Friend NotInheritable Class MainViewModel
                         MainController2.GetInstance().NotifyWithKind(UiHelpers.GetResourceString(StringDecoder.GetString(-2143493668)), String.Empty, 3)
                     End If
                 End If
-            Catch
+            Catch ex As Exception
+                ' A failed insertion shows the main window again and reports the error.
+                MainController2.GetInstance().GetMainWindow().Show()
+                MainController2.GetInstance().ShowMessage(ex.Message, String.Empty)
             End Try
         End Sub
     End Class

@@ -104,7 +104,7 @@ Partial Friend NotInheritable Class TouchDeviceApi
     End Function
 
     <DllImport("TouchAPI.dll", EntryPoint:="GetProductModel", CallingConvention:=CallingConvention.Cdecl)>
-    Public Shared Function GetProductModel(<[In]> ByRef device As TouchDevice, <[In]> model As Char()) As UShort
+    Public Shared Function GetProductModel(<[In]> ByRef device As TouchDevice, <[In], Out> model As Char()) As UShort
     End Function
 
     <DllImport("TouchAPI.dll", EntryPoint:="GetRbRange", CallingConvention:=CallingConvention.Cdecl)>
@@ -120,7 +120,7 @@ Partial Friend NotInheritable Class TouchDeviceApi
     End Function
 
     <DllImport("TouchAPI.dll", EntryPoint:="GetSettingParam", CallingConvention:=CallingConvention.Cdecl)>
-    Public Shared Function GetSettingParam(<[In]> ByRef device As TouchDevice, param As Char()) As Byte
+    Public Shared Function GetSettingParam(<[In]> ByRef device As TouchDevice, <[In], Out> param As Char()) As Byte
     End Function
 
     <DllImport("TouchAPI.dll", EntryPoint:="GetSmoothLevel", CallingConvention:=CallingConvention.Cdecl)>
@@ -163,7 +163,7 @@ Partial Friend NotInheritable Class TouchDeviceApi
     End Function
 
     <DllImport("TouchAPI.dll", EntryPoint:="GetTouchModulePathName", CallingConvention:=CallingConvention.Cdecl)>
-    Public Shared Function GetTouchModulePathName(<[In]> path As Char(), length As Integer) As Integer
+    Public Shared Function GetTouchModulePathName(<[In], Out> path As Char(), length As Integer) As Integer
     End Function
 
     <DllImport("TouchAPI.dll", EntryPoint:="GetUniqueID", CallingConvention:=CallingConvention.Cdecl)>
@@ -224,7 +224,7 @@ Partial Friend NotInheritable Class TouchDeviceApi
     End Function
 
     <DllImport("TouchAPI.dll", EntryPoint:="SendCmdTouchDev", CallingConvention:=CallingConvention.Cdecl)>
-    Public Shared Function SendCmdTouchDev(<[In]> ByRef device As TouchDevice, <[In]> ByRef request As CommandPacket, <[In]> ByRef response As CommandPacket) As Byte
+    Public Shared Function SendCmdTouchDev(<[In]> ByRef device As TouchDevice, <[In]> ByRef request As CommandPacket, <[In], Out> ByRef response As CommandPacket) As Byte
     End Function
 
     ''' <summary>
