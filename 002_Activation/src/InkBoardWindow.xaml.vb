@@ -51,6 +51,9 @@ Partial Public Class InkBoardWindow
     ''' </summary>
     ''' <param name="value"></param>
     Public Sub SetInkEnabled(value As Boolean)
+        ' EditingModeChanged fires during the EditingMode assignment below, so the flag is set
+        ' first for its handler to see the new value.
+        s_photicPen_enable = value
         If value Then
             InkCanvas.Background = New SolidColorBrush(Color.FromArgb(1, 0, 0, 0))
             InkCanvas.EditingMode = InkCanvasEditingMode.Ink
@@ -58,9 +61,6 @@ Partial Public Class InkBoardWindow
             InkCanvas.Background = Brushes.Transparent
             InkCanvas.EditingMode = InkCanvasEditingMode.None
         End If
-        ' EditingModeChanged fires during the EditingMode assignment above, so its handler still
-        ' sees the previous value of this flag.
-        s_photicPen_enable = value
     End Sub
 
     ''' <summary>
@@ -221,9 +221,7 @@ Partial Public Class InkBoardWindow
                     ' and leaving it detaches.
                     Me.setSupportOnlyTouchPen(InkCanvas.EditingMode = Controls.InkCanvasEditingMode.None)
                 Else
-                    ' This writes the field directly, so neither the FrameReported handler nor
-                    ' ErasePoints are touched.
-                    _supportOnlyTouchPen = False
+                    Me.setSupportOnlyTouchPen(False)
                 End If
             End Sub
     End Sub
@@ -258,8 +256,10 @@ Partial Public Class InkBoardWindow
 
         AddHandler Me.Closed,
             Sub(s2, e2)
-                ' Drop the cursor reference when the window closes.
+                ' Drop the cursor reference and detach the static FrameReported handler when the
+                ' window closes.
                 RemoveTouchCursor()
+                Me.setSupportOnlyTouchPen(False)
             End Sub
 
     End Sub

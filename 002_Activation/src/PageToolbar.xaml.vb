@@ -244,7 +244,7 @@ Partial Public NotInheritable Class PageToolbar
         leftAnimation.FillBehavior = FillBehavior.Stop
         leftAnimation.To = leftValue
         Storyboard.SetTargetName(leftAnimation, Me.Name)
-        Storyboard.SetTargetProperty(leftAnimation, New PropertyPath(Window.LeftProperty))
+        Storyboard.SetTargetProperty(leftAnimation, New PropertyPath(Canvas.LeftProperty))
 
         Dim sb As New Storyboard()
         sb.Children.Add(leftAnimation)
@@ -957,8 +957,9 @@ Partial Public NotInheritable Class PageToolbar
         Try
             ' The 32-bit registry view is read. A missing key or value throws and is caught,
             ' which leaves the previous path in place (initially empty).
-            Dim uKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Registry32).OpenSubKey(StringDecoder.GetString(-2143500587))
-            Me.buildIn_PenTypePath = uKey.GetValue(StringDecoder.GetString(-2143500546)).ToString
+            Using baseKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Registry32), uKey = baseKey.OpenSubKey(StringDecoder.GetString(-2143500587))
+                Me.buildIn_PenTypePath = uKey.GetValue(StringDecoder.GetString(-2143500546)).ToString
+            End Using
         Catch
 
         End Try
@@ -977,9 +978,11 @@ Partial Public NotInheritable Class PageToolbar
             Return
 
         End If
+        ' Set before posting, so that a request arriving before the loader starts only bumps
+        ' the counter.
+        Me.isLoadingBuiltIn_PenType = True
         Me.Dispatcher.BeginInvoke(New Callback(
         Sub()
-            Me.isLoadingBuiltIn_PenType = True
             ' Each pass rebuilds the pen-type catalog from scratch. The loop ends only after a
             ' full pass in which no new request came in.
             Do
@@ -1084,7 +1087,8 @@ Partial Public NotInheritable Class PageToolbar
                 Dim sp = New StackPanel
                 gp.PopupContent.Add(sp)
 
-                If Me.LoadCatlogCascadingMenu(cg, gp, tier + 1) > 0 Then
+                ' The group's own StackPanel counts as one, so a group needs more to be shown.
+                If Me.LoadCatlogCascadingMenu(cg, gp, tier + 1) > 1 Then
                     parentButton.PopupContent.Add(gp)
 
                 End If
@@ -1123,9 +1127,14 @@ Partial Public NotInheritable Class PageToolbar
                 ' With no usable icon, the pen's XAML is rendered into a 32 × 32 image.
                 If Not lp_Captialed Then
 
-                    Dim dp = Me.GetDrawingPen(penFile)
-                    dp.Freeze()
-                    RB.Icon = dp
+                    Try
+                        Dim dp = Me.GetDrawingPen(penFile)
+                        dp.Freeze()
+                        RB.Icon = dp
+                    Catch
+                        ' A pen file that cannot be rendered is left out like a missing one.
+                        Continue For
+                    End Try
                 End If
 
                 AddHandler RB.Click, Sub(x As Object, y As RoutedEventArgs)
@@ -1251,18 +1260,19 @@ Partial Public NotInheritable Class PageToolbar
 
     Private Sub GetCustomToolFolder()
         Try
-            Dim uKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Registry32).OpenSubKey(StringDecoder.GetString(-2143500587))
-            If IsNothing(uKey.GetValue(StringDecoder.GetString(-2143500625))) Then
-                Return
-            End If
-            Dim ff As String = uKey.GetValue(StringDecoder.GetString(-2143500625)).ToString
-            ' The culture subfolder is used when it exists; otherwise the default language
-            ' folder is taken without checking. On any registry failure, materialPath keeps
-            ' its previous value.
-            Me.materialPath = Path.Combine(ff, LanguageManager.Current.CurrentCultureLanguage)
-            If Not Directory.Exists(Me.materialPath) Then
-                Me.materialPath = Path.Combine(ff, LanguageManager.Current.DefaultLanguage)
-            End If
+            Using baseKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Registry32), uKey = baseKey.OpenSubKey(StringDecoder.GetString(-2143500587))
+                If IsNothing(uKey.GetValue(StringDecoder.GetString(-2143500625))) Then
+                    Return
+                End If
+                Dim ff As String = uKey.GetValue(StringDecoder.GetString(-2143500625)).ToString
+                ' The culture subfolder is used when it exists; otherwise the default language
+                ' folder is taken without checking. On any registry failure, materialPath keeps
+                ' its previous value.
+                Me.materialPath = Path.Combine(ff, LanguageManager.Current.CurrentCultureLanguage)
+                If Not Directory.Exists(Me.materialPath) Then
+                    Me.materialPath = Path.Combine(ff, LanguageManager.Current.DefaultLanguage)
+                End If
+            End Using
         Catch
         End Try
 
@@ -1573,6 +1583,8 @@ Partial Public NotInheritable Class PageToolbar
         Dim exceptionArray As ArrayList = New ArrayList(New String() {StringDecoder.GetString(-2143488172), StringDecoder.GetString(-2143495227), StringDecoder.GetString(-2143486643), StringDecoder.GetString(-2143495618)})
         ' Rebuilt from scratch on every call, including after each language change.
         Me.splitBtnBackground.PopupContent.Clear()
+        ' The favourite button was among those cleared; AddBackgroundItem marks it anew.
+        Me.favoriteRadioButton = Nothing
         For Each btnInfo In ButtonManager.GetBackgroundButtonInfo().Children
             Dim ctrl = MainViewModel.Current.CreateButtonControl(btnInfo)
 
@@ -1735,18 +1747,19 @@ Partial Public NotInheritable Class PageToolbar
 
     Private Sub GetRealMaterialLibraryFolderPath()
         Try
-            Dim uKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Registry32).OpenSubKey(StringDecoder.GetString(-2143500587))
-            If IsNothing(uKey.GetValue(StringDecoder.GetString(-2143488814))) Then
-                Return
-            End If
-            Dim ff As String = uKey.GetValue(StringDecoder.GetString(-2143488814)).ToString
-            ' The registry value replaces the library root only when that folder exists. It
-            ' also becomes AppState.SettingsFilePath. Otherwise the folder under the base
-            ' directory is kept.
-            If Directory.Exists(ff) Then
-                Me.materialLibraryFolderPath = ff
-                AppState.SettingsFilePath = Me.materialLibraryFolderPath
-            End If
+            Using baseKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Registry32), uKey = baseKey.OpenSubKey(StringDecoder.GetString(-2143500587))
+                If IsNothing(uKey.GetValue(StringDecoder.GetString(-2143488814))) Then
+                    Return
+                End If
+                Dim ff As String = uKey.GetValue(StringDecoder.GetString(-2143488814)).ToString
+                ' The registry value replaces the library root only when that folder exists. It
+                ' also becomes AppState.SettingsFilePath. Otherwise the folder under the base
+                ' directory is kept.
+                If Directory.Exists(ff) Then
+                    Me.materialLibraryFolderPath = ff
+                    AppState.SettingsFilePath = Me.materialLibraryFolderPath
+                End If
+            End Using
         Catch
 
         End Try
@@ -1950,13 +1963,14 @@ Partial Public NotInheritable Class PageToolbar
         Dim found As Boolean = False
         Dim exePath As String = String.Empty
         Try
-            Dim launcherKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Registry32).OpenSubKey(StringDecoder.GetString(-2143500518))
-            If Not IsNothing(launcherKey) Then
-                ' A missing value makes ToString throw. This is caught, and the button stays
-                ' hidden.
-                exePath = launcherKey.GetValue(StringDecoder.GetString(-2143502142)).ToString()
-                found = File.Exists(exePath)
-            End If
+            Using baseKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Registry32), launcherKey = baseKey.OpenSubKey(StringDecoder.GetString(-2143500518))
+                If Not IsNothing(launcherKey) Then
+                    ' A missing value makes ToString throw. This is caught, and the button stays
+                    ' hidden.
+                    exePath = launcherKey.GetValue(StringDecoder.GetString(-2143502142)).ToString()
+                    found = File.Exists(exePath)
+                End If
+            End Using
         Catch
         End Try
         If found Then
