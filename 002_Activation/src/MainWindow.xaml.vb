@@ -727,8 +727,9 @@ Partial Friend NotInheritable Class MainViewModel
                 NotificationWindow.ShowNotificationsFromText(Owner._drawingBoard.Apps(Nothing), False)
             Catch ex As Exception
                 MainController2.GetInstance().ShowMessage(ex.Message, UiHelpers.GetResourceString(StringDecoder.GetString(-2143494047)))
+                Exit Sub
             End Try
-            ' OnSaved runs whether the save succeeded or failed.
+            ' OnSaved runs only after the save succeeded.
             If OnSaved IsNot Nothing Then
                 OnSaved.Invoke()
             End If

@@ -40,6 +40,7 @@ Public NotInheritable Class PeriodicTrigger
     ''' </summary>
     Public Sub SetIntervalMinutes(value As Double)
         _interval = TimeSpan.FromMinutes(value).TotalMilliseconds
+        If Not _timer Is Nothing Then _timer.Interval = _interval
     End Sub
 
     ''' <summary>
