@@ -91,7 +91,7 @@ namespace Evdenex
                 taskDefinition.Settings.ExecutionTimeLimit = "PT0S";   // 没有限制
                 taskDefinition.Settings.DisallowStartIfOnBatteries = false;  // 使用电池模式时也运行
                 taskDefinition.Settings.RunOnlyIfIdle = false;    // 不管计算机是否闲置
-                taskDefinition.Settings.RunOnlyIfNetworkAvailable = setTime ? true : false;
+                taskDefinition.Settings.RunOnlyIfNetworkAvailable = setTime;
 
                 IRegisteredTask regTask = folder.RegisterTaskDefinition(taskName, taskDefinition, (int)_TASK_CREATION.TASK_CREATE_OR_UPDATE, null, null, _TASK_LOGON_TYPE.TASK_LOGON_GROUP, "");
 

@@ -41,7 +41,7 @@ namespace TaskScheduler
             {
                 if (bAdd)
                 {
-                    _TASK_STATE taskState = Evdenex.EvdenexTaskScheduler.CreateTaskScheduler(creator, taskName, exePath, interval, startBoundary, desc, true);
+                    _TASK_STATE taskState = EvdenexTaskScheduler.CreateTaskScheduler(creator, taskName, exePath, interval, startBoundary, desc, true);
                     if (taskState == _TASK_STATE.TASK_STATE_RUNNING)
                     {
                         Util.WriteLogFile(Util.LogType.Task, taskName + " is success!");
@@ -53,7 +53,7 @@ namespace TaskScheduler
                 }
                 else
                 {
-                    Evdenex.EvdenexTaskScheduler.DeleteTask(taskName);
+                    EvdenexTaskScheduler.DeleteTask(taskName);
                 }
             }
             catch(Exception ex)
@@ -73,7 +73,7 @@ namespace TaskScheduler
 
             if (bAdd)
             {
-                _TASK_STATE taskState = Evdenex.EvdenexTaskScheduler.CreateTaskScheduler(creator, taskName, exePath, interval, startBoundary, desc);
+                _TASK_STATE taskState = EvdenexTaskScheduler.CreateTaskScheduler(creator, taskName, exePath, interval, startBoundary, desc);
                 if (taskState == _TASK_STATE.TASK_STATE_RUNNING)
                 {
                     Util.WriteLogFile(Util.LogType.Task, taskName + " is success!");
@@ -85,7 +85,7 @@ namespace TaskScheduler
             }
             else
             {
-                Evdenex.EvdenexTaskScheduler.DeleteTask(taskName);
+                EvdenexTaskScheduler.DeleteTask(taskName);
             }
         }
 
@@ -98,12 +98,12 @@ namespace TaskScheduler
             string startBoundary = "2019-05-22T10:17:25";  // 任务触发时间的开始边界；
             string desc = "请确保使用最新版本的 Evdenex 产品配套软件，如果停用或中断此任务，则您的 Evdenex 软件就无法及时更新，这意味着无法使用 Evdenex 软件的最新功能。"; //描述信息；
 
-            TaskScheduler.Util.WriteLogFile(TaskScheduler.Util.LogType.Task, 
+            Util.WriteLogFile(Util.LogType.Task,
                 (bAdd ? "Add" : "Delete") + "task " + taskName + " error: ");
 
             if (bAdd)
             {
-                _TASK_STATE taskState = Evdenex.EvdenexTaskScheduler.CreateTaskScheduler(creator, taskName, exePath, interval, startBoundary, desc, "rev");
+                _TASK_STATE taskState = EvdenexTaskScheduler.CreateTaskScheduler(creator, taskName, exePath, interval, startBoundary, desc, "rev");
                 if (taskState == _TASK_STATE.TASK_STATE_RUNNING)
                 {
                     Util.WriteLogFile(Util.LogType.Task, taskName + " is success!");
@@ -115,7 +115,7 @@ namespace TaskScheduler
             }
             else
             {
-                Evdenex.EvdenexTaskScheduler.DeleteTask(taskName);
+                EvdenexTaskScheduler.DeleteTask(taskName);
             }
         }
 

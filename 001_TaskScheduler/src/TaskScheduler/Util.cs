@@ -39,19 +39,19 @@ namespace TaskScheduler
                     break;
             }
 
-            string dateTime = System.DateTime.Now.ToString();//年月日 时分秒
+            string dateTime = DateTime.Now.ToString();//年月日 时分秒
 
             try
             {
-                FileStream stream = new FileStream(logPath, FileMode.Append, System.IO.FileAccess.Write, System.IO.FileShare.Write);
+                FileStream stream = new FileStream(logPath, FileMode.Append, FileAccess.Write, FileShare.Write);
                 StreamWriter write = new StreamWriter(stream);
-                write.Write("" + dateTime + "  " + strLineContent);
-                write.Write(System.Environment.NewLine);
+                write.Write(dateTime + "  " + strLineContent);
+                write.Write(Environment.NewLine);
                 write.Flush();//清理缓存区
                 write.Close();
                 stream.Close();
             }
-            catch (System.IO.IOException e)
+            catch (IOException e)
             {
                 Console.WriteLine(e.Message);
             }
