@@ -28,16 +28,6 @@ Friend NotInheritable Class ActionRunner
         Return Instance
     End Function
 
-    Public Shared ReadOnly Property Current As ActionRunner
-        Get
-            Return Instance
-        End Get
-    End Property
-
-    Public Shared Function btw() As ActionRunner
-        Return Instance
-    End Function
-
     ''' <summary>
     ''' Starts taking commands at the key-input window (MainController2.GetKeyInputWindow), which lives as long as the
     ''' program.
@@ -119,14 +109,6 @@ Friend NotInheritable Class ActionRunner
         End Try
     End Sub
 
-    Public Sub RunAction(command As Integer)
-        Execute(command)
-    End Sub
-
-    Public Sub EraseAll(command As Integer)
-        Execute(command)
-    End Sub
-
     ''' <summary>
     ''' Tells the plug-ins that the numbered one opens or closes. No plug-in is part of this program (see
     ''' MainController2.Placeholder), so there is none to tell.
@@ -138,7 +120,7 @@ Friend NotInheritable Class ActionRunner
     ''' True while a command runs here: ConfirmUnsavedThen then goes on without its prompt, since a program that sent
     ''' the command waits in SendMessage until it has run.
     ''' </summary>
-    Public Function acq() As Boolean
+    Public Function IsRunningCommand() As Boolean
         Return runningCommands > 0
     End Function
 

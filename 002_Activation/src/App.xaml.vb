@@ -150,8 +150,8 @@ Public NotInheritable Class LauncherApplication
         End If
         If AppSettings.Current.AllowAutoUpdate Then
             Dim dxAutoUpdate = New UpdateChecker
-            If dxAutoUpdate.ace() Then
-                dxAutoUpdate.acf(False)
+            If dxAutoUpdate.CanUpdate() Then
+                dxAutoUpdate.StartUpdater(False)
                 System.Windows.Application.Current.Shutdown(0)
                 Exit Sub
             End If

@@ -38,11 +38,11 @@ Friend NotInheritable Class AppContext
     End Sub
 
     ''' <summary>Called before the board asks whether the annotated pages are saved; no show runs here.</summary>
-    Public Sub kc()
+    Public Sub PrepareSavedStatePrompt()
     End Sub
 
     ''' <summary>Tells the show whether its annotated pages are saved; no show runs here.</summary>
-    Public Sub jz(state As PapersSavedState)
+    Public Sub SetPapersSavedState(state As PapersSavedState)
     End Sub
 End Class
 

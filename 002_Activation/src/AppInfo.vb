@@ -9,8 +9,4 @@ Friend NotInheritable Class AppInfo
         Return CType(Application.Current, LauncherApplication)
     End Function
 
-    Public Shared Function jk() As LauncherApplication
-        Return GetApplication()
-    End Function
-
 End Class

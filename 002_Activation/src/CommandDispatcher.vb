@@ -54,7 +54,7 @@ Public NotInheritable Class CommandDispatcher
                 Case StringDecoder.GetString(-2143486139)
                     Select Case package.Action
                         Case StringDecoder.GetString(-2143487799)
-                            ActionRunner.GetInstance().Execute(13)
+                            ActionRunner.GetInstance().Execute(EnumCommandString.ClearPage)
                     End Select
 
                 Case StringDecoder.GetString(-2143486128)

@@ -33,10 +33,10 @@ Partial Friend NotInheritable Class MainController2
         Public Shared Sub CloseBrushEditor()
         End Sub
 
-        Public Shared Sub rk()
+        Public Shared Sub OpenFirstFastInput()
         End Sub
 
-        Public Shared Sub rj()
+        Public Shared Sub OpenSecondFastInput()
         End Sub
     End Class
 

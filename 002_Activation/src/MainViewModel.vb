@@ -193,13 +193,13 @@ Partial Friend NotInheritable Class MainViewModel
     End Property
 
     ''' <summary>
-    ''' The prompt appears only when the app is not closing and ActionRunner.btw().acq() returns
+    ''' The prompt appears only when the app is not closing and ActionRunner.GetInstance().IsRunningCommand() returns
     ''' False; otherwise the action runs at once, and a Nothing action is skipped. If the dialog
     ''' returns anything other than Yes or No, the action never runs.
     ''' </summary>
     Friend Sub ConfirmUnsavedThen(a As Action)
 
-        If AppState.IsClosing = False AndAlso ActionRunner.btw().acq() = False Then
+        If AppState.IsClosing = False AndAlso ActionRunner.GetInstance().IsRunningCommand() = False Then
             ' Closes every dialog of this process first, so none is left open under the
             ' confirmation.
             DialogCloser.CloseAllDialogs(Process.GetCurrentProcess())

@@ -919,7 +919,7 @@ Partial Public NotInheritable Class PageToolbar
                 Me.splitBtnPenType.SetResourceReference(FrameworkElement.ToolTipProperty, StringDecoder.GetString(-2143501008) & toolName)
                 Me.imagePenType.SetResourceReference(Image.SourceProperty, StringDecoder.GetString(-2143500594) & toolName.ToLower(CultureInfo.InvariantCulture))
                 Me.splitBtnPenType.IsChecked = True
-                MainController2.GetInstance().GetMainWindow().bfn()
+                MainController2.GetInstance().GetMainWindow().CloseMenuPopup()
 
             Case Else
                 Me.splitBtnPenType.IsChecked = False
@@ -1456,11 +1456,11 @@ Partial Public NotInheritable Class PageToolbar
         ' values do nothing.
         If Not String.IsNullOrEmpty(definition.FastInput) Then
             If definition.FastInput.ToLower = StringDecoder.GetString(-2143500775) Then
-                MainController2.Placeholder.rk()
+                MainController2.Placeholder.OpenFirstFastInput()
                 Return
             End If
             If definition.FastInput.ToLower = StringDecoder.GetString(-2143500762) Then
-                MainController2.Placeholder.rj()
+                MainController2.Placeholder.OpenSecondFastInput()
             End If
         End If
     End Sub

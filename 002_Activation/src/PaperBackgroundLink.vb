@@ -2,7 +2,7 @@ Imports System.Windows
 Imports Evdenex.DrawingInterface
 
 ''' <summary>
-''' The background that the picker hands on when its dialog is confirmed (MainWindow.Canvas.ToolEvents.vb
+''' The background that the picker hands on when its dialog is confirmed (MainViewModel.PagesAndTools.vb
 ''' reads it from the picker's element bsp).
 ''' </summary>
 Friend NotInheritable Class PaperBackgroundLink

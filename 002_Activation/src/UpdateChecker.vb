@@ -12,22 +12,15 @@ Friend NotInheritable Class UpdateChecker
     ''' <summary>
     ''' 是否可以更新
     ''' </summary>
-    Public Function ace() As Boolean
+    Public Function CanUpdate() As Boolean
         Return File.Exists(UpdaterPath)
-    End Function
-
-    ''' <summary>
-    ''' The form the board's update command calls: the same as ace.
-    ''' </summary>
-    Public Function acf() As Boolean
-        Return ace()
     End Function
 
     ''' <summary>
     ''' 启动更新程序 with the argument ActivationWindow gives it, elevated when asked; a failure to start,
     ''' such as a declined elevation prompt, is ignored.
     ''' </summary>
-    Public Sub acf(ByVal runAsAdmin As Boolean)
+    Public Sub StartUpdater(ByVal runAsAdmin As Boolean)
         Dim info As New ProcessStartInfo(UpdaterPath, StringDecoder.GetString(-2143499996)) With {.UseShellExecute = True}
         If runAsAdmin Then info.Verb = "runas"
         Try

@@ -41,7 +41,7 @@ Public Class MenuCatalogTests
     <Fact>
     Public Sub EveryBindingOfTheToolbarAndTheBoardWindowNamesAViewModelProperty()
         ' The views' DataContext is MainViewModel.Current; a path it lacks fails only at run time. Indexes are dropped.
-        Dim docs = {Load("PageToolbar.xaml"), Load("FloatingWindow.xaml")}
+        Dim docs = {Load("PageToolbar.xaml"), Load("ToolbarWindow.xaml")}
         Dim paths = docs.SelectMany(Function(d) {"IsChecked", "Command", "CommandParameter", "Text"}.SelectMany(Function(a) AttributeValues(d, a, "^\{Binding ([^,}]+)"))).ToList()
         Assert.Contains("ToolbarScale", paths)
         Assert.Contains("WaterMark", paths)

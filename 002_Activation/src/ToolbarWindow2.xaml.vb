@@ -351,7 +351,7 @@ Public NotInheritable Partial Class ToolbarWindow2
             ' The action runs only while the toolbar is visible, and it runs on the UI dispatcher.
             If vendorId = StringDecoder.GetString(-2143495563) AndAlso productId = StringDecoder.GetString(-2143495680) AndAlso Me.IsVisible Then
                 Application.Current.Dispatcher.Invoke(Sub()
-                                                          ActionRunner.GetInstance().RunAction(41)
+                                                          ActionRunner.GetInstance().Execute(Evdenex.Board.EnumCommandString.ShowWindow)
                                                       End Sub)
             End If
         End If

@@ -61,7 +61,7 @@ Partial Public Class ToolbarWindow
             AddHandler RootWindow.TouchEnter,
                 Sub(obj As Object, e As TouchEventArgs)
                     If AppState.InputMode = PalmRejectionMode.PalmOnly Then
-                        ' A new touch cancels a pending palm timer, so EraseAll(101) is not run
+                        ' A new touch cancels a pending palm timer, so HandUp is not run
                         ' for a palm that was already lifted.
                         palmTimer.IsEnabled = False
                         If Not MainViewModel.Current.IDrawBoard.IsMultiTouching AndAlso MainViewModel.Current.IDrawBoard.CurrentTool <> Evdenex.DrawingInterface.ToolType.Select Then
@@ -78,13 +78,13 @@ Partial Public Class ToolbarWindow
                                     If point.Size.Width > 150 OrElse point.Size.Height > 160 Then
                                         palmTouchId = point.TouchDevice.Id
                                         AppState.DisplayMode = EraseState.Erasing
-                                        ActionRunner.Current.EraseAll(100)
+                                        ActionRunner.GetInstance().Execute(Evdenex.Board.EnumCommandString.MultiTouch)
                                         MainViewModel.Current.IDrawBoard.EraseSize = New Size(88, 88)
                                         isPalmDown = True
                                     ElseIf point.Size.Width > 110 OrElse point.Size.Height > 120 Then
                                         palmTouchId = point.TouchDevice.Id
                                         AppState.DisplayMode = EraseState.Erasing
-                                        ActionRunner.Current.EraseAll(100)
+                                        ActionRunner.GetInstance().Execute(Evdenex.Board.EnumCommandString.MultiTouch)
                                         MainViewModel.Current.IDrawBoard.EraseSize = New Size(44, 44)
                                         isPalmDown = True
                                     End If
@@ -95,7 +95,7 @@ Partial Public Class ToolbarWindow
                                     If (point.Size.Width > AppState.HandSize.FistSize.Width AndAlso point.Size.Height > AppState.HandSize.FistSize.Height) Then
                                         palmTouchId = point.TouchDevice.Id
                                         AppState.DisplayMode = EraseState.Erasing
-                                        ActionRunner.Current.EraseAll(100)
+                                        ActionRunner.GetInstance().Execute(Evdenex.Board.EnumCommandString.MultiTouch)
                                         If point.Size.Width > AppState.HandSize.PalmSize.Width AndAlso point.Size.Height > AppState.HandSize.PalmSize.Height Then
                                             MainViewModel.Current.IDrawBoard.EraseSize = AppState.HandSize.PalmSize
                                         ElseIf point.Size.Width > 80 AndAlso point.Size.Height > 80 Then
@@ -220,7 +220,7 @@ Partial Public Class ToolbarWindow
     ''' <summary>
     ''' Closes the menu popup when the toolbar selects a pen, so the board is free to draw on.
     ''' </summary>
-    Friend Sub bfn()
+    Friend Sub CloseMenuPopup()
         MenuPopup.IsOpen = False
     End Sub
 
@@ -237,7 +237,7 @@ Partial Public Class ToolbarWindow
                                            frameReportedAttached = False
                                        End If
 
-                                       ActionRunner.Current.EraseAll(101)
+                                       ActionRunner.GetInstance().Execute(Evdenex.Board.EnumCommandString.HandUp)
                                    End Sub
     End Sub
 

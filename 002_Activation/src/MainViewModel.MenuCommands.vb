@@ -157,7 +157,7 @@ Partial Friend NotInheritable Class MainViewModel
         ' state. Yes marks the pages saved and No marks them unsaved. Cancel changes nothing. The
         ' application keeps running in all three cases.
         If AppState.IsLoaded Then
-            _drawingHost.kc()
+            _drawingHost.PrepareSavedStatePrompt()
             Dim dialog As IMessageDialog = MainController2.GetInstance().GetDialogManager().CreateMessageDialog(String.Format(UiHelpers.GetResourceString(StringDecoder.GetString(-2143490227)), StringDecoder.GetString(-2143486912)), UiHelpers.GetResourceString(StringDecoder.GetString(-2143490178)), DialogMode.YesNoCancel)
             dialog.YesText = UiHelpers.GetResourceString(StringDecoder.GetString(-2143490268))
             dialog.NoText = UiHelpers.GetResourceString(StringDecoder.GetString(-2143490241))
@@ -218,8 +218,8 @@ Partial Friend NotInheritable Class MainViewModel
     Private Sub RequestExit()
         Dim checker As New UpdateChecker()
         ' Exit only proceeds when the check returns True. The flagged call runs before Exit.
-        If checker.acf() Then
-            checker.acf(True)
+        If checker.CanUpdate() Then
+            checker.StartUpdater(True)
             [Exit]()
         End If
     End Sub
@@ -260,7 +260,7 @@ Partial Friend NotInheritable Class MainViewModel
     Private Sub SetDocumentSaved(flag As Boolean)
         ' Does nothing while no drawing host exists.
         If Not _drawingHost Is Nothing Then
-            _drawingHost.jz(IIf(flag, AppContext.PapersSavedState.Save, AppContext.PapersSavedState.UnSave))
+            _drawingHost.SetPapersSavedState(IIf(flag, AppContext.PapersSavedState.Save, AppContext.PapersSavedState.UnSave))
         End If
     End Sub
 
