@@ -12,7 +12,7 @@ namespace CommNamePipe
     {
         private NamedPipeServerStream _pipe;
         private readonly Encoding encoding = Encoding.Unicode;
-        private readonly AutoResetEvent mre = new AutoResetEvent(false);
+        private readonly AutoResetEvent readDone = new AutoResetEvent(false);
         private const int PipeInBufferSize = 4096;
         private const int PipeOutBufferSize = 65535;
         private readonly byte[] data = new byte[PipeInBufferSize];
@@ -47,7 +47,7 @@ namespace CommNamePipe
             try
             {
                 _pipe.BeginWaitForConnection(WaitForConnectionCallback, _pipe);
-                mre.WaitOne();
+                readDone.WaitOne();
             }
             catch (Exception ex)
             {
@@ -97,7 +97,7 @@ namespace CommNamePipe
             finally
             {
                 _pipe.Disconnect();
-                mre.Set();
+                readDone.Set();
             }
         }
 

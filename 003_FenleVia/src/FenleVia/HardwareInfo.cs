@@ -20,7 +20,7 @@ namespace FenleVia
             computer.Accept(updateVisitor);
 
             //找CPU
-            var temprature = string.Empty;
+            var temperature = string.Empty;
             foreach (var hardwareItem in computer.Hardware)
             {
                 if (hardwareItem.HardwareType == HardwareType.CPU)
@@ -29,15 +29,15 @@ namespace FenleVia
                     {
                         if (sensor.SensorType == SensorType.Temperature && sensor.Name == "CPU Package")
                         {
-                            temprature = sensor.Value.ToString();
+                            temperature = sensor.Value.ToString();
                         }
                     }
                 }
             }
 
-            if (!string.IsNullOrEmpty(temprature))
+            if (!string.IsNullOrEmpty(temperature))
             {
-                return temprature;
+                return temperature;
             }
 
             //找主板
@@ -51,13 +51,13 @@ namespace FenleVia
                         {
                             if (sensor.SensorType == SensorType.Temperature && sensor.Name == "CPU")
                             {
-                                temprature = sensor.Value.ToString();
+                                temperature = sensor.Value.ToString();
                             }
                         }
                     }
                 }
             }
-            return temprature;
+            return temperature;
         }
     }
 
