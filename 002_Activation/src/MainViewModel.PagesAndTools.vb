@@ -146,7 +146,7 @@ Partial Friend NotInheritable Class MainViewModel
                 ' react to the index change still see the old mode.
                 _inPageSelectMode = value
 
-                NotifyChanged(StringDecoder.GetString(-2143496409))
+                RaisePropertyChanged(StringDecoder.GetString(-2143496409))
 
             End If
         End Set

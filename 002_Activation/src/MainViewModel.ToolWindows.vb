@@ -395,7 +395,7 @@ Partial Friend NotInheritable Class MainViewModel
                 Return
             End If
             _dualScreenMode = value
-            OnPropertyChanged(NameOf(IsDualScreenMode))
+            RaisePropertyChanged(NameOf(IsDualScreenMode))
             ' Listeners are notified before the screen layout is changed.
             ApplyScreenMode(value)
         End Set
@@ -469,7 +469,7 @@ Partial Friend NotInheritable Class MainViewModel
         End Get
         Set(value As Boolean)
             _dualScreenAllowed = value
-            OnPropertyChanged(NameOf(CanDualScreenMode))
+            RaisePropertyChanged(NameOf(CanDualScreenMode))
             IDrawBoard.CanDualScreen = value
         End Set
     End Property

@@ -74,7 +74,7 @@ Friend NotInheritable Class UrlCatalog
         End Get
         Private Set(value As ObservableCollection(Of AppEntry))
             _notifyList = value
-            Notify("NotifyList")
+            RaisePropertyChanged("NotifyList")
         End Set
     End Property
 

@@ -1,8 +1,7 @@
 Imports System.ComponentModel
 Namespace Global.Evdenex.Ex.Commands
 ''' <summary>
-''' Base of the view models: raises PropertyChanged. RaisePropertyChanged, OnPropertyChanged, NotifyChanged and
-''' Notify are the names the view models call it by; all four do the same.
+''' Base of the view models: RaisePropertyChanged raises PropertyChanged.
 ''' </summary>
 Public MustInherit Class ViewModelBase
     Implements INotifyPropertyChanged
@@ -11,18 +10,6 @@ Public MustInherit Class ViewModelBase
 
     Protected Sub RaisePropertyChanged(propertyName As String)
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propertyName))
-    End Sub
-
-    Protected Sub OnPropertyChanged(propertyName As String)
-        RaisePropertyChanged(propertyName)
-    End Sub
-
-    Protected Sub NotifyChanged(propertyName As String)
-        RaisePropertyChanged(propertyName)
-    End Sub
-
-    Protected Sub Notify(propertyName As String)
-        RaisePropertyChanged(propertyName)
     End Sub
 End Class
 End Namespace
