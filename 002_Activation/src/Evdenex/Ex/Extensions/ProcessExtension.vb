@@ -17,8 +17,7 @@ Public Module ProcessExtension
     ''' </summary>
     Public Function GetCurrentRunningInstance() As Process
         Dim current As Process = Process.GetCurrentProcess()
-        Dim found As Process = FindProcessByFileName(current.MainModule.FileName, current.Id)
-        Return found
+        Return FindProcessByFileName(current.MainModule.FileName, current.Id)
     End Function
 
     ''' <summary>
