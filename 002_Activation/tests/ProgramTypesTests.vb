@@ -8,7 +8,7 @@ Public Class ProgramTypesTests
     Public Sub RestartEndsTheRunningInstanceOfTheFileAndStartsANewOne()
         Dim folder As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
         Directory.CreateDirectory(folder)
-        Dim program As String = Path.Combine(folder, "h13sleep")
+        Dim program As String = Path.Combine(folder, "restartsleep")
         File.Copy("/usr/bin/sleep", program)
         Dim info As New ProcessStartInfo(program, "30") With {.UseShellExecute = False}
         Dim first As Process = ProcessExtension.ReStartOneInstance(info)
