@@ -14,7 +14,7 @@ Friend Class AppSettings
     ''' <summary>
     ''' Hide ToolTip progress(Delay 2 seconds) -Common
     ''' </summary>
-    Public Shared ReadOnly SpareKey As String = "Progress.HideTooltip"
+    Public Shared ReadOnly ProgressHideTooltipKey As String = "Progress.HideTooltip"
 
     ''' <summary>
     ''' Default ImageType.
