@@ -35,7 +35,7 @@ Friend Module ResourceAccessor
     '''  使用此强类型资源类，为所有资源查找
     '''  重写当前线程的 CurrentUICulture 属性。
     '''</summary>
-    Friend Sub SetResourceCulture(a As Global.System.Globalization.CultureInfo)
-        resourceCulture = a
+    Friend Sub SetResourceCulture(value As Global.System.Globalization.CultureInfo)
+        resourceCulture = value
     End Sub
 End Module
