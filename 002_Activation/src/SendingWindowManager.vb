@@ -10,9 +10,9 @@ Imports Evdenex.Extend.BBT.Model
 ''' </summary>
 Friend NotInheritable Class SendingWindowManager
     Private Shared _Instance As SendingWindowManager
-    Private _AoocController As Evdenex.Extend.BBT.Controller.AppController
+    Private _AppController As Evdenex.Extend.BBT.Controller.AppController
     Private Sub New()
-        _AoocController = New Evdenex.Extend.BBT.Controller.AppController()
+        _AppController = New Evdenex.Extend.BBT.Controller.AppController()
     End Sub
     Public Shared Function GetInstance() As SendingWindowManager
         If (_Instance Is Nothing) Then
@@ -22,7 +22,7 @@ Friend NotInheritable Class SendingWindowManager
         Return _Instance
     End Function
     Public Function GetAppController() As Evdenex.Extend.BBT.Controller.AppController
-        Return _AoocController
+        Return _AppController
     End Function
 
     ''' <summary>
@@ -77,7 +77,7 @@ Friend NotInheritable Class SendingWindowManager
                     End If
                 Next
             End If
-            Dim oSend = New Evdenex.Extend.BBT.View.SendingWindow(_AoocController, kind, thumbnails.ToArray(), oStudentThumbnails, selectIndex)
+            Dim oSend = New Evdenex.Extend.BBT.View.SendingWindow(_AppController, kind, thumbnails.ToArray(), oStudentThumbnails, selectIndex)
             ' The dialog's SpecialAction leaves the current pen mode and then runs the auto-paste
             ' command for the sent file.
             AddHandler oSend.SpecialAction,
