@@ -12,11 +12,11 @@ Imports Evdenex.Ex.Extensions
 
 Public NotInheritable Class UiHelpers
     ''' <summary>
-    ''' Gives a's top-left corner in b's coordinates; TransformToVisual throws when the two visuals
+    ''' Gives element's top-left corner in relativeTo's coordinates; TransformToVisual throws when the two visuals
     ''' share no ancestor.
     ''' </summary>
-    Public Shared Function GetPositionRelativeTo(ByVal a As UIElement, ByVal b As Visual) As Point
-        Return a.TransformToVisual(b).Transform(New Point(0, 0))
+    Public Shared Function GetPositionRelativeTo(ByVal element As UIElement, ByVal relativeTo As Visual) As Point
+        Return element.TransformToVisual(relativeTo).Transform(New Point(0, 0))
     End Function
 
     Public Shared Sub DisableAltF4(win As Window)
@@ -159,12 +159,12 @@ Public NotInheritable Class UiHelpers
     ''' <summary>
     ''' 替换在Application.Current.Resources中查找指定资源
     ''' </summary>
-    ''' <param name="oldValue"></param>
+    ''' <param name="resourceKey"></param>
     ''' <param name="newValue"></param>
-    Friend Shared Sub SetResourceValue(oldValue As Object, newValue As Object)
+    Friend Shared Sub SetResourceValue(resourceKey As Object, newValue As Object)
         ' Only keys already present are replaced; an absent key is not added.
-        If Not Application.Current Is Nothing AndAlso Application.Current.Resources.Contains(oldValue) Then
-            Application.Current.Resources(oldValue) = newValue
+        If Not Application.Current Is Nothing AndAlso Application.Current.Resources.Contains(resourceKey) Then
+            Application.Current.Resources(resourceKey) = newValue
         End If
     End Sub
 
