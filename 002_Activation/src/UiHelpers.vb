@@ -66,11 +66,7 @@ Public NotInheritable Class UiHelpers
                                                     Board.Core.ConstValue.BMP, Board.Core.ConstValue.XIAOTIE,
                                                     Board.Core.ConstValue.SVG})
         ' A match needs a list entry equal to the lower-cased extension, leading dot included.
-        If oImgLst.Contains(file.Extension.ToLower()) Then
-            Return True
-        Else
-            Return False
-        End If
+        Return oImgLst.Contains(file.Extension.ToLower())
     End Function
 
     ''' <summary>
@@ -81,11 +77,7 @@ Public NotInheritable Class UiHelpers
     Public Shared Function IsAudioFile(sourcePath As String) As Boolean
         Dim file As New FileInfo(sourcePath)
         Dim oAudioLst As New ArrayList(New String() {Board.Core.ConstValue.MP3, Board.Core.ConstValue.WAV, Board.Core.ConstValue.WMA})
-        If oAudioLst.Contains(file.Extension.ToLower()) Then
-            Return True
-        Else
-            Return False
-        End If
+        Return oAudioLst.Contains(file.Extension.ToLower())
     End Function
 
 
@@ -98,11 +90,7 @@ Public NotInheritable Class UiHelpers
         Dim file As New FileInfo(sourcePath)
         Dim oVideoLst As New ArrayList(New String() {Board.Core.ConstValue.MP4, Board.Core.ConstValue.AVI, Board.Core.ConstValue.WMV, Board.Core.ConstValue.FLV, Board.Core.ConstValue.MKV,
                                                      Board.Core.ConstValue.MPEG, Board.Core.ConstValue.MPG, Board.Core.ConstValue.TS, Board.Core.ConstValue.RMVB})
-        If oVideoLst.Contains(file.Extension.ToLower()) Then
-            Return True
-        Else
-            Return False
-        End If
+        Return oVideoLst.Contains(file.Extension.ToLower())
     End Function
 
     ''' <summary>
@@ -113,11 +101,7 @@ Public NotInheritable Class UiHelpers
     Public Shared Function IsPptFile(sourcePath As String) As Boolean
         Dim file As New FileInfo(sourcePath)
         Dim oPPTLst As New ArrayList(New String() {Board.Core.ConstValue.PPT, Board.Core.ConstValue.PPTX})
-        If oPPTLst.Contains(file.Extension.ToLower()) Then
-            Return True
-        Else
-            Return False
-        End If
+        Return oPPTLst.Contains(file.Extension.ToLower())
     End Function
 
     ''' <summary>
