@@ -304,7 +304,7 @@ Public NotInheritable Class UiHelpers
     Public Shared Sub RunDelayed(ms As Integer, act As System.Action)
         ' The wait runs on a pool thread, and act usually runs on one too, so UI work inside act
         ' must go through the Dispatcher; exceptions from act stay in the returned task.
-        Dim ootd = Task.Factory.StartNew(Sub() System.Threading.Thread.Sleep(ms)).ContinueWith(Sub(t) act())
+        Task.Factory.StartNew(Sub() System.Threading.Thread.Sleep(ms)).ContinueWith(Sub(t) act())
     End Sub
 
 End Class
