@@ -430,14 +430,14 @@ Partial Public NotInheritable Class PageToolbar
             ' Each TextSet is read as follows: the first value is an executable path relative
             ' to the base folder, the second is the icon file, the third holds the arguments,
             ' and the fourth is the tooltip.
-            For Each item As TextSet In store.LoadNotes()
+            For Each item As TextSet In store.LoadExternalTools()
                 ' A non-BitmapImage result makes this cast throw. The outer Catch then stops
                 ' adding the remaining tools but keeps those already added.
-                Dim icon As BitmapImage = CType(UiHelpers.LoadBitmapResized(item.GetSecond(), -1, -1), BitmapImage)
+                Dim icon As BitmapImage = CType(UiHelpers.LoadBitmapResized(item.GetIconPath(), -1, -1), BitmapImage)
                 icon.Freeze()
                 Dim toolButton As New Evdenex.Controls.SplitButtonWithPopupList.SplitButtonWithPopupList() With {
                     .Mode = CType(2, Evdenex.Controls.SplitButtonWithPopupList.SplitButtonMode),
-                    .ToolTip = item.GetFourth(),
+                    .ToolTip = item.GetToolTip(),
                     .Tag = item,
                     .Content = New Image() With {.Source = icon}}
                 AddHandler toolButton.Click, Sub(sender As Object, e As RoutedEventArgs)
@@ -445,7 +445,7 @@ Partial Public NotInheritable Class PageToolbar
                                                      Dim tool As TextSet = CType(CType(sender, Button).Tag, TextSet)
                                                      ' A failed launch is ignored, so clicking a tool
                                                      ' whose executable is missing does nothing.
-                                                     Process.Start(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, tool.GetFirst()), tool.GetThird())
+                                                     Process.Start(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, tool.GetProgramPath()), tool.GetArguments())
                                                  Catch
                                                  End Try
                                              End Sub

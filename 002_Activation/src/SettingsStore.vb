@@ -290,25 +290,25 @@ Public NotInheritable Class SettingsStore
         Return result
     End Function
 
-    Public Function LoadNotes() As List(Of TextSet)
-        Dim notes As New List(Of TextSet)()
+    Public Function LoadExternalTools() As List(Of TextSet)
+        Dim tools As New List(Of TextSet)()
         Dim table As DataTable
         Try
             table = ExecuteQuery(StringDecoder.GetString(-2143487155))
             For Each row As DataRow In table.Rows
-                Dim note As New TextSet()
+                Dim tool As New TextSet()
                 ' IIf evaluates both branches. That is harmless here, because reading a NULL cell
                 ' returns DBNull without throwing. NULL columns become empty strings.
-                note.SetFirst(CStr(IIf(row.IsNull(StringDecoder.GetString(-2143487117)), String.Empty, row(StringDecoder.GetString(-2143487117)))))
-                note.SetSecond(CStr(IIf(row.IsNull(StringDecoder.GetString(-2143487106)), String.Empty, row(StringDecoder.GetString(-2143487106)))))
-                note.SetThird(CStr(IIf(row.IsNull(StringDecoder.GetString(-2143487227)), String.Empty, row(StringDecoder.GetString(-2143487227)))))
-                note.SetFourth(CStr(IIf(row.IsNull(StringDecoder.GetString(-2143487484)), String.Empty, row(StringDecoder.GetString(-2143487484)))))
-                notes.Add(note)
+                tool.SetProgramPath(CStr(IIf(row.IsNull(StringDecoder.GetString(-2143487117)), String.Empty, row(StringDecoder.GetString(-2143487117)))))
+                tool.SetIconPath(CStr(IIf(row.IsNull(StringDecoder.GetString(-2143487106)), String.Empty, row(StringDecoder.GetString(-2143487106)))))
+                tool.SetArguments(CStr(IIf(row.IsNull(StringDecoder.GetString(-2143487227)), String.Empty, row(StringDecoder.GetString(-2143487227)))))
+                tool.SetToolTip(CStr(IIf(row.IsNull(StringDecoder.GetString(-2143487484)), String.Empty, row(StringDecoder.GetString(-2143487484)))))
+                tools.Add(tool)
             Next
         Catch ex As Exception
 
         End Try
-        Return notes
+        Return tools
     End Function
 
     Private Shared Function EscapeSql(ByVal value As String) As String

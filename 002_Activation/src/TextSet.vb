@@ -1,40 +1,40 @@
 Public Structure TextSet
 
-    Private _first As String
-    Private _second As String
-    Private _third As String
-    Private _fourth As String
+    Private _programPath As String
+    Private _iconPath As String
+    Private _arguments As String
+    Private _toolTip As String
 
-    Public Function GetFirst() As String
-        Return _first
+    Public Function GetProgramPath() As String
+        Return _programPath
     End Function
 
-    Public Sub SetFirst(value As String)
-        _first = value
+    Public Sub SetProgramPath(value As String)
+        _programPath = value
     End Sub
 
-    Public Function GetSecond() As String
-        Return _second
+    Public Function GetIconPath() As String
+        Return _iconPath
     End Function
 
-    Public Sub SetSecond(value As String)
-        _second = value
+    Public Sub SetIconPath(value As String)
+        _iconPath = value
     End Sub
 
-    Public Function GetThird() As String
-        Return _third
+    Public Function GetArguments() As String
+        Return _arguments
     End Function
 
-    Public Sub SetThird(value As String)
-        _third = value
+    Public Sub SetArguments(value As String)
+        _arguments = value
     End Sub
 
-    Public Function GetFourth() As String
-        Return _fourth
+    Public Function GetToolTip() As String
+        Return _toolTip
     End Function
 
-    Public Sub SetFourth(value As String)
-        _fourth = value
+    Public Sub SetToolTip(value As String)
+        _toolTip = value
     End Sub
 
 End Structure 'TextSet
