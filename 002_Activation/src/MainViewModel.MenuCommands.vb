@@ -230,7 +230,7 @@ Partial Friend NotInheritable Class MainViewModel
         ' instead. An empty stored value also keeps the built-in page.
         Try
             Dim store As New SettingsStore()
-            Dim value As String = store.GetSeptenaryValue()
+            Dim value As String = store.GetStartPage()
             If Not String.IsNullOrEmpty(value) Then
                 startPage = value
             End If

@@ -68,7 +68,7 @@ Public NotInheritable Class SettingsStore
         Return ReadSetting(StringDecoder.GetString(-2143487950))
     End Function
 
-    Public Function GetSeptenaryValue() As String
+    Public Function GetStartPage() As String
         Return ReadSetting(StringDecoder.GetString(-2143487549))
     End Function
 
