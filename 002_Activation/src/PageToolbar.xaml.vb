@@ -426,7 +426,7 @@ Partial Public NotInheritable Class PageToolbar
         Dim store As SettingsStore = Nothing
         Try
             store = New SettingsStore()
-            btnSendPage.Visibility = IIf(store.ReadFlagC(), Visibility.Visible, Visibility.Collapsed)
+            btnSendPage.Visibility = IIf(store.ReadSendPageFlag(), Visibility.Visible, Visibility.Collapsed)
             ' Each TextSet is read as follows: the first value is an executable path relative
             ' to the base folder, the second is the icon file, the third holds the arguments,
             ' and the fourth is the tooltip.

@@ -102,7 +102,7 @@ Public NotInheritable Class SettingsStore
         Return value
     End Function
 
-    Public Function ReadFlagC() As Boolean
+    Public Function ReadSendPageFlag() As Boolean
         Dim value As Boolean = False
         Try
             value = CBool(ReadSetting(StringDecoder.GetString(-2143487578)))
