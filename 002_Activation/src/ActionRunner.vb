@@ -100,7 +100,7 @@ Friend NotInheritable Class ActionRunner
                     MainViewModel.Current.SetDrawingTool(ToolType.Eraser, False)
                     MainViewModel.Current.IDrawBoard.IsMultiTouching = True
                 Case EnumCommandString.HandUp
-                    AppState.DisplayMode = EraseState.None
+                    AppState.PalmEraseState = EraseState.None
                     MainViewModel.Current.SetPrevTool()
                     MainViewModel.Current.IDrawBoard.IsMultiTouching = False
             End Select

@@ -17,7 +17,7 @@ Friend NotInheritable Class AppState
     Public Shared IsDirty As Boolean = False
     Public Shared WindowRect As Rect
     Public Shared IsReady As Boolean = False
-    Public Shared DisplayMode As EraseState = EraseState.None
+    Public Shared PalmEraseState As EraseState = EraseState.None
     Public Shared SettingsFilePath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, StringDecoder.GetString(-2143488814))
     Public Shared InputMode As PalmRejectionMode = PalmRejectionMode.Disable
     Public Shared HandSize As HandSizeInfo = New HandSizeInfo() With {

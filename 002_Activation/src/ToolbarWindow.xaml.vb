@@ -77,13 +77,13 @@ Partial Public Class ToolbarWindow
                                     'i1
                                     If point.Size.Width > 150 OrElse point.Size.Height > 160 Then
                                         palmTouchId = point.TouchDevice.Id
-                                        AppState.DisplayMode = EraseState.Erasing
+                                        AppState.PalmEraseState = EraseState.Erasing
                                         ActionRunner.GetInstance().Execute(Evdenex.Board.EnumCommandString.MultiTouch)
                                         MainViewModel.Current.IDrawBoard.EraseSize = New Size(88, 88)
                                         isPalmDown = True
                                     ElseIf point.Size.Width > 110 OrElse point.Size.Height > 120 Then
                                         palmTouchId = point.TouchDevice.Id
-                                        AppState.DisplayMode = EraseState.Erasing
+                                        AppState.PalmEraseState = EraseState.Erasing
                                         ActionRunner.GetInstance().Execute(Evdenex.Board.EnumCommandString.MultiTouch)
                                         MainViewModel.Current.IDrawBoard.EraseSize = New Size(44, 44)
                                         isPalmDown = True
@@ -94,7 +94,7 @@ Partial Public Class ToolbarWindow
                                     ' 80x80 eraser.
                                     If (point.Size.Width > AppState.HandSize.FistSize.Width AndAlso point.Size.Height > AppState.HandSize.FistSize.Height) Then
                                         palmTouchId = point.TouchDevice.Id
-                                        AppState.DisplayMode = EraseState.Erasing
+                                        AppState.PalmEraseState = EraseState.Erasing
                                         ActionRunner.GetInstance().Execute(Evdenex.Board.EnumCommandString.MultiTouch)
                                         If point.Size.Width > AppState.HandSize.PalmSize.Width AndAlso point.Size.Height > AppState.HandSize.PalmSize.Height Then
                                             MainViewModel.Current.IDrawBoard.EraseSize = AppState.HandSize.PalmSize
@@ -116,7 +116,7 @@ Partial Public Class ToolbarWindow
                                     Return
                                 End If
                             Else
-                                AppState.DisplayMode = EraseState.None
+                                AppState.PalmEraseState = EraseState.None
                             End If
                         End If
                     End If
