@@ -30,7 +30,7 @@ Friend NotInheritable Class AppState
     Public Shared IsDragging As Boolean = False
     Public Shared IsRecording As Boolean = False
     Public Shared IsCapturing As Boolean = False
-    Public Shared IsConfirmed As Boolean? = Nothing
+    Public Shared IsInkAnalysisSupported As Boolean? = Nothing
     Public Shared IsEnabled As Boolean = False
     Public Shared SelectedIds As New List(Of Integer)()
     Public Shared Counter As Integer = 0

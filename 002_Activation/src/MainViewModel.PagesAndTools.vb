@@ -382,19 +382,19 @@ Partial Friend NotInheritable Class MainViewModel
 
             Case ToolType.InkAnalysis
                 ' Ink analysis support is checked only once, and the result is kept in
-                ' AppState.IsConfirmed, where Nothing means not yet checked. The "not supported"
+                ' AppState.IsInkAnalysisSupported, where Nothing means not yet checked. The "not supported"
                 ' notice therefore appears only on the first attempt. Later selections do nothing
                 ' without any message.
-                If AppState.IsConfirmed.HasValue = False Then
-                    AppState.IsConfirmed = CType(Evdenex.DrawingLib.Controls.InkAnalysisInkCanvas.IsSupportInkAnalysis(), Boolean?)
-                    If AppState.IsConfirmed.Value = False Then
+                If AppState.IsInkAnalysisSupported.HasValue = False Then
+                    AppState.IsInkAnalysisSupported = CType(Evdenex.DrawingLib.Controls.InkAnalysisInkCanvas.IsSupportInkAnalysis(), Boolean?)
+                    If AppState.IsInkAnalysisSupported.Value = False Then
                         MainController2.GetInstance().NotifyWithKind(UiHelpers.GetResourceString(StringDecoder.GetString(-2143496386)), String.Empty, 2)
                     End If
                 End If
 
                 ' Value is always set at this point, either by the check above or by an earlier
                 ' call.
-                If AppState.IsConfirmed.Value = True Then
+                If AppState.IsInkAnalysisSupported.Value = True Then
                     _drawingBoard.CurrentTool = ToolType.InkAnalysis
                     MainController2.GetInstance().NotifyWithKind(UiHelpers.GetResourceString(StringDecoder.GetString(-2143498020)), String.Empty, 2)
                 End If
