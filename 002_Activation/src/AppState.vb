@@ -13,7 +13,7 @@ Friend NotInheritable Class AppState
     Public Shared CacheFiles As CacheFilesManager
     Public Shared IsLoaded As Boolean = False
     Public Shared IsClosing As Boolean = False
-    Public Shared SessionId As String
+    Public Shared ScreenCaptureFile As String
     Public Shared IsDirty As Boolean = False
     Public Shared WindowRect As Rect
     Public Shared IsReady As Boolean = False

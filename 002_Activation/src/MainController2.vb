@@ -246,8 +246,8 @@ Partial Friend NotInheritable Class MainController2
                                      Dim contents = ScreenShot.ToBytes(bitmap, AppSettings.Current.Images_DefaultExtension)
                                      bitmap.Dispose()
                                      ' Unlike CaptureToCache, this stores the cache file name in
-                                     ' AppState.SessionId instead of returning it.
-                                     AppState.SessionId = CacheFilesManager.SaveFileWithHashName(contents, AppState.CacheFiles.CacheFolder, AppSettings.Current.Images_DefaultExtension)
+                                     ' AppState.ScreenCaptureFile instead of returning it.
+                                     AppState.ScreenCaptureFile = CacheFilesManager.SaveFileWithHashName(contents, AppState.CacheFiles.CacheFolder, AppSettings.Current.Images_DefaultExtension)
                                  End Sub)
     End Sub
 
@@ -350,7 +350,7 @@ Partial Friend NotInheritable Class MainController2
                 Forms.MessageBox.Show(ex.Message, UiHelpers.GetResourceString("恢复失败"))
             End Try
         Else
-            ' The capture runs before the first page is added, so AppState.SessionId has been set
+            ' The capture runs before the first page is added, so AppState.ScreenCaptureFile has been set
             ' by the time PageAddCommand executes.
             DispatcherHelper.DoEvents()
             CaptureScreen()

@@ -632,12 +632,12 @@ Partial Friend NotInheritable Class MainViewModel
                             Dim bgg = bg
                             ' When no background is passed, the board's default background is
                             ' used. Image-file backgrounds have their ImageURIString set to
-                            ' the session id.
+                            ' the screen capture file.
                             If bgg Is Nothing Then
                                 bgg = IDrawBoard.DefaultBackground
                             End If
                             If IsNothing(bgg) = False AndAlso bgg.Type = Evdenex.DrawingInterface.BgType.ImageFileBase Then
-                                bgg.ImageURIString = AppState.SessionId
+                                bgg.ImageURIString = AppState.ScreenCaptureFile
                             End If
 
                             Dim asDualScreen = False

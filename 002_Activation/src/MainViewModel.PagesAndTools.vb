@@ -506,7 +506,7 @@ Partial Friend NotInheritable Class MainViewModel
                 Bg = New PaperBackground() With {.Type = BgType.NoBg, .ColorString = System.Windows.Media.Color.FromArgb(0, 255, 255, 255).ToString}
 
             Case StringDecoder.GetString(-2143498089)
-                Bg = New PaperBackground() With {.Type = BgType.UserDefinedImage, .PicturePosition = PicturePositionEnum.Stretch, .ImageURIString = AppState.SessionId}
+                Bg = New PaperBackground() With {.Type = BgType.UserDefinedImage, .PicturePosition = PicturePositionEnum.Stretch, .ImageURIString = AppState.ScreenCaptureFile}
 
             Case StringDecoder.GetString(-2143498072)
                 Bg = New PaperBackground() With {.Type = BgType.SolidColor, .ColorString = System.Windows.Media.Colors.White.ToString}
@@ -543,10 +543,10 @@ Partial Friend NotInheritable Class MainViewModel
                                                                                       Try
                                                                                           Dim Back = bg
                                                                                           ' A user-defined image background is always
-                                                                                          ' re-pointed to the current SessionId, whatever
+                                                                                          ' re-pointed to the current ScreenCaptureFile, whatever
                                                                                           ' string it arrived with.
                                                                                           If Back.Type = BgType.UserDefinedImage Then
-                                                                                              Back.ImageURIString = AppState.SessionId
+                                                                                              Back.ImageURIString = AppState.ScreenCaptureFile
                                                                                           End If
 
                                                                                           ' The order matters here. The page background is set

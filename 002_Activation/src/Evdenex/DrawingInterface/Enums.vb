@@ -74,7 +74,7 @@ Public Enum BgType
     Image
     ImgUri
     ImgFile
-    ''' <summary>The screen capture of the session; PageAddCommand points it at AppState.SessionId.</summary>
+    ''' <summary>The screen capture of the session; PageAddCommand points it at AppState.ScreenCaptureFile.</summary>
     ImageFileBase
     ''' <summary>The page that MainController2 adds over a fresh screen capture: the same kind.</summary>
     Automaric = ImageFileBase
