@@ -27,7 +27,7 @@ Friend NotInheritable Class AppState
         .MaxSize = New Size(2000, 2000)
     }
     Public Shared PenSize As Size = New Size(5, 9)
-    Public Shared IsDragging As Boolean = False
+    Public Shared IsFinePenTouch As Boolean = False
     Public Shared IsRecording As Boolean = False
     Public Shared IsCapturing As Boolean = False
     Public Shared IsInkAnalysisSupported As Boolean? = Nothing

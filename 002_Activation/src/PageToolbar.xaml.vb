@@ -565,10 +565,10 @@ Partial Public NotInheritable Class PageToolbar
     Private Sub LoadSplitButtonList()
         AddHandler Me.btnBrushColor.PreviewTouchDown, Sub(sender As Object, e As TouchEventArgs)
                                                           Dim s = e.GetTouchPoint(Nothing).Size
-                                                          ' AppState.IsDragging carries the fine-pen decision
+                                                          ' AppState.IsFinePenTouch carries the fine-pen decision
                                                           ' from this touch to the next preview colour.
                                                           ' SelectedColorChanged clears it again.
-                                                          AppState.IsDragging = AppSettings.Current.FinePenEnabled AndAlso
+                                                          AppState.IsFinePenTouch = AppSettings.Current.FinePenEnabled AndAlso
                                                               MainViewModel.Current.IDrawBoard.CurrentTool = ToolType.brush AndAlso
                                                               Evdenex.Ex.Extensions.SizeExtension.In(s, AppState.PenSize)
                                                       End Sub
@@ -584,7 +584,7 @@ Partial Public NotInheritable Class PageToolbar
                                                Else
                                                    ' Only a touch that passed the size test above sends
                                                    ' the colour to the fine pen.
-                                                   If AppState.IsDragging Then
+                                                   If AppState.IsFinePenTouch Then
                                                        MainViewModel.Current.IDrawBoard.FinePenColor = c
                                                    Else
                                                        MainViewModel.Current.IDrawBoard.StrokeColor = c
@@ -594,7 +594,7 @@ Partial Public NotInheritable Class PageToolbar
         AddHandler ap.SelectedColorChanged, Sub(oldColor As Color, newColor As Color)
                                                 MainViewModel.Current.IDrawBoard.IsPreviewState = False
 
-                                                AppState.IsDragging = False
+                                                AppState.IsFinePenTouch = False
                                             End Sub
         ap.SelectedColor = Colors.Blue
         AddHandler Me.btnOpacity.Click, Sub()
