@@ -28,7 +28,7 @@ Friend NotInheritable Class AppState
     }
     Public Shared PenSize As Size = New Size(5, 9)
     Public Shared IsFinePenTouch As Boolean = False
-    Public Shared IsRecording As Boolean = False
+    Public Shared RemoveEmptyPagesOnSave As Boolean = False
     Public Shared IsCapturing As Boolean = False
     Public Shared IsInkAnalysisSupported As Boolean? = Nothing
     Public Shared IsEnabled As Boolean = False

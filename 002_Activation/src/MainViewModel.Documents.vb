@@ -717,8 +717,8 @@ Partial Friend NotInheritable Class MainViewModel
         Friend Sub SaveAndNotify()
             Try
                 Owner._drawingBoard.HideUI(True)
-                If AppState.IsRecording Then
-                    ' Empty pages are removed only while recording.
+                If AppState.RemoveEmptyPagesOnSave Then
+                    ' Empty pages are removed only when the confirmation's checkbox was set.
                     Owner.RemoveEmptyPages()
                 End If
                 Owner._drawingBoard.FileSavePackage(FilePathToSave, Owner.GetSelectedPages(), False)

@@ -108,11 +108,11 @@ Partial Friend NotInheritable Class MainViewModel
                     list.Add(ii)
                 End If
             Next
-            ' RemovePapers is called even when the list is empty, and the recording flag below is
+            ' RemovePapers is called even when the list is empty, and the RemoveEmptyPagesOnSave flag below is
             ' cleared in either case.
             RemovePapers(list.ToArray, False)
             '清除标识
-            AppState.IsRecording = False
+            AppState.RemoveEmptyPagesOnSave = False
         End If
     End Sub
 

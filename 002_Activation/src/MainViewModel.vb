@@ -207,9 +207,9 @@ Partial Friend NotInheritable Class MainViewModel
             dlg.ShowDialog()
             Select Case dlg.GetResult()
                 Case MessageBoxResult.Yes
-                    ' The checkbox state is stored in AppState.IsRecording, which SaveFile reads
+                    ' The checkbox state is stored in AppState.RemoveEmptyPagesOnSave, which SaveFile reads
                     ' to decide whether empty pages are removed before saving.
-                    AppState.IsRecording = dlg.GetIsChecked()
+                    AppState.RemoveEmptyPagesOnSave = dlg.GetIsChecked()
                     ' The action is handed to SaveFile rather than run here. So if the user
                     ' cancels the save-path dialog, the action does not run either.
                     SaveFile(a)
@@ -273,7 +273,7 @@ Partial Friend NotInheritable Class MainViewModel
 
             Try
                 ' Empty pages are removed only when the confirmation's checkbox was set.
-                If AppState.IsRecording Then RemoveEmptyPages()
+                If AppState.RemoveEmptyPagesOnSave Then RemoveEmptyPages()
                 _drawingBoard.FileSavePackage(state.FilePathToSave, GetSelectedPages(), False)
                 ' FileName changes only after FileSavePackage returns without throwing. A failed
                 ' first save leaves the name empty, so the next save asks for a path again.
