@@ -18,7 +18,7 @@ Friend NotInheritable Class AppState
     Public Shared WindowRect As Rect
     Public Shared IsReady As Boolean = False
     Public Shared PalmEraseState As EraseState = EraseState.None
-    Public Shared SettingsFilePath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, StringDecoder.GetString(-2143488814))
+    Public Shared MaterialLibraryFolderPath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, StringDecoder.GetString(-2143488814))
     Public Shared InputMode As PalmRejectionMode = PalmRejectionMode.Disable
     Public Shared HandSize As HandSizeInfo = New HandSizeInfo() With {
         .IconSize = New Size(40, 40),

@@ -577,7 +577,7 @@ Partial Friend NotInheritable Class MainViewModel
                 _moreBackgroundCmd = New DelegateCommand(Of Object)(Sub(value)
                                                                         Dim tbtn = SplitButtonExtension.FindAncestor(CType(value, DependencyObject))
                                                                         Dim DeafultBgColor As New PaperBackgroundPicker()
-                                                                        DeafultBgColor.InitialDirectory(AppState.SettingsFilePath)
+                                                                        DeafultBgColor.InitialDirectory(AppState.MaterialLibraryFolderPath)
                                                                         ' The picker opens preset to the current page's
                                                                         ' background.
                                                                         DeafultBgColor.ApplyBackground(_drawingBoard.DrawingPapers.CurrentPaper.BG)
@@ -731,7 +731,7 @@ Partial Friend NotInheritable Class MainViewModel
                                                                      openfile.Title = UiHelpers.GetResourceString(StringDecoder.GetString(-2143494569))
 
                                                                      openfile.Filter = StringDecoder.GetString(-2143492786)
-                                                                     openfile.InitialDirectory = AppState.SettingsFilePath + StringDecoder.GetString(-2143494542)
+                                                                     openfile.InitialDirectory = AppState.MaterialLibraryFolderPath + StringDecoder.GetString(-2143494542)
 
                                                                      If openfile.ShowDialog() = True Then
                                                                          Try
@@ -830,7 +830,7 @@ Partial Friend NotInheritable Class MainViewModel
                                                                    openfile.Title = UiHelpers.GetResourceString(StringDecoder.GetString(-2143494531))
 
                                                                    openfile.Filter = StringDecoder.GetString(-2143492786)
-                                                                   openfile.InitialDirectory = AppState.SettingsFilePath + StringDecoder.GetString(-2143494630)
+                                                                   openfile.InitialDirectory = AppState.MaterialLibraryFolderPath + StringDecoder.GetString(-2143494630)
 
                                                                    If openfile.ShowDialog() = True Then
                                                                        Try

@@ -1753,11 +1753,11 @@ Partial Public NotInheritable Class PageToolbar
                 End If
                 Dim ff As String = uKey.GetValue(StringDecoder.GetString(-2143488814)).ToString
                 ' The registry value replaces the library root only when that folder exists. It
-                ' also becomes AppState.SettingsFilePath. Otherwise the folder under the base
+                ' also becomes AppState.MaterialLibraryFolderPath. Otherwise the folder under the base
                 ' directory is kept.
                 If Directory.Exists(ff) Then
                     Me.materialLibraryFolderPath = ff
-                    AppState.SettingsFilePath = Me.materialLibraryFolderPath
+                    AppState.MaterialLibraryFolderPath = Me.materialLibraryFolderPath
                 End If
             End Using
         Catch
