@@ -233,7 +233,7 @@ Public NotInheritable Class LauncherApplication
             ' Each helper process first gets a polite close, then 500 ms to exit, then is
             ' killed. Errors are caught per process, so one process that has already exited
             ' does not stop the rest.
-            For Each pId As Integer In AppState.SelectedIds
+            For Each pId As Integer In AppState.HelperProcessIds
                 Try
                     Dim Proc As Process = Process.GetProcessById(pId)
                     If Proc IsNot Nothing Then

@@ -32,7 +32,7 @@ Friend NotInheritable Class AppState
     Public Shared IsCapturing As Boolean = False
     Public Shared IsInkAnalysisSupported As Boolean? = Nothing
     Public Shared IsEnabled As Boolean = False
-    Public Shared SelectedIds As New List(Of Integer)()
+    Public Shared HelperProcessIds As New List(Of Integer)()
     Public Shared Counter As Integer = 0
     Public Shared Flow As FlowDirection = FlowDirection.LeftToRight
 End Class

@@ -1842,8 +1842,8 @@ Partial Public NotInheritable Class PageToolbar
     Private Sub StartStickers(ByVal sender As Object, ByVal e As RoutedEventArgs)
         Dim proSsnapFromScreen As Process = Evdenex.Ex.Extensions.ProcessExtension.ReStartOneInstance(New ProcessStartInfo(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, StringDecoder.GetString(-2143500370)), StringDecoder.GetString(-2143500353) & LanguageManager.Current.CurrentCultureLanguage))
         ' The process ID is recorded once, even when the same instance is returned again.
-        If Not AppState.SelectedIds.Contains(proSsnapFromScreen.Id) Then
-            AppState.SelectedIds.Add(proSsnapFromScreen.Id)
+        If Not AppState.HelperProcessIds.Contains(proSsnapFromScreen.Id) Then
+            AppState.HelperProcessIds.Add(proSsnapFromScreen.Id)
         End If
 
         MainController2.GetInstance().SetMode(DisplayMode.Desktop)
