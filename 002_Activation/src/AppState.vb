@@ -11,7 +11,7 @@ Friend NotInheritable Class AppState
     Public Shared LastMessage As String
     Public Shared IsBusy As Boolean = False
     Public Shared CacheFiles As CacheFilesManager
-    Public Shared IsLoaded As Boolean = False
+    Public Shared IsSlideshowLoaded As Boolean = False
     Public Shared IsClosing As Boolean = False
     Public Shared ScreenCaptureFile As String
     Public Shared IsDirty As Boolean = False

@@ -620,8 +620,8 @@ Partial Friend NotInheritable Class MainController2
 
         If (Me.mDrawingBoardUI.GetWindowMode() = ToolbarWindow.WindowMode.HomeScreen) Then
             ' The window is topmost while it is shown and activated. In HomeScreen mode it then
-            ' stays topmost only if AppState.IsLoaded is set.
-            Me.mDrawingBoardUI.Topmost = AppState.IsLoaded
+            ' stays topmost only if AppState.IsSlideshowLoaded is set.
+            Me.mDrawingBoardUI.Topmost = AppState.IsSlideshowLoaded
         End If
 
         For Each childWindow As Window In ChildWindows
@@ -792,10 +792,10 @@ Partial Friend NotInheritable Class MainController2
                             Exit For
                         End If
                     Next
-                    ' A page is added only when the app is not suppressed, AppState.IsLoaded is
+                    ' A page is added only when the app is not suppressed, AppState.IsSlideshowLoaded is
                     ' False and the overlay exists. Normal adds a screenshot page plus the copied
                     ' strokes, Whiteboard adds a white page, and Screen adds none.
-                    If Not mIsSuppressed AndAlso Not AppState.IsLoaded AndAlso mDrawingBoardFullScreenHostUI IsNot Nothing Then
+                    If Not mIsSuppressed AndAlso Not AppState.IsSlideshowLoaded AndAlso mDrawingBoardFullScreenHostUI IsNot Nothing Then
                         Me.CaptureScreen()
                         If Me.mDrawingPaperPageAddType = PageAction.Normal Then
                             MainViewModel.Current.PageAddCommand.Execute(New PaperBackground() With {.Type = BgType.Automaric, .PicturePosition = PicturePositionEnum.Fill})
@@ -843,7 +843,7 @@ Partial Friend NotInheritable Class MainController2
                                              Me.mDrawingBoardUI.Topmost = True
                                              Me.mDrawingBoardUI.Activate()
                                              If (Me.mDrawingBoardUI.GetWindowMode() = ToolbarWindow.WindowMode.HomeScreen) Then
-                                                 Me.mDrawingBoardUI.Topmost = AppState.IsLoaded
+                                                 Me.mDrawingBoardUI.Topmost = AppState.IsSlideshowLoaded
                                              End If
                                          End If
                                      End Sub

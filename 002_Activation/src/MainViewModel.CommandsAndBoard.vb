@@ -29,7 +29,7 @@ Partial Friend NotInheritable Class MainViewModel
                             PlaySlideshowFile(dlg.FileName)
                         End If
                     End Sub,
-                    Function() AppState.IsLoaded = False AndAlso Evdenex.OfficeAddIn.SlideshowHelperExtentions.IsAvailable)
+                    Function() AppState.IsSlideshowLoaded = False AndAlso Evdenex.OfficeAddIn.SlideshowHelperExtentions.IsAvailable)
             End If
             Return _lassoCommand
         End Get
@@ -42,7 +42,7 @@ Partial Friend NotInheritable Class MainViewModel
     ''' <param name="filename">The file to open and be played.</param>
     Friend Sub PlaySlideshowFile(filename As String)
         ' Does nothing when a slideshow is already loaded or the file does not exist.
-        If AppState.IsLoaded = False AndAlso IO.File.Exists(filename) Then
+        If AppState.IsSlideshowLoaded = False AndAlso IO.File.Exists(filename) Then
             ' The current dual-screen mode is stored here and restored in the
             ' AlreadyInitialized branch below. The slideshow session can therefore change
             ' IsDualScreenMode without losing the user's setting.
@@ -54,7 +54,7 @@ Partial Friend NotInheritable Class MainViewModel
             _drawingHost.Initialize(
                 Sub(reason)
                     If reason = SlideshowState.Success Then
-                        AppState.IsLoaded = True
+                        AppState.IsSlideshowLoaded = True
 
                         ' The overview canvas is hidden from a background thread through
                         ' Dispatcher.Invoke. This queues the change on the UI thread to run
@@ -72,7 +72,7 @@ Partial Friend NotInheritable Class MainViewModel
                         MainController2.GetInstance().GetCanvasOverlay().SetToolbarEnabled(True)
                         Current.SetDrawingTool(ToolType.Pointer, False)
                     ElseIf reason = SlideshowState.AlreadyInitialized Then
-                        AppState.IsLoaded = False
+                        AppState.IsSlideshowLoaded = False
                         MainController2.GetInstance().GetCanvasOverlay().SetToolbarEnabled(False)
                         _drawingHost = Nothing
                         Current.SetDrawingTool(_drawingBoard.CurrentTool, False)
@@ -126,7 +126,7 @@ Partial Friend NotInheritable Class MainViewModel
                                 End If
                             End Sub)
                     End Sub,
-                    Function() If(Evdenex.Ex.WpfScreen.AllScreens().Count() < 2, False, Not AppState.IsLoaded)
+                    Function() If(Evdenex.Ex.WpfScreen.AllScreens().Count() < 2, False, Not AppState.IsSlideshowLoaded)
                     )
             End If
             Return _textToolCommand
@@ -756,7 +756,7 @@ Partial Friend NotInheritable Class MainViewModel
                         ' While a slideshow is loaded, the command steps the slideshow instead
                         ' of changing pages. Otherwise it is ignored until page loading has
                         ' completed.
-                        If AppState.IsLoaded Then
+                        If AppState.IsSlideshowLoaded Then
                             _drawingHost.PrevStep()
                         Else
                             If Not _drawingBoard.IsPageLoadingCompleted Then Return
@@ -764,7 +764,7 @@ Partial Friend NotInheritable Class MainViewModel
                         End If
                     End Sub,
                     Function()
-                        If AppState.IsLoaded Then
+                        If AppState.IsSlideshowLoaded Then
                             Return _drawingHost.CanPrev()
                         ElseIf _drawingBoard.DrawingPapers.CurrentPaper Is Nothing Then
                             Return False
@@ -784,7 +784,7 @@ Partial Friend NotInheritable Class MainViewModel
             If _exitSelectModeCommand Is Nothing Then
                 _exitSelectModeCommand = New DelegateCommand(
                     Sub()
-                        If AppState.IsLoaded Then
+                        If AppState.IsSlideshowLoaded Then
                             _drawingHost.NextStep()
                         Else
                             If Not _drawingBoard.IsPageLoadingCompleted Then Return
@@ -792,7 +792,7 @@ Partial Friend NotInheritable Class MainViewModel
                         End If
                     End Sub,
                     Function()
-                        If AppState.IsLoaded Then
+                        If AppState.IsSlideshowLoaded Then
                             Return _drawingHost.CanNext()
                         ElseIf _drawingBoard.DrawingPapers.CurrentPaper Is Nothing Then
                             Return False

@@ -219,8 +219,8 @@ Partial Friend NotInheritable Class MainViewModel
     End Sub
 
     Private Function CanSaveChanges() As Boolean
-        ' Saving is allowed only when IsLoaded is false and no save is in progress.
-        Return Not AppState.IsLoaded AndAlso Not _isSaving
+        ' Saving is allowed only when IsSlideshowLoaded is false and no save is in progress.
+        Return Not AppState.IsSlideshowLoaded AndAlso Not _isSaving
     End Function
 
     Private Sub ReloadPageView()

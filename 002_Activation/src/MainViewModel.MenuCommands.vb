@@ -153,10 +153,10 @@ Partial Friend NotInheritable Class MainViewModel
 #End Region
 
     Friend Sub [Exit]()
-        ' While AppState.IsLoaded is set, exit only asks Yes/No/Cancel and records the saved
+        ' While AppState.IsSlideshowLoaded is set, exit only asks Yes/No/Cancel and records the saved
         ' state. Yes marks the pages saved and No marks them unsaved. Cancel changes nothing. The
         ' application keeps running in all three cases.
-        If AppState.IsLoaded Then
+        If AppState.IsSlideshowLoaded Then
             _drawingHost.PrepareSavedStatePrompt()
             Dim dialog As IMessageDialog = MainController2.GetInstance().GetDialogManager().CreateMessageDialog(String.Format(UiHelpers.GetResourceString(StringDecoder.GetString(-2143490227)), StringDecoder.GetString(-2143486912)), UiHelpers.GetResourceString(StringDecoder.GetString(-2143490178)), DialogMode.YesNoCancel)
             dialog.YesText = UiHelpers.GetResourceString(StringDecoder.GetString(-2143490268))

@@ -320,7 +320,7 @@ Partial Friend NotInheritable Class MainViewModel
                             ExportAnnotationsToOffice()
                             RaiseCommandsCanExecuteChanged()
                         End If
-                    End Sub, Function() Not AppState.IsLoaded)
+                    End Sub, Function() Not AppState.IsSlideshowLoaded)
             End If
             Return _annotationToOfficeCommand
         End Get

@@ -36,7 +36,7 @@ Partial Public NotInheritable Class PageToolbar
     Public Delegate Sub CommandHandler(sender As Object, mode As DisplayMode)
 
     ''' <summary>
-    ''' Raised by RequestDisplayMode, only while AppState.IsLoaded is false.
+    ''' Raised by RequestDisplayMode, only while AppState.IsSlideshowLoaded is false.
     ''' </summary>
     Public Event CommandRequested As CommandHandler
 
@@ -675,9 +675,9 @@ Partial Public NotInheritable Class PageToolbar
     End Sub
 
     Private Sub RequestDisplayMode(mode As DisplayMode)
-        ' Once AppState.IsLoaded is set, every display-mode request exits the application
+        ' Once AppState.IsSlideshowLoaded is set, every display-mode request exits the application
         ' instead of raising CommandRequested.
-        If AppState.IsLoaded Then
+        If AppState.IsSlideshowLoaded Then
             MainViewModel.Current.FileExitCommand.Execute(Nothing)
             Return
         End If

@@ -149,9 +149,9 @@ Partial Public Class ToolbarWindow
         currentWindowMode = value
         Select Case value
             Case ToolbarWindow.WindowMode.FullScreen
-                ' Full screen is topmost only once AppState.IsLoaded; the widget is always topmost
+                ' Full screen is topmost only once AppState.IsSlideshowLoaded; the widget is always topmost
                 ' and stays out of the taskbar.
-                Me.Topmost = AppState.IsLoaded
+                Me.Topmost = AppState.IsSlideshowLoaded
                 Me.ShowInTaskbar = True
                 Me.WindowStyle = Windows.WindowStyle.None
                 Me.AllowsTransparency = False
