@@ -125,10 +125,10 @@ Friend NotInheritable Class ActionRunner
     End Function
 
     ''' <summary>
-    ''' Whether the tool writes ink: the pen and the pen types the toolbar shows on its pen button (Brush through value
-    ''' 16, PageToolbar.RefreshToolStates).
+    ''' Whether the tool writes ink: the pen and the pen types the toolbar shows on its pen button (Brush through
+    ''' Icaros_Lineament, PageToolbar.RefreshToolStates).
     ''' </summary>
     Public Shared Function CanEnterDraw(tool As ToolType) As Boolean
-        Return tool = ToolType.Pen OrElse (tool >= ToolType.Brush AndAlso tool <= CType(16, ToolType))
+        Return tool = ToolType.Pen OrElse (tool >= ToolType.Brush AndAlso tool <= ToolType.Icaros_Lineament)
     End Function
 End Class
