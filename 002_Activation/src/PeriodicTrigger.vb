@@ -102,15 +102,15 @@ Public NotInheritable Class PeriodicTrigger
     ''' <summary>
     ''' 注册检查更新事件
     ''' </summary>
-    Public Sub [AddHandler](sender As Callback)
-        AddHandler CheckUpdate, sender
+    Public Sub [AddHandler](handler As Callback)
+        AddHandler CheckUpdate, handler
     End Sub
 
     ''' <summary>
     ''' 反注册检查更新事件
     ''' </summary>
-    Public Sub [RemoveHandler](sender As Callback)
-        RemoveHandler CheckUpdate, sender
+    Public Sub [RemoveHandler](handler As Callback)
+        RemoveHandler CheckUpdate, handler
     End Sub
 
     ''' <summary>
