@@ -246,8 +246,8 @@ Partial Friend NotInheritable Class MainController2
                                      Dim contents = ScreenShot.ToBytes(bitmap, AppSettings.Current.Images_DefaultExtension)
                                      bitmap.Dispose()
                                      ' Unlike CaptureToCache, this stores the cache file name in
-                                     ' AppState.SessionId instead of returning it.
-                                     AppState.SessionId = CacheFilesManager.SaveFileWithHashName(contents, AppState.CacheFiles.CacheFolder, AppSettings.Current.Images_DefaultExtension)
+                                     ' AppState.ScreenCaptureFile instead of returning it.
+                                     AppState.ScreenCaptureFile = CacheFilesManager.SaveFileWithHashName(contents, AppState.CacheFiles.CacheFolder, AppSettings.Current.Images_DefaultExtension)
                                  End Sub)
     End Sub
 
@@ -350,7 +350,7 @@ Partial Friend NotInheritable Class MainController2
                 Forms.MessageBox.Show(ex.Message, UiHelpers.GetResourceString("恢复失败"))
             End Try
         Else
-            ' The capture runs before the first page is added, so AppState.SessionId has been set
+            ' The capture runs before the first page is added, so AppState.ScreenCaptureFile has been set
             ' by the time PageAddCommand executes.
             DispatcherHelper.DoEvents()
             CaptureScreen()
@@ -620,8 +620,8 @@ Partial Friend NotInheritable Class MainController2
 
         If (Me.mDrawingBoardUI.GetWindowMode() = ToolbarWindow.WindowMode.HomeScreen) Then
             ' The window is topmost while it is shown and activated. In HomeScreen mode it then
-            ' stays topmost only if AppState.IsLoaded is set.
-            Me.mDrawingBoardUI.Topmost = AppState.IsLoaded
+            ' stays topmost only if AppState.IsSlideshowLoaded is set.
+            Me.mDrawingBoardUI.Topmost = AppState.IsSlideshowLoaded
         End If
 
         For Each childWindow As Window In ChildWindows
@@ -792,10 +792,10 @@ Partial Friend NotInheritable Class MainController2
                             Exit For
                         End If
                     Next
-                    ' A page is added only when the app is not suppressed, AppState.IsLoaded is
+                    ' A page is added only when the app is not suppressed, AppState.IsSlideshowLoaded is
                     ' False and the overlay exists. Normal adds a screenshot page plus the copied
                     ' strokes, Whiteboard adds a white page, and Screen adds none.
-                    If Not mIsSuppressed AndAlso Not AppState.IsLoaded AndAlso mDrawingBoardFullScreenHostUI IsNot Nothing Then
+                    If Not mIsSuppressed AndAlso Not AppState.IsSlideshowLoaded AndAlso mDrawingBoardFullScreenHostUI IsNot Nothing Then
                         Me.CaptureScreen()
                         If Me.mDrawingPaperPageAddType = PageAction.Normal Then
                             MainViewModel.Current.PageAddCommand.Execute(New PaperBackground() With {.Type = BgType.Automaric, .PicturePosition = PicturePositionEnum.Fill})
@@ -843,7 +843,7 @@ Partial Friend NotInheritable Class MainController2
                                              Me.mDrawingBoardUI.Topmost = True
                                              Me.mDrawingBoardUI.Activate()
                                              If (Me.mDrawingBoardUI.GetWindowMode() = ToolbarWindow.WindowMode.HomeScreen) Then
-                                                 Me.mDrawingBoardUI.Topmost = AppState.IsLoaded
+                                                 Me.mDrawingBoardUI.Topmost = AppState.IsSlideshowLoaded
                                              End If
                                          End If
                                      End Sub

@@ -108,11 +108,11 @@ Partial Friend NotInheritable Class MainViewModel
                     list.Add(ii)
                 End If
             Next
-            ' RemovePapers is called even when the list is empty, and the recording flag below is
+            ' RemovePapers is called even when the list is empty, and the RemoveEmptyPagesOnSave flag below is
             ' cleared in either case.
             RemovePapers(list.ToArray, False)
             '清除标识
-            AppState.IsRecording = False
+            AppState.RemoveEmptyPagesOnSave = False
         End If
     End Sub
 
@@ -382,19 +382,19 @@ Partial Friend NotInheritable Class MainViewModel
 
             Case ToolType.InkAnalysis
                 ' Ink analysis support is checked only once, and the result is kept in
-                ' AppState.IsConfirmed, where Nothing means not yet checked. The "not supported"
+                ' AppState.IsInkAnalysisSupported, where Nothing means not yet checked. The "not supported"
                 ' notice therefore appears only on the first attempt. Later selections do nothing
                 ' without any message.
-                If AppState.IsConfirmed.HasValue = False Then
-                    AppState.IsConfirmed = CType(Evdenex.DrawingLib.Controls.InkAnalysisInkCanvas.IsSupportInkAnalysis(), Boolean?)
-                    If AppState.IsConfirmed.Value = False Then
+                If AppState.IsInkAnalysisSupported.HasValue = False Then
+                    AppState.IsInkAnalysisSupported = CType(Evdenex.DrawingLib.Controls.InkAnalysisInkCanvas.IsSupportInkAnalysis(), Boolean?)
+                    If AppState.IsInkAnalysisSupported.Value = False Then
                         MainController2.GetInstance().NotifyWithKind(UiHelpers.GetResourceString(StringDecoder.GetString(-2143496386)), String.Empty, 2)
                     End If
                 End If
 
                 ' Value is always set at this point, either by the check above or by an earlier
                 ' call.
-                If AppState.IsConfirmed.Value = True Then
+                If AppState.IsInkAnalysisSupported.Value = True Then
                     _drawingBoard.CurrentTool = ToolType.InkAnalysis
                     MainController2.GetInstance().NotifyWithKind(UiHelpers.GetResourceString(StringDecoder.GetString(-2143498020)), String.Empty, 2)
                 End If
@@ -506,7 +506,7 @@ Partial Friend NotInheritable Class MainViewModel
                 Bg = New PaperBackground() With {.Type = BgType.NoBg, .ColorString = System.Windows.Media.Color.FromArgb(0, 255, 255, 255).ToString}
 
             Case StringDecoder.GetString(-2143498089)
-                Bg = New PaperBackground() With {.Type = BgType.UserDefinedImage, .PicturePosition = PicturePositionEnum.Stretch, .ImageURIString = AppState.SessionId}
+                Bg = New PaperBackground() With {.Type = BgType.UserDefinedImage, .PicturePosition = PicturePositionEnum.Stretch, .ImageURIString = AppState.ScreenCaptureFile}
 
             Case StringDecoder.GetString(-2143498072)
                 Bg = New PaperBackground() With {.Type = BgType.SolidColor, .ColorString = System.Windows.Media.Colors.White.ToString}
@@ -543,10 +543,10 @@ Partial Friend NotInheritable Class MainViewModel
                                                                                       Try
                                                                                           Dim Back = bg
                                                                                           ' A user-defined image background is always
-                                                                                          ' re-pointed to the current SessionId, whatever
+                                                                                          ' re-pointed to the current ScreenCaptureFile, whatever
                                                                                           ' string it arrived with.
                                                                                           If Back.Type = BgType.UserDefinedImage Then
-                                                                                              Back.ImageURIString = AppState.SessionId
+                                                                                              Back.ImageURIString = AppState.ScreenCaptureFile
                                                                                           End If
 
                                                                                           ' The order matters here. The page background is set
@@ -577,7 +577,7 @@ Partial Friend NotInheritable Class MainViewModel
                 _moreBackgroundCmd = New DelegateCommand(Of Object)(Sub(value)
                                                                         Dim tbtn = SplitButtonExtension.FindAncestor(CType(value, DependencyObject))
                                                                         Dim DeafultBgColor As New PaperBackgroundPicker()
-                                                                        DeafultBgColor.InitialDirectory(AppState.SettingsFilePath)
+                                                                        DeafultBgColor.InitialDirectory(AppState.MaterialLibraryFolderPath)
                                                                         ' The picker opens preset to the current page's
                                                                         ' background.
                                                                         DeafultBgColor.ApplyBackground(_drawingBoard.DrawingPapers.CurrentPaper.BG)
@@ -731,7 +731,7 @@ Partial Friend NotInheritable Class MainViewModel
                                                                      openfile.Title = UiHelpers.GetResourceString(StringDecoder.GetString(-2143494569))
 
                                                                      openfile.Filter = StringDecoder.GetString(-2143492786)
-                                                                     openfile.InitialDirectory = AppState.SettingsFilePath + StringDecoder.GetString(-2143494542)
+                                                                     openfile.InitialDirectory = AppState.MaterialLibraryFolderPath + StringDecoder.GetString(-2143494542)
 
                                                                      If openfile.ShowDialog() = True Then
                                                                          Try
@@ -830,7 +830,7 @@ Partial Friend NotInheritable Class MainViewModel
                                                                    openfile.Title = UiHelpers.GetResourceString(StringDecoder.GetString(-2143494531))
 
                                                                    openfile.Filter = StringDecoder.GetString(-2143492786)
-                                                                   openfile.InitialDirectory = AppState.SettingsFilePath + StringDecoder.GetString(-2143494630)
+                                                                   openfile.InitialDirectory = AppState.MaterialLibraryFolderPath + StringDecoder.GetString(-2143494630)
 
                                                                    If openfile.ShowDialog() = True Then
                                                                        Try

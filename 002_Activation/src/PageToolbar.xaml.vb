@@ -36,7 +36,7 @@ Partial Public NotInheritable Class PageToolbar
     Public Delegate Sub CommandHandler(sender As Object, mode As DisplayMode)
 
     ''' <summary>
-    ''' Raised by RequestDisplayMode, only while AppState.IsLoaded is false.
+    ''' Raised by RequestDisplayMode, only while AppState.IsSlideshowLoaded is false.
     ''' </summary>
     Public Event CommandRequested As CommandHandler
 
@@ -426,18 +426,18 @@ Partial Public NotInheritable Class PageToolbar
         Dim store As SettingsStore = Nothing
         Try
             store = New SettingsStore()
-            btnSendPage.Visibility = IIf(store.ReadFlagC(), Visibility.Visible, Visibility.Collapsed)
+            btnSendPage.Visibility = IIf(store.ReadSendPageFlag(), Visibility.Visible, Visibility.Collapsed)
             ' Each TextSet is read as follows: the first value is an executable path relative
             ' to the base folder, the second is the icon file, the third holds the arguments,
             ' and the fourth is the tooltip.
-            For Each item As TextSet In store.LoadNotes()
+            For Each item As TextSet In store.LoadExternalTools()
                 ' A non-BitmapImage result makes this cast throw. The outer Catch then stops
                 ' adding the remaining tools but keeps those already added.
-                Dim icon As BitmapImage = CType(UiHelpers.LoadBitmapResized(item.GetSecond(), -1, -1), BitmapImage)
+                Dim icon As BitmapImage = CType(UiHelpers.LoadBitmapResized(item.GetIconPath(), -1, -1), BitmapImage)
                 icon.Freeze()
                 Dim toolButton As New Evdenex.Controls.SplitButtonWithPopupList.SplitButtonWithPopupList() With {
                     .Mode = CType(2, Evdenex.Controls.SplitButtonWithPopupList.SplitButtonMode),
-                    .ToolTip = item.GetFourth(),
+                    .ToolTip = item.GetToolTip(),
                     .Tag = item,
                     .Content = New Image() With {.Source = icon}}
                 AddHandler toolButton.Click, Sub(sender As Object, e As RoutedEventArgs)
@@ -445,7 +445,7 @@ Partial Public NotInheritable Class PageToolbar
                                                      Dim tool As TextSet = CType(CType(sender, Button).Tag, TextSet)
                                                      ' A failed launch is ignored, so clicking a tool
                                                      ' whose executable is missing does nothing.
-                                                     Process.Start(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, tool.GetFirst()), tool.GetThird())
+                                                     Process.Start(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, tool.GetProgramPath()), tool.GetArguments())
                                                  Catch
                                                  End Try
                                              End Sub
@@ -565,10 +565,10 @@ Partial Public NotInheritable Class PageToolbar
     Private Sub LoadSplitButtonList()
         AddHandler Me.btnBrushColor.PreviewTouchDown, Sub(sender As Object, e As TouchEventArgs)
                                                           Dim s = e.GetTouchPoint(Nothing).Size
-                                                          ' AppState.IsDragging carries the fine-pen decision
+                                                          ' AppState.IsFinePenTouch carries the fine-pen decision
                                                           ' from this touch to the next preview colour.
                                                           ' SelectedColorChanged clears it again.
-                                                          AppState.IsDragging = AppSettings.Current.FinePenEnabled AndAlso
+                                                          AppState.IsFinePenTouch = AppSettings.Current.FinePenEnabled AndAlso
                                                               MainViewModel.Current.IDrawBoard.CurrentTool = ToolType.brush AndAlso
                                                               Evdenex.Ex.Extensions.SizeExtension.In(s, AppState.PenSize)
                                                       End Sub
@@ -584,7 +584,7 @@ Partial Public NotInheritable Class PageToolbar
                                                Else
                                                    ' Only a touch that passed the size test above sends
                                                    ' the colour to the fine pen.
-                                                   If AppState.IsDragging Then
+                                                   If AppState.IsFinePenTouch Then
                                                        MainViewModel.Current.IDrawBoard.FinePenColor = c
                                                    Else
                                                        MainViewModel.Current.IDrawBoard.StrokeColor = c
@@ -594,7 +594,7 @@ Partial Public NotInheritable Class PageToolbar
         AddHandler ap.SelectedColorChanged, Sub(oldColor As Color, newColor As Color)
                                                 MainViewModel.Current.IDrawBoard.IsPreviewState = False
 
-                                                AppState.IsDragging = False
+                                                AppState.IsFinePenTouch = False
                                             End Sub
         ap.SelectedColor = Colors.Blue
         AddHandler Me.btnOpacity.Click, Sub()
@@ -675,9 +675,9 @@ Partial Public NotInheritable Class PageToolbar
     End Sub
 
     Private Sub RequestDisplayMode(mode As DisplayMode)
-        ' Once AppState.IsLoaded is set, every display-mode request exits the application
+        ' Once AppState.IsSlideshowLoaded is set, every display-mode request exits the application
         ' instead of raising CommandRequested.
-        If AppState.IsLoaded Then
+        If AppState.IsSlideshowLoaded Then
             MainViewModel.Current.FileExitCommand.Execute(Nothing)
             Return
         End If
@@ -1753,11 +1753,11 @@ Partial Public NotInheritable Class PageToolbar
                 End If
                 Dim ff As String = uKey.GetValue(StringDecoder.GetString(-2143488814)).ToString
                 ' The registry value replaces the library root only when that folder exists. It
-                ' also becomes AppState.SettingsFilePath. Otherwise the folder under the base
+                ' also becomes AppState.MaterialLibraryFolderPath. Otherwise the folder under the base
                 ' directory is kept.
                 If Directory.Exists(ff) Then
                     Me.materialLibraryFolderPath = ff
-                    AppState.SettingsFilePath = Me.materialLibraryFolderPath
+                    AppState.MaterialLibraryFolderPath = Me.materialLibraryFolderPath
                 End If
             End Using
         Catch
@@ -1842,8 +1842,8 @@ Partial Public NotInheritable Class PageToolbar
     Private Sub StartStickers(ByVal sender As Object, ByVal e As RoutedEventArgs)
         Dim proSsnapFromScreen As Process = Evdenex.Ex.Extensions.ProcessExtension.ReStartOneInstance(New ProcessStartInfo(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, StringDecoder.GetString(-2143500370)), StringDecoder.GetString(-2143500353) & LanguageManager.Current.CurrentCultureLanguage))
         ' The process ID is recorded once, even when the same instance is returned again.
-        If Not AppState.SelectedIds.Contains(proSsnapFromScreen.Id) Then
-            AppState.SelectedIds.Add(proSsnapFromScreen.Id)
+        If Not AppState.HelperProcessIds.Contains(proSsnapFromScreen.Id) Then
+            AppState.HelperProcessIds.Add(proSsnapFromScreen.Id)
         End If
 
         MainController2.GetInstance().SetMode(DisplayMode.Desktop)

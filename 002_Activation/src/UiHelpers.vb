@@ -12,11 +12,11 @@ Imports Evdenex.Ex.Extensions
 
 Public NotInheritable Class UiHelpers
     ''' <summary>
-    ''' Gives a's top-left corner in b's coordinates; TransformToVisual throws when the two visuals
+    ''' Gives element's top-left corner in relativeTo's coordinates; TransformToVisual throws when the two visuals
     ''' share no ancestor.
     ''' </summary>
-    Public Shared Function GetPositionRelativeTo(ByVal a As UIElement, ByVal b As Visual) As Point
-        Return a.TransformToVisual(b).Transform(New Point(0, 0))
+    Public Shared Function GetPositionRelativeTo(ByVal element As UIElement, ByVal relativeTo As Visual) As Point
+        Return element.TransformToVisual(relativeTo).Transform(New Point(0, 0))
     End Function
 
     Public Shared Sub DisableAltF4(win As Window)
@@ -66,11 +66,7 @@ Public NotInheritable Class UiHelpers
                                                     Board.Core.ConstValue.BMP, Board.Core.ConstValue.XIAOTIE,
                                                     Board.Core.ConstValue.SVG})
         ' A match needs a list entry equal to the lower-cased extension, leading dot included.
-        If oImgLst.Contains(file.Extension.ToLower()) Then
-            Return True
-        Else
-            Return False
-        End If
+        Return oImgLst.Contains(file.Extension.ToLower())
     End Function
 
     ''' <summary>
@@ -81,11 +77,7 @@ Public NotInheritable Class UiHelpers
     Public Shared Function IsAudioFile(sourcePath As String) As Boolean
         Dim file As New FileInfo(sourcePath)
         Dim oAudioLst As New ArrayList(New String() {Board.Core.ConstValue.MP3, Board.Core.ConstValue.WAV, Board.Core.ConstValue.WMA})
-        If oAudioLst.Contains(file.Extension.ToLower()) Then
-            Return True
-        Else
-            Return False
-        End If
+        Return oAudioLst.Contains(file.Extension.ToLower())
     End Function
 
 
@@ -98,11 +90,7 @@ Public NotInheritable Class UiHelpers
         Dim file As New FileInfo(sourcePath)
         Dim oVideoLst As New ArrayList(New String() {Board.Core.ConstValue.MP4, Board.Core.ConstValue.AVI, Board.Core.ConstValue.WMV, Board.Core.ConstValue.FLV, Board.Core.ConstValue.MKV,
                                                      Board.Core.ConstValue.MPEG, Board.Core.ConstValue.MPG, Board.Core.ConstValue.TS, Board.Core.ConstValue.RMVB})
-        If oVideoLst.Contains(file.Extension.ToLower()) Then
-            Return True
-        Else
-            Return False
-        End If
+        Return oVideoLst.Contains(file.Extension.ToLower())
     End Function
 
     ''' <summary>
@@ -113,11 +101,7 @@ Public NotInheritable Class UiHelpers
     Public Shared Function IsPptFile(sourcePath As String) As Boolean
         Dim file As New FileInfo(sourcePath)
         Dim oPPTLst As New ArrayList(New String() {Board.Core.ConstValue.PPT, Board.Core.ConstValue.PPTX})
-        If oPPTLst.Contains(file.Extension.ToLower()) Then
-            Return True
-        Else
-            Return False
-        End If
+        Return oPPTLst.Contains(file.Extension.ToLower())
     End Function
 
     ''' <summary>
@@ -159,12 +143,12 @@ Public NotInheritable Class UiHelpers
     ''' <summary>
     ''' 替换在Application.Current.Resources中查找指定资源
     ''' </summary>
-    ''' <param name="oldValue"></param>
+    ''' <param name="resourceKey"></param>
     ''' <param name="newValue"></param>
-    Friend Shared Sub SetResourceValue(oldValue As Object, newValue As Object)
+    Friend Shared Sub SetResourceValue(resourceKey As Object, newValue As Object)
         ' Only keys already present are replaced; an absent key is not added.
-        If Not Application.Current Is Nothing AndAlso Application.Current.Resources.Contains(oldValue) Then
-            Application.Current.Resources(oldValue) = newValue
+        If Not Application.Current Is Nothing AndAlso Application.Current.Resources.Contains(resourceKey) Then
+            Application.Current.Resources(resourceKey) = newValue
         End If
     End Sub
 
@@ -320,7 +304,7 @@ Public NotInheritable Class UiHelpers
     Public Shared Sub RunDelayed(ms As Integer, act As System.Action)
         ' The wait runs on a pool thread, and act usually runs on one too, so UI work inside act
         ' must go through the Dispatcher; exceptions from act stay in the returned task.
-        Dim ootd = Task.Factory.StartNew(Sub() System.Threading.Thread.Sleep(ms)).ContinueWith(Sub(t) act())
+        Task.Factory.StartNew(Sub() System.Threading.Thread.Sleep(ms)).ContinueWith(Sub(t) act())
     End Sub
 
 End Class
