@@ -73,13 +73,6 @@ Partial Public Class InkBoardWindow
     End Sub
 
     ''' <summary>
-    ''' The ink the user wrote, which StrokeCollected keeps in InkEraser.
-    ''' </summary>
-    Public Function GetInkCanvas() As InkEraser
-        Return Me.InkEraser
-    End Function
-
-    ''' <summary>
     ''' 设置笔记颜色
     ''' </summary>
     ''' <param name="hex"></param>
@@ -96,7 +89,7 @@ Partial Public Class InkBoardWindow
     ''' </summary>
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
-    Private Sub StageCanvas1_TouchMove(sender As Object, e As TouchEventArgs)
+    Private Sub InkCanvas_TouchMove(sender As Object, e As TouchEventArgs)
         If GetInkEnabled() Then
             If InkCanvas.ActiveEditingMode = InkCanvasEditingMode.Ink Then
                 Dim point = e.GetTouchPoint(InkCanvas).Position
@@ -113,7 +106,7 @@ Partial Public Class InkBoardWindow
     ''' </summary>
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
-    Private Sub StageCanvas1_StylusMove(sender As Object, e As StylusEventArgs)
+    Private Sub InkCanvas_StylusMove(sender As Object, e As StylusEventArgs)
 
         ' Only a real stylus held with its eraser end down erases; mouse and touch devices are
         ' ignored here.

@@ -765,7 +765,7 @@ Partial Friend NotInheritable Class MainController2
                         ' added below.
                         Me.SetLastPoint(Me.mInvisibleWindow.GetLocation())
 
-                        Me.mInvisibleWindow.SetStrokes(Me.GetKeyInputWindow().GetInkCanvas().Strokes.Clone())
+                        Me.mInvisibleWindow.SetStrokes(Me.GetKeyInputWindow().InkEraser.Strokes.Clone())
                         Me.mInvisibleWindow.ResetPinToggle()
                         ' On a single display, the toolbar is shown only if the stroke window was
                         ' on the primary screen. The board is also moved to that window's screen.
