@@ -122,11 +122,11 @@ Partial Friend NotInheritable Class MainController2
     Public Sub Notify(ByVal message As String)
         ' This needs the board window from CreateDrawingBoardUI, so it must not be called before
         ' Initialize has created it.
-        Me.mDrawingBoardUI.GetCanvasLayer().AddNotification(WPFGrowlNotification.Notification.CreateNotification(message))
+        Me.mDrawingBoardUI.GetNotifications().AddNotification(WPFGrowlNotification.Notification.CreateNotification(message))
     End Sub
 
     Public Sub NotifyWithKind(ByVal message As String, ByVal title As String, ByVal growlNotificationKind As Integer)
-        Me.mDrawingBoardUI.GetCanvasLayer().AddNotification(WPFGrowlNotification.Notification.CreateNotification(message, title, CType(growlNotificationKind, WPFGrowlNotification.NotificationKind)))
+        Me.mDrawingBoardUI.GetNotifications().AddNotification(WPFGrowlNotification.Notification.CreateNotification(message, title, CType(growlNotificationKind, WPFGrowlNotification.NotificationKind)))
     End Sub
 
     ''' <summary>
@@ -503,7 +503,7 @@ Partial Friend NotInheritable Class MainController2
             drawboard = CType(Me.mDrawingBoardUI.GetContent(), DrawingUserControl)
             Me.mDrawingBoardUI.SetContent(Nothing)
             Me.mDrawingBoardUI.DataContext = Nothing
-            Me.mDrawingBoardUI.GetClosePopupButton().Children.Clear()
+            Me.mDrawingBoardUI.GetToolbarCanvas().Children.Clear()
 
             ' AppState.IsReady is True only while the old window is closing.
             AppState.IsReady = True
@@ -574,8 +574,8 @@ Partial Friend NotInheritable Class MainController2
                                                                                                     Me.ShowOnScreens(DisplayMode.HomeScreen)
                                                                                                 End Sub)
         End If
-        host.GetClosePopupButton().Children.Clear()
-        host.GetClosePopupButton().Children.Add(Me.mDrawingBoardFullScreenHostUI)
+        host.GetToolbarCanvas().Children.Clear()
+        host.GetToolbarCanvas().Children.Add(Me.mDrawingBoardFullScreenHostUI)
         Me.mDrawingBoardFullScreenHostUI.Name = "DrawingBoardFullScreenHostUI"
         ' Registering the name lets lookups by name find the toolbar in the new window's name
         ' scope.

@@ -192,14 +192,14 @@ Partial Public Class ToolbarWindow
     ''' <summary>
     ''' The canvas that holds the PageToolbar, placed on it by Canvas.Left and Canvas.Top.
     ''' </summary>
-    Friend Function GetClosePopupButton() As Canvas
+    Friend Function GetToolbarCanvas() As Canvas
         Return IndicatorCanvas
     End Function
 
     ''' <summary>
     ''' The notification area that shows MainController2's growl messages.
     ''' </summary>
-    Friend Function GetCanvasLayer() As WPFGrowlNotification.GrowlNotifications
+    Friend Function GetNotifications() As WPFGrowlNotification.GrowlNotifications
         Return Notifications
     End Function
 
