@@ -20,7 +20,7 @@ Partial Friend NotInheritable Class MainController2
     Private mDrawingBoardUI As ToolbarWindow
     Private mDrawingBoardFullScreenHostUI As PageToolbar
     Private mInvisibleWindow As ToolbarWindow2
-    Private mFilePostionIndicator As InkBoardWindow
+    Private mKeyInputWindow As InkBoardWindow
     Private mDialogManager As DialogManager
     Private mDBNoteType As DisplayMode = DisplayMode.HomeScreen
     Private mDrawingPaperPageAddType As PageAction = PageAction.Normal
@@ -37,8 +37,8 @@ Partial Friend NotInheritable Class MainController2
     Private notifyItem_toggleTop As System.Windows.Forms.ToolStripItem
     Private notifyItem_showSettings As System.Windows.Forms.ToolStripItem
     Private notifyItem_exitApp As System.Windows.Forms.ToolStripItem
-    Private mCarbonPaperWindow As DraggablePopup
-    Private mCarbonPaperWindowNew As CarbonPaperWindow
+    Private mFloatingToolbar As DraggablePopup
+    Private mCarbonWindow As CarbonPaperWindow
 
     ''' <summary>
     ''' This is exposed as ShowWindow but binds to SwitchToThisWindow. The Win32 ShowWindow call is
@@ -94,7 +94,7 @@ Partial Friend NotInheritable Class MainController2
     End Function
 
     Public Function GetKeyInputWindow() As InkBoardWindow
-        Return Me.mFilePostionIndicator
+        Return Me.mKeyInputWindow
     End Function
 
     Public Function GetDialogManager() As DialogManager
@@ -417,11 +417,11 @@ Partial Friend NotInheritable Class MainController2
         ' This zero-sized window receives key input for the stroke window. It must exist before
         ' the switch to CarbonPaper below, because CreateInvisibleWindow sets it as the stroke
         ' window's Owner.
-        mFilePostionIndicator = New InkBoardWindow() With {.Width = 0, .Height = 0}
+        mKeyInputWindow = New InkBoardWindow() With {.Width = 0, .Height = 0}
 
-        AddHandler mFilePostionIndicator.KeyDown, AddressOf mPositionWindow_KeyDown
+        AddHandler mKeyInputWindow.KeyDown, AddressOf mKeyInputWindow_KeyDown
 
-        mFilePostionIndicator.Show()
+        mKeyInputWindow.Show()
 
         ' ActionRunner has to be started before ShowExe is called below.
         ActionRunner.GetInstance().Start()
@@ -642,7 +642,7 @@ Partial Friend NotInheritable Class MainController2
     End Sub
 
     Private Function CreateInvisibleWindow() As ToolbarWindow2
-        Dim invisibleWindow As New ToolbarWindow2() With {.Owner = Me.mFilePostionIndicator}
+        Dim invisibleWindow As New ToolbarWindow2() With {.Owner = Me.mKeyInputWindow}
         AddHandler invisibleWindow.StateChanged, New ToolbarWindow2.StateChangedHandler(Sub(sender As Object, noteMode As ToolbarWindow2.ToolbarAction)
                                                                                    Dim invisibleWindowUI As ToolbarWindow2 = CType(sender, ToolbarWindow2)
                                                                                    Select Case noteMode
@@ -907,11 +907,11 @@ Partial Friend NotInheritable Class MainController2
     End Sub
 
     Public Function GetFloatingToolbar() As DraggablePopup
-        Return Me.mCarbonPaperWindow
+        Return Me.mFloatingToolbar
     End Function
 
     Public Sub SetFloatingToolbar(ByVal theWindow As DraggablePopup)
-        Me.mCarbonPaperWindow = theWindow
+        Me.mFloatingToolbar = theWindow
     End Sub
 
     Public Sub ShowOnScreens(mode As DisplayMode)
@@ -984,11 +984,11 @@ Partial Friend NotInheritable Class MainController2
     End Sub
 
     Public Function GetCarbonWindow() As CarbonPaperWindow
-        Return Me.mCarbonPaperWindowNew
+        Return Me.mCarbonWindow
     End Function
 
     Public Sub SetCarbonWindow(ByVal theWindow As CarbonPaperWindow)
-        Me.mCarbonPaperWindowNew = theWindow
+        Me.mCarbonWindow = theWindow
     End Sub
 
     Public Sub ShowCarbonWindow()
@@ -1106,7 +1106,7 @@ Partial Friend NotInheritable Class MainController2
         Me.NotifyWithKind(String.Format(StringDecoder.GetString(-2143509054), currentSize, maxCapacity), StringDecoder.GetString(-2143509036), 3)
     End Sub
 
-    Private Sub mPositionWindow_KeyDown(sender As Object, e As KeyEventArgs)
+    Private Sub mKeyInputWindow_KeyDown(sender As Object, e As KeyEventArgs)
         ' Keys are forwarded only once a stroke window exists, and are otherwise dropped.
         If Me.GetStrokeWindow() IsNot Nothing Then
             Me.GetStrokeWindow().OnKeyCommand(e.Key)
