@@ -591,16 +591,16 @@ Partial Friend NotInheritable Class MainController2
             ' to change.
             If backgroundtype = BgType.ExtendNormalLine OrElse backgroundtype = BgType.Normal Then
                 If Not (GetInstance().GetMainWindow().GetWindowMode() = ToolbarWindow.WindowMode.OfficeAnnotation) Then
-                    Me.CreateDrawingBoardFullScreenHostUI(ToolbarWindow.WindowMode.OfficeAnnotation)
+                    Me.RecreateDrawingBoardUI(ToolbarWindow.WindowMode.OfficeAnnotation)
                     Return
                 End If
             ElseIf Not GetInstance().GetMainWindow().GetWindowMode() = ToolbarWindow.WindowMode.HomeScreen Then
-                Me.CreateDrawingBoardFullScreenHostUI(ToolbarWindow.WindowMode.HomeScreen)
+                Me.RecreateDrawingBoardUI(ToolbarWindow.WindowMode.HomeScreen)
             End If
         End If
     End Sub
 
-    Private Sub CreateDrawingBoardFullScreenHostUI(ByVal theFlag As ToolbarWindow.WindowMode)
+    Private Sub RecreateDrawingBoardUI(ByVal mode As ToolbarWindow.WindowMode)
 
         ' Owned windows are detached first, because closing an owner in WPF also closes the
         ' windows it owns. They are re-attached to the new board window afterwards.
@@ -613,7 +613,7 @@ Partial Friend NotInheritable Class MainController2
         MainViewModel.Current.IDrawBoard.HideUI(True)
         Me.CreateDrawingBoardUI()
 
-        Me.mDrawingBoardUI.SetWindowMode(theFlag)
+        Me.mDrawingBoardUI.SetWindowMode(mode)
         Me.mDrawingBoardUI.Topmost = True
         Me.mDrawingBoardUI.Show()
         Me.mDrawingBoardUI.Activate()
