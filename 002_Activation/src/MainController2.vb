@@ -1017,7 +1017,7 @@ Partial Friend NotInheritable Class MainController2
             ' Windows created after a language change do not get the flow direction set by
             ' OnNotifysLanguageChanged, so it is set here directly.
             carbonWindow.FlowDirection = IIf(Evdenex.Resources.LanguageManager.Current.IsRTL(), FlowDirection.RightToLeft, FlowDirection.LeftToRight)
-            AddHandler carbonWindow.InsertToPage, AddressOf SetDrawingNames
+            AddHandler carbonWindow.InsertToPage, AddressOf OnInsertToPage
             AddHandler carbonWindow.CarbonPaperAction, AddressOf ResolveCaptureValue
             AddHandler carbonWindow.Closed, AddressOf OnCarbonWindowClosed
 
@@ -1038,9 +1038,9 @@ Partial Friend NotInheritable Class MainController2
 
     End Sub
 
-    Public Sub SetDrawingNames(pageContent As String, pageTitle As String)
-        MainViewModel.Current.LoadInkFile(pageContent)
-        MainViewModel.Current.ApplyBackgroundMessage(pageTitle)
+    Public Sub OnInsertToPage(inkFile As String, background As String)
+        MainViewModel.Current.LoadInkFile(inkFile)
+        MainViewModel.Current.ApplyBackgroundMessage(background)
     End Sub
 
     Public Sub ResolveCaptureValue(sender As Object, actionType As String, ByRef returnContent As Object)
@@ -1055,7 +1055,7 @@ Partial Friend NotInheritable Class MainController2
         ' The handlers are removed so the controller stops being called by a closed window, and
         ' the field is cleared so a later ShowCarbonWindow creates a new window.
         If Me.GetCarbonWindow() IsNot Nothing Then
-            RemoveHandler GetCarbonWindow().InsertToPage, AddressOf SetDrawingNames
+            RemoveHandler GetCarbonWindow().InsertToPage, AddressOf OnInsertToPage
             RemoveHandler GetCarbonWindow().CarbonPaperAction, AddressOf ResolveCaptureValue
             RemoveHandler GetCarbonWindow().Closed, AddressOf OnCarbonWindowClosed
             Me.SetCarbonWindow(Nothing)
