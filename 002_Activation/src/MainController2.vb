@@ -836,8 +836,8 @@ Partial Friend NotInheritable Class MainController2
                 ' This one-shot timer stops on its first tick, five seconds later, and then
                 ' re-applies topmost and activation if the board is still visible. Each switch to
                 ' HomeScreen creates a new timer.
-                Dim win As New DispatcherTimer
-                AddHandler win.Tick, Sub(sender, e)
+                Dim timer As New DispatcherTimer
+                AddHandler timer.Tick, Sub(sender, e)
                                          CType(sender, DispatcherTimer).Stop()
                                          If (Me.mDrawingBoardUI.IsLoaded AndAlso Me.mDrawingBoardUI.IsVisible) Then
                                              Me.mDrawingBoardUI.Topmost = True
@@ -847,8 +847,8 @@ Partial Friend NotInheritable Class MainController2
                                              End If
                                          End If
                                      End Sub
-                win.Interval = New TimeSpan(0, 0, 5)
-                win.Start()
+                timer.Interval = New TimeSpan(0, 0, 5)
+                timer.Start()
                 Exit Select
             Case DisplayMode.CarbonPaper
                 If Not Me.mDrawingBoardUI Is Nothing Then
@@ -922,12 +922,12 @@ Partial Friend NotInheritable Class MainController2
             ' Only one floating toolbar is kept. Each new one closes the previous, so with several
             ' other screens only the toolbar on the last screen listed remains.
             If mode = DisplayMode.CarbonPaper Then
-                Dim thePrimaryScreenI As WpfScreen = WpfScreen.GetScreenFrom(Me.mInvisibleWindow)
+                Dim strokeWindowScreen As WpfScreen = WpfScreen.GetScreenFrom(Me.mInvisibleWindow)
 
                 For Each screen As WpfScreen In WpfScreen.AllScreens()
                     Dim thisScreenRect As Rect = screen.VirtualDeviceBounds
 
-                    If Not (thePrimaryScreenI.VirtualDeviceBounds.Equals(thisScreenRect)) Then
+                    If Not (strokeWindowScreen.VirtualDeviceBounds.Equals(thisScreenRect)) Then
 
                         '..如果已经在生成截屏窗体，则不再重复生成
                         If Not Me.GetFloatingToolbar() Is Nothing AndAlso thisScreenRect.Equals(WpfScreen.GetScreenFrom(Me.GetFloatingToolbar()).VirtualDeviceBounds) Then
