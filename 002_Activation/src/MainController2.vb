@@ -299,10 +299,9 @@ Partial Friend NotInheritable Class MainController2
         Dim quickly As Boolean = False
 
         Dim basePath As String = AppSettings.Current.AutoSave_WorkingBasePath
-        Dim tmp As String = basePath
         ' A new session gets a fresh GUID folder under the auto-save base path unless an earlier
         ' session is recovered.
-        Dim targetPath As String = Path.Combine(tmp, Guid.NewGuid().ToString())
+        Dim targetPath As String = Path.Combine(basePath, Guid.NewGuid().ToString())
 
         If Not Directory.Exists(basePath) Then
             Directory.CreateDirectory(basePath)
@@ -432,7 +431,7 @@ Partial Friend NotInheritable Class MainController2
             ' It is handed to ShowExe; with no argument the app starts in CarbonPaper mode.
             If commands.Length >= 2 Then
                 Me.mDrawingBoardUI.Opacity = 1
-                ActionRunner.GetInstance().ShowExe(commands(1).ToString, True)
+                ActionRunner.GetInstance().ShowExe(commands(1), True)
             Else
                 SetMode(DisplayMode.CarbonPaper)
                 Me.mDrawingBoardUI.Opacity = 1
