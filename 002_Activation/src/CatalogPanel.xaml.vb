@@ -28,7 +28,7 @@ Public NotInheritable Class CatalogPanel
             ' Save errors go to the notification area with their message instead of being thrown.
             Evdenex.Res.FileLocationHelper.LoadFiles.SaveXML(CatalogFile, catalog)
         Catch ex As Exception
-            MainController2.GetInstance().NotifyWithKind(ex.Message, AppState.CurrentPath, 2)
+            MainController2.GetInstance().NotifyWithKind(ex.Message, AppState.CurrentPath, WPFGrowlNotification.NotificationKind.Error)
         End Try
     End Sub
 

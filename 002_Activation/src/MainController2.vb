@@ -1101,8 +1101,7 @@ Partial Friend NotInheritable Class MainController2
     End Sub
 
     Private Sub CapturePageCacheFilesManager_MaxCapacityNow(currentSize As Double, maxCapacity As Double)
-        ' The value 3 is passed on as a WPFGrowlNotification.NotificationKind.
-        Me.NotifyWithKind(String.Format(StringDecoder.GetString(-2143509054), currentSize, maxCapacity), StringDecoder.GetString(-2143509036), 3)
+        Me.NotifyWithKind(String.Format(StringDecoder.GetString(-2143509054), currentSize, maxCapacity), StringDecoder.GetString(-2143509036), WPFGrowlNotification.NotificationKind.Information)
     End Sub
 
     Private Sub mKeyInputWindow_KeyDown(sender As Object, e As KeyEventArgs)
