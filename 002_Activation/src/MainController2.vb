@@ -162,7 +162,7 @@ Partial Friend NotInheritable Class MainController2
                 If owner <> IntPtr.Zero Then
                     ' 0 is SW_HIDE. The window is shown again with 1 (SW_SHOWNORMAL) after
                     ' doWhenHidden has run.
-                    SetWindowShowState(owner, 0)
+                    SetWindowShowState(owner, ToolbarWindow2.ShowCommand.Hide)
                 End If
             End If
         Catch
@@ -219,7 +219,7 @@ Partial Friend NotInheritable Class MainController2
         Placeholder.OnWriterPluginsCloseUI()
         Try
             If owner <> IntPtr.Zero Then
-                SetWindowShowState(owner, 1)
+                SetWindowShowState(owner, ToolbarWindow2.ShowCommand.ShowNormal)
             End If
         Catch
 
