@@ -22,7 +22,7 @@ Public NotInheritable Partial Class ToolbarWindow2
     ''' The front of this queue is the current pen colour. Each click moves the front to the back,
     ''' so five clicks return to the first colour and the queue never empties.
     ''' </summary>
-    Private comboBoxStack As Queue(Of String) = New Queue(Of String)(New String() {
+    Private colorQueue As Queue(Of String) = New Queue(Of String)(New String() {
         "#FF41AB8E",
         "#FF59E85C",
         "#FFE9A734",
@@ -312,8 +312,8 @@ Public NotInheritable Partial Class ToolbarWindow2
 
     Private Sub ColorButton_Click(sender As Object, e As RoutedEventArgs)
         Dim clickedButton As Button = CType(sender, Button)
-        Dim color As String = comboBoxStack.Dequeue()
-        comboBoxStack.Enqueue(color)
+        Dim color As String = colorQueue.Dequeue()
+        colorQueue.Enqueue(color)
         ApplyCurrentColor()
     End Sub
 
@@ -322,7 +322,7 @@ Public NotInheritable Partial Class ToolbarWindow2
     ''' ColorConverter parses.
     ''' </summary>
     Private Sub ApplyCurrentColor()
-        Dim colorText As String = comboBoxStack.Peek()
+        Dim colorText As String = colorQueue.Peek()
         MainController2.GetInstance().GetKeyInputWindow().SetInkColor(colorText)
         Dim targetButton As Button = ColorButton
         targetButton.Background = New SolidColorBrush(CType(ColorConverter.ConvertFromString(colorText), Color))
