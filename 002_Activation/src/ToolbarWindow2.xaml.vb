@@ -324,8 +324,7 @@ Public NotInheritable Partial Class ToolbarWindow2
     Private Sub ApplyCurrentColor()
         Dim colorText As String = colorQueue.Peek()
         MainController2.GetInstance().GetKeyInputWindow().SetInkColor(colorText)
-        Dim targetButton As Button = ColorButton
-        targetButton.Background = New SolidColorBrush(CType(ColorConverter.ConvertFromString(colorText), Color))
+        ColorButton.Background = New SolidColorBrush(CType(ColorConverter.ConvertFromString(colorText), Color))
     End Sub
 
     ''' <summary>
