@@ -27,7 +27,7 @@ Partial Public NotInheritable Class PaperSelectionPanel
         If CurrentPaperRadio.IsChecked Then
             Dim index As Integer = MainViewModel.Current.IDrawBoard.DrawingPapers.CurrentPaper.Index
             listData.Add(index)
-        ElseIf rb_end.IsChecked Then
+        ElseIf AllPapersRadio.IsChecked Then
             For i As Integer = 0 To MainViewModel.Current.IDrawBoard.DrawingPapers.PaperCount - 1
                 listData.Add(i)
             Next
@@ -40,7 +40,7 @@ Partial Public NotInheritable Class PaperSelectionPanel
     ''' <summary>
     ''' 选中新增页码
     ''' </summary>
-    Private Sub R_Checked(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub ConfirmButton_Click(sender As Object, e As Windows.RoutedEventArgs)
         CollectSelectedPapers()
     End Sub
 End Class
