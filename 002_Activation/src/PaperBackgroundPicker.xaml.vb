@@ -236,7 +236,7 @@ Partial Public NotInheritable Class PaperBackgroundPicker
 
     End Function
 
-    Private Sub ComboBoxItem_Selected(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles DismissButton.Click
+    Private Sub DismissButton_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles DismissButton.Click
 
     End Sub
 
