@@ -66,10 +66,10 @@ Partial Public Class PrintPreviewControl
     End Sub
 
     Private Sub SetDocumentView()
-        DocumentViewer.Document = CreateWordDocument(_print.PrintableAreaWidth, _print.PrintableAreaHeight, New Thickness(20))
+        DocumentViewer.Document = CreatePrintDocument(_print.PrintableAreaWidth, _print.PrintableAreaHeight, New Thickness(20))
     End Sub
 
-    Private Function CreateWordDocument(width As Double, height As Double, margin As Thickness) As FixedDocument
+    Private Function CreatePrintDocument(width As Double, height As Double, margin As Thickness) As FixedDocument
         Dim document As New FixedDocument()
         ' One page per drawing paper, and no papers gives an empty document.
         For i As Integer = 0 To MainViewModel.Current.IDrawBoard.DrawingPapers.PaperCount - 1
@@ -80,27 +80,27 @@ Partial Public Class PrintPreviewControl
             brush.Stretch = Stretch.Uniform
             brush.TileMode = TileMode.None
 
-            Dim elementGrid2 As New Grid()
-            elementGrid2.Margin = margin
-            elementGrid2.Background = brush
+            Dim paperGrid As New Grid()
+            paperGrid.Margin = margin
+            paperGrid.Background = brush
             ' For example, a printable area of 1056 x 816 with a margin of 20 gives a grid of 1016
             ' x 776.
-            elementGrid2.Width = _print.PrintableAreaWidth - elementGrid2.Margin.Left - elementGrid2.Margin.Right
-            elementGrid2.Height = _print.PrintableAreaHeight - elementGrid2.Margin.Top - elementGrid2.Margin.Bottom
-            document.Pages.Add(CreatePage(elementGrid2, width, height))
+            paperGrid.Width = _print.PrintableAreaWidth - paperGrid.Margin.Left - paperGrid.Margin.Right
+            paperGrid.Height = _print.PrintableAreaHeight - paperGrid.Margin.Top - paperGrid.Margin.Bottom
+            document.Pages.Add(CreatePage(paperGrid, width, height))
         Next
         Return document
     End Function
 
     Private Function CreatePage(element As UIElement, width As Double, height As Double) As PageContent
-        Dim page1 As New FixedPage() With {
+        Dim page As New FixedPage() With {
         .Width = width,
         .Height = height
         }
-        page1.Children.Add(element)
+        page.Children.Add(element)
         Dim c As New PageContent()
         ' A FixedPage is attached to PageContent through IAddChild.
-        CType(c, IAddChild).AddChild(page1)
+        CType(c, IAddChild).AddChild(page)
         Return c
     End Function
 
