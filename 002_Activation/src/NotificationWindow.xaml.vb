@@ -61,11 +61,11 @@ Partial Public NotInheritable Class NotificationWindow
 
         ' Nothing is shown when the filtered list is empty.
         If notificationListVM.NotifyList.Count > 0 Then
-            Dim dglg As New NotificationWindow()
-            dglg.DataContext = notificationListVM
+            Dim dialog As New NotificationWindow()
+            dialog.DataContext = notificationListVM
             ' The reset flag also selects the message text.
-            dglg.SetMessage(isResetDontShowAgainMessages)
-            dglg.ShowDialog()
+            dialog.SetMessage(isResetDontShowAgainMessages)
+            dialog.ShowDialog()
         End If
 
     End Sub
