@@ -170,11 +170,11 @@ Partial Public Class ToolbarWindow
         ' effect.
         Me.WindowState = Windows.WindowState.Normal
 
-        Dim ruleBase As Rect = AppState.WindowRect
-        Me.Left = ruleBase.Left
-        Me.Top = ruleBase.Top
-        Me.Width = ruleBase.Width
-        Me.Height = ruleBase.Height
+        Dim windowRect As Rect = AppState.WindowRect
+        Me.Left = windowRect.Left
+        Me.Top = windowRect.Top
+        Me.Width = windowRect.Width
+        Me.Height = windowRect.Height
     End Sub
 
     Friend Function GetContent() As Object
