@@ -642,9 +642,9 @@ Partial Friend NotInheritable Class MainController2
 
     Private Function CreateInvisibleWindow() As ToolbarWindow2
         Dim invisibleWindow As New ToolbarWindow2() With {.Owner = Me.mKeyInputWindow}
-        AddHandler invisibleWindow.StateChanged, New ToolbarWindow2.StateChangedHandler(Sub(sender As Object, noteMode As ToolbarWindow2.ToolbarAction)
+        AddHandler invisibleWindow.StateChanged, New ToolbarWindow2.StateChangedHandler(Sub(sender As Object, action As ToolbarWindow2.ToolbarAction)
                                                                                    Dim invisibleWindowUI As ToolbarWindow2 = CType(sender, ToolbarWindow2)
-                                                                                   Select Case noteMode
+                                                                                   Select Case action
                                                                                        ' The page-add type is set before SetMode, because
                                                                                        ' the HomeScreen transition reads it to decide what
                                                                                        ' page to add. SetPageAction then resets it to
@@ -864,9 +864,9 @@ Partial Friend NotInheritable Class MainController2
                 ' ActualWidth 0, so only Left and Right bound it.
                 Me.mInvisibleWindow.SetLocation(New Point(Math.Min(Math.Max(AppState.WindowRect.Left, Me.GetLastPoint().X), AppState.WindowRect.Right - Me.mInvisibleWindow.ActualWidth), Math.Min(Math.Max(AppState.WindowRect.Top, Me.GetLastPoint().Y), AppState.WindowRect.Bottom - Me.mInvisibleWindow.ActualHeight)))
                 Me.mInvisibleWindow.Show()
-                For Each item2 As Window In Me.mDrawingBoardUI.OwnedWindows
-                    If (item2.Tag = "DrawingBoardAnnotationWindowRemark") Then
-                        item2.Visibility = Visibility.Visible
+                For Each item As Window In Me.mDrawingBoardUI.OwnedWindows
+                    If (item.Tag = "DrawingBoardAnnotationWindowRemark") Then
+                        item.Visibility = Visibility.Visible
                         Exit For
                     End If
                 Next
