@@ -20,7 +20,7 @@ Partial Friend NotInheritable Class MainController2
     Private mDrawingBoardUI As ToolbarWindow
     Private mDrawingBoardFullScreenHostUI As PageToolbar
     Private mInvisibleWindow As ToolbarWindow2
-    Private mFilePostionIndicator As InkBoardWindow
+    Private mKeyInputWindow As InkBoardWindow
     Private mDialogManager As DialogManager
     Private mDBNoteType As DisplayMode = DisplayMode.HomeScreen
     Private mDrawingPaperPageAddType As PageAction = PageAction.Normal
@@ -37,8 +37,8 @@ Partial Friend NotInheritable Class MainController2
     Private notifyItem_toggleTop As System.Windows.Forms.ToolStripItem
     Private notifyItem_showSettings As System.Windows.Forms.ToolStripItem
     Private notifyItem_exitApp As System.Windows.Forms.ToolStripItem
-    Private mCarbonPaperWindow As DraggablePopup
-    Private mCarbonPaperWindowNew As CarbonPaperWindow
+    Private mFloatingToolbar As DraggablePopup
+    Private mCarbonWindow As CarbonPaperWindow
 
     ''' <summary>
     ''' This is exposed as ShowWindow but binds to SwitchToThisWindow. The Win32 ShowWindow call is
@@ -94,7 +94,7 @@ Partial Friend NotInheritable Class MainController2
     End Function
 
     Public Function GetKeyInputWindow() As InkBoardWindow
-        Return Me.mFilePostionIndicator
+        Return Me.mKeyInputWindow
     End Function
 
     Public Function GetDialogManager() As DialogManager
@@ -122,11 +122,11 @@ Partial Friend NotInheritable Class MainController2
     Public Sub Notify(ByVal message As String)
         ' This needs the board window from CreateDrawingBoardUI, so it must not be called before
         ' Initialize has created it.
-        Me.mDrawingBoardUI.GetCanvasLayer().AddNotification(WPFGrowlNotification.Notification.CreateNotification(message))
+        Me.mDrawingBoardUI.GetNotifications().AddNotification(WPFGrowlNotification.Notification.CreateNotification(message))
     End Sub
 
     Public Sub NotifyWithKind(ByVal message As String, ByVal title As String, ByVal growlNotificationKind As Integer)
-        Me.mDrawingBoardUI.GetCanvasLayer().AddNotification(WPFGrowlNotification.Notification.CreateNotification(message, title, CType(growlNotificationKind, WPFGrowlNotification.NotificationKind)))
+        Me.mDrawingBoardUI.GetNotifications().AddNotification(WPFGrowlNotification.Notification.CreateNotification(message, title, CType(growlNotificationKind, WPFGrowlNotification.NotificationKind)))
     End Sub
 
     ''' <summary>
@@ -162,7 +162,7 @@ Partial Friend NotInheritable Class MainController2
                 If owner <> IntPtr.Zero Then
                     ' 0 is SW_HIDE. The window is shown again with 1 (SW_SHOWNORMAL) after
                     ' doWhenHidden has run.
-                    SetWindowShowState(owner, 0)
+                    SetWindowShowState(owner, ToolbarWindow2.ShowCommand.Hide)
                 End If
             End If
         Catch
@@ -219,7 +219,7 @@ Partial Friend NotInheritable Class MainController2
         Placeholder.OnWriterPluginsCloseUI()
         Try
             If owner <> IntPtr.Zero Then
-                SetWindowShowState(owner, 1)
+                SetWindowShowState(owner, ToolbarWindow2.ShowCommand.ShowNormal)
             End If
         Catch
 
@@ -299,10 +299,9 @@ Partial Friend NotInheritable Class MainController2
         Dim quickly As Boolean = False
 
         Dim basePath As String = AppSettings.Current.AutoSave_WorkingBasePath
-        Dim tmp As String = basePath
         ' A new session gets a fresh GUID folder under the auto-save base path unless an earlier
         ' session is recovered.
-        Dim targetPath As String = Path.Combine(tmp, Guid.NewGuid().ToString())
+        Dim targetPath As String = Path.Combine(basePath, Guid.NewGuid().ToString())
 
         If Not Directory.Exists(basePath) Then
             Directory.CreateDirectory(basePath)
@@ -417,11 +416,11 @@ Partial Friend NotInheritable Class MainController2
         ' This zero-sized window receives key input for the stroke window. It must exist before
         ' the switch to CarbonPaper below, because CreateInvisibleWindow sets it as the stroke
         ' window's Owner.
-        mFilePostionIndicator = New InkBoardWindow() With {.Width = 0, .Height = 0}
+        mKeyInputWindow = New InkBoardWindow() With {.Width = 0, .Height = 0}
 
-        AddHandler mFilePostionIndicator.KeyDown, AddressOf mPositionWindow_KeyDown
+        AddHandler mKeyInputWindow.KeyDown, AddressOf mKeyInputWindow_KeyDown
 
-        mFilePostionIndicator.Show()
+        mKeyInputWindow.Show()
 
         ' ActionRunner has to be started before ShowExe is called below.
         ActionRunner.GetInstance().Start()
@@ -432,7 +431,7 @@ Partial Friend NotInheritable Class MainController2
             ' It is handed to ShowExe; with no argument the app starts in CarbonPaper mode.
             If commands.Length >= 2 Then
                 Me.mDrawingBoardUI.Opacity = 1
-                ActionRunner.GetInstance().ShowExe(commands(1).ToString, True)
+                ActionRunner.GetInstance().ShowExe(commands(1), True)
             Else
                 SetMode(DisplayMode.CarbonPaper)
                 Me.mDrawingBoardUI.Opacity = 1
@@ -503,7 +502,7 @@ Partial Friend NotInheritable Class MainController2
             drawboard = CType(Me.mDrawingBoardUI.GetContent(), DrawingUserControl)
             Me.mDrawingBoardUI.SetContent(Nothing)
             Me.mDrawingBoardUI.DataContext = Nothing
-            Me.mDrawingBoardUI.GetClosePopupButton().Children.Clear()
+            Me.mDrawingBoardUI.GetToolbarCanvas().Children.Clear()
 
             ' AppState.IsReady is True only while the old window is closing.
             AppState.IsReady = True
@@ -574,8 +573,8 @@ Partial Friend NotInheritable Class MainController2
                                                                                                     Me.ShowOnScreens(DisplayMode.HomeScreen)
                                                                                                 End Sub)
         End If
-        host.GetClosePopupButton().Children.Clear()
-        host.GetClosePopupButton().Children.Add(Me.mDrawingBoardFullScreenHostUI)
+        host.GetToolbarCanvas().Children.Clear()
+        host.GetToolbarCanvas().Children.Add(Me.mDrawingBoardFullScreenHostUI)
         Me.mDrawingBoardFullScreenHostUI.Name = "DrawingBoardFullScreenHostUI"
         ' Registering the name lets lookups by name find the toolbar in the new window's name
         ' scope.
@@ -591,16 +590,16 @@ Partial Friend NotInheritable Class MainController2
             ' to change.
             If backgroundtype = BgType.ExtendNormalLine OrElse backgroundtype = BgType.Normal Then
                 If Not (GetInstance().GetMainWindow().GetWindowMode() = ToolbarWindow.WindowMode.OfficeAnnotation) Then
-                    Me.CreateDrawingBoardFullScreenHostUI(ToolbarWindow.WindowMode.OfficeAnnotation)
+                    Me.RecreateDrawingBoardUI(ToolbarWindow.WindowMode.OfficeAnnotation)
                     Return
                 End If
             ElseIf Not GetInstance().GetMainWindow().GetWindowMode() = ToolbarWindow.WindowMode.HomeScreen Then
-                Me.CreateDrawingBoardFullScreenHostUI(ToolbarWindow.WindowMode.HomeScreen)
+                Me.RecreateDrawingBoardUI(ToolbarWindow.WindowMode.HomeScreen)
             End If
         End If
     End Sub
 
-    Private Sub CreateDrawingBoardFullScreenHostUI(ByVal theFlag As ToolbarWindow.WindowMode)
+    Private Sub RecreateDrawingBoardUI(ByVal mode As ToolbarWindow.WindowMode)
 
         ' Owned windows are detached first, because closing an owner in WPF also closes the
         ' windows it owns. They are re-attached to the new board window afterwards.
@@ -613,7 +612,7 @@ Partial Friend NotInheritable Class MainController2
         MainViewModel.Current.IDrawBoard.HideUI(True)
         Me.CreateDrawingBoardUI()
 
-        Me.mDrawingBoardUI.SetWindowMode(theFlag)
+        Me.mDrawingBoardUI.SetWindowMode(mode)
         Me.mDrawingBoardUI.Topmost = True
         Me.mDrawingBoardUI.Show()
         Me.mDrawingBoardUI.Activate()
@@ -642,10 +641,10 @@ Partial Friend NotInheritable Class MainController2
     End Sub
 
     Private Function CreateInvisibleWindow() As ToolbarWindow2
-        Dim invisibleWindow As New ToolbarWindow2() With {.Owner = Me.mFilePostionIndicator}
-        AddHandler invisibleWindow.StateChanged, New ToolbarWindow2.StateChangedHandler(Sub(sender As Object, noteMode As ToolbarWindow2.ToolbarAction)
+        Dim invisibleWindow As New ToolbarWindow2() With {.Owner = Me.mKeyInputWindow}
+        AddHandler invisibleWindow.StateChanged, New ToolbarWindow2.StateChangedHandler(Sub(sender As Object, action As ToolbarWindow2.ToolbarAction)
                                                                                    Dim invisibleWindowUI As ToolbarWindow2 = CType(sender, ToolbarWindow2)
-                                                                                   Select Case noteMode
+                                                                                   Select Case action
                                                                                        ' The page-add type is set before SetMode, because
                                                                                        ' the HomeScreen transition reads it to decide what
                                                                                        ' page to add. SetPageAction then resets it to
@@ -765,7 +764,7 @@ Partial Friend NotInheritable Class MainController2
                         ' added below.
                         Me.SetLastPoint(Me.mInvisibleWindow.GetLocation())
 
-                        Me.mInvisibleWindow.SetStrokes(Me.GetKeyInputWindow().GetInkCanvas().Strokes.Clone())
+                        Me.mInvisibleWindow.SetStrokes(Me.GetKeyInputWindow().InkEraser.Strokes.Clone())
                         Me.mInvisibleWindow.ResetPinToggle()
                         ' On a single display, the toolbar is shown only if the stroke window was
                         ' on the primary screen. The board is also moved to that window's screen.
@@ -836,8 +835,8 @@ Partial Friend NotInheritable Class MainController2
                 ' This one-shot timer stops on its first tick, five seconds later, and then
                 ' re-applies topmost and activation if the board is still visible. Each switch to
                 ' HomeScreen creates a new timer.
-                Dim win As New DispatcherTimer
-                AddHandler win.Tick, Sub(sender, e)
+                Dim timer As New DispatcherTimer
+                AddHandler timer.Tick, Sub(sender, e)
                                          CType(sender, DispatcherTimer).Stop()
                                          If (Me.mDrawingBoardUI.IsLoaded AndAlso Me.mDrawingBoardUI.IsVisible) Then
                                              Me.mDrawingBoardUI.Topmost = True
@@ -847,8 +846,8 @@ Partial Friend NotInheritable Class MainController2
                                              End If
                                          End If
                                      End Sub
-                win.Interval = New TimeSpan(0, 0, 5)
-                win.Start()
+                timer.Interval = New TimeSpan(0, 0, 5)
+                timer.Start()
                 Exit Select
             Case DisplayMode.CarbonPaper
                 If Not Me.mDrawingBoardUI Is Nothing Then
@@ -865,9 +864,9 @@ Partial Friend NotInheritable Class MainController2
                 ' ActualWidth 0, so only Left and Right bound it.
                 Me.mInvisibleWindow.SetLocation(New Point(Math.Min(Math.Max(AppState.WindowRect.Left, Me.GetLastPoint().X), AppState.WindowRect.Right - Me.mInvisibleWindow.ActualWidth), Math.Min(Math.Max(AppState.WindowRect.Top, Me.GetLastPoint().Y), AppState.WindowRect.Bottom - Me.mInvisibleWindow.ActualHeight)))
                 Me.mInvisibleWindow.Show()
-                For Each item2 As Window In Me.mDrawingBoardUI.OwnedWindows
-                    If (item2.Tag = "DrawingBoardAnnotationWindowRemark") Then
-                        item2.Visibility = Visibility.Visible
+                For Each item As Window In Me.mDrawingBoardUI.OwnedWindows
+                    If (item.Tag = "DrawingBoardAnnotationWindowRemark") Then
+                        item.Visibility = Visibility.Visible
                         Exit For
                     End If
                 Next
@@ -907,11 +906,11 @@ Partial Friend NotInheritable Class MainController2
     End Sub
 
     Public Function GetFloatingToolbar() As DraggablePopup
-        Return Me.mCarbonPaperWindow
+        Return Me.mFloatingToolbar
     End Function
 
     Public Sub SetFloatingToolbar(ByVal theWindow As DraggablePopup)
-        Me.mCarbonPaperWindow = theWindow
+        Me.mFloatingToolbar = theWindow
     End Sub
 
     Public Sub ShowOnScreens(mode As DisplayMode)
@@ -922,12 +921,12 @@ Partial Friend NotInheritable Class MainController2
             ' Only one floating toolbar is kept. Each new one closes the previous, so with several
             ' other screens only the toolbar on the last screen listed remains.
             If mode = DisplayMode.CarbonPaper Then
-                Dim thePrimaryScreenI As WpfScreen = WpfScreen.GetScreenFrom(Me.mInvisibleWindow)
+                Dim strokeWindowScreen As WpfScreen = WpfScreen.GetScreenFrom(Me.mInvisibleWindow)
 
                 For Each screen As WpfScreen In WpfScreen.AllScreens()
                     Dim thisScreenRect As Rect = screen.VirtualDeviceBounds
 
-                    If Not (thePrimaryScreenI.VirtualDeviceBounds.Equals(thisScreenRect)) Then
+                    If Not (strokeWindowScreen.VirtualDeviceBounds.Equals(thisScreenRect)) Then
 
                         '..如果已经在生成截屏窗体，则不再重复生成
                         If Not Me.GetFloatingToolbar() Is Nothing AndAlso thisScreenRect.Equals(WpfScreen.GetScreenFrom(Me.GetFloatingToolbar()).VirtualDeviceBounds) Then
@@ -984,11 +983,11 @@ Partial Friend NotInheritable Class MainController2
     End Sub
 
     Public Function GetCarbonWindow() As CarbonPaperWindow
-        Return Me.mCarbonPaperWindowNew
+        Return Me.mCarbonWindow
     End Function
 
     Public Sub SetCarbonWindow(ByVal theWindow As CarbonPaperWindow)
-        Me.mCarbonPaperWindowNew = theWindow
+        Me.mCarbonWindow = theWindow
     End Sub
 
     Public Sub ShowCarbonWindow()
@@ -1017,7 +1016,7 @@ Partial Friend NotInheritable Class MainController2
             ' Windows created after a language change do not get the flow direction set by
             ' OnNotifysLanguageChanged, so it is set here directly.
             carbonWindow.FlowDirection = IIf(Evdenex.Resources.LanguageManager.Current.IsRTL(), FlowDirection.RightToLeft, FlowDirection.LeftToRight)
-            AddHandler carbonWindow.InsertToPage, AddressOf SetDrawingNames
+            AddHandler carbonWindow.InsertToPage, AddressOf OnInsertToPage
             AddHandler carbonWindow.CarbonPaperAction, AddressOf ResolveCaptureValue
             AddHandler carbonWindow.Closed, AddressOf OnCarbonWindowClosed
 
@@ -1038,9 +1037,9 @@ Partial Friend NotInheritable Class MainController2
 
     End Sub
 
-    Public Sub SetDrawingNames(pageContent As String, pageTitle As String)
-        MainViewModel.Current.LoadInkFile(pageContent)
-        MainViewModel.Current.ApplyBackgroundMessage(pageTitle)
+    Public Sub OnInsertToPage(inkFile As String, background As String)
+        MainViewModel.Current.LoadInkFile(inkFile)
+        MainViewModel.Current.ApplyBackgroundMessage(background)
     End Sub
 
     Public Sub ResolveCaptureValue(sender As Object, actionType As String, ByRef returnContent As Object)
@@ -1055,7 +1054,7 @@ Partial Friend NotInheritable Class MainController2
         ' The handlers are removed so the controller stops being called by a closed window, and
         ' the field is cleared so a later ShowCarbonWindow creates a new window.
         If Me.GetCarbonWindow() IsNot Nothing Then
-            RemoveHandler GetCarbonWindow().InsertToPage, AddressOf SetDrawingNames
+            RemoveHandler GetCarbonWindow().InsertToPage, AddressOf OnInsertToPage
             RemoveHandler GetCarbonWindow().CarbonPaperAction, AddressOf ResolveCaptureValue
             RemoveHandler GetCarbonWindow().Closed, AddressOf OnCarbonWindowClosed
             Me.SetCarbonWindow(Nothing)
@@ -1102,11 +1101,10 @@ Partial Friend NotInheritable Class MainController2
     End Sub
 
     Private Sub CapturePageCacheFilesManager_MaxCapacityNow(currentSize As Double, maxCapacity As Double)
-        ' The value 3 is passed on as a WPFGrowlNotification.NotificationKind.
-        Me.NotifyWithKind(String.Format(StringDecoder.GetString(-2143509054), currentSize, maxCapacity), StringDecoder.GetString(-2143509036), 3)
+        Me.NotifyWithKind(String.Format(StringDecoder.GetString(-2143509054), currentSize, maxCapacity), StringDecoder.GetString(-2143509036), WPFGrowlNotification.NotificationKind.Information)
     End Sub
 
-    Private Sub mPositionWindow_KeyDown(sender As Object, e As KeyEventArgs)
+    Private Sub mKeyInputWindow_KeyDown(sender As Object, e As KeyEventArgs)
         ' Keys are forwarded only once a stroke window exists, and are otherwise dropped.
         If Me.GetStrokeWindow() IsNot Nothing Then
             Me.GetStrokeWindow().OnKeyCommand(e.Key)

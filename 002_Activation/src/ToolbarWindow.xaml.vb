@@ -170,11 +170,11 @@ Partial Public Class ToolbarWindow
         ' effect.
         Me.WindowState = Windows.WindowState.Normal
 
-        Dim ruleBase As Rect = AppState.WindowRect
-        Me.Left = ruleBase.Left
-        Me.Top = ruleBase.Top
-        Me.Width = ruleBase.Width
-        Me.Height = ruleBase.Height
+        Dim windowRect As Rect = AppState.WindowRect
+        Me.Left = windowRect.Left
+        Me.Top = windowRect.Top
+        Me.Width = windowRect.Width
+        Me.Height = windowRect.Height
     End Sub
 
     Friend Function GetContent() As Object
@@ -192,14 +192,14 @@ Partial Public Class ToolbarWindow
     ''' <summary>
     ''' The canvas that holds the PageToolbar, placed on it by Canvas.Left and Canvas.Top.
     ''' </summary>
-    Friend Function GetClosePopupButton() As Canvas
+    Friend Function GetToolbarCanvas() As Canvas
         Return IndicatorCanvas
     End Function
 
     ''' <summary>
     ''' The notification area that shows MainController2's growl messages.
     ''' </summary>
-    Friend Function GetCanvasLayer() As WPFGrowlNotification.GrowlNotifications
+    Friend Function GetNotifications() As WPFGrowlNotification.GrowlNotifications
         Return Notifications
     End Function
 
