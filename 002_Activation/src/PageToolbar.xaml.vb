@@ -30,8 +30,8 @@ Partial Public NotInheritable Class PageToolbar
     ''' 悬浮工具条PopupPlacement值发生变化的委托
     ''' </summary>
     ''' <param name="p">悬浮工具条左上角的坐标</param>
-    ''' <param name="q">悬浮工具条位于屏幕的哪侧</param>
-    Public Delegate Sub PositionHandler(p As Point, q As DockSide)
+    ''' <param name="side">悬浮工具条位于屏幕的哪侧</param>
+    Public Delegate Sub PositionHandler(p As Point, side As DockSide)
 
     Public Delegate Sub CommandHandler(sender As Object, mode As DisplayMode)
 
@@ -54,7 +54,7 @@ Partial Public NotInheritable Class PageToolbar
     ''' so the animated Left is not classified part-way. The storyboard's Completed handler
     ''' resets it.
     ''' </summary>
-    Private positionHelper As Boolean = False
+    Private isSnapAnimating As Boolean = False
     Private isInitialize As Boolean = False
     Private buildIn_PenTypePath As String = String.Empty
     ''' <summary>
@@ -177,7 +177,7 @@ Partial Public NotInheritable Class PageToolbar
     ''' 判断悬浮工具条位于屏幕的左侧还是右侧
     ''' </summary>
     Friend Sub SnapToEdge()
-        If positionHelper Then
+        If isSnapAnimating Then
             Return
         End If
 
@@ -200,7 +200,7 @@ Partial Public NotInheritable Class PageToolbar
         Try
             ' Exceptions from subscribers are swallowed so that a failing handler cannot break
             ' the end of a drag.
-            RaiseEvent PopupPlacementChanged(GetPenStartPoint(), position)
+            RaiseEvent PopupPlacementChanged(GetToolbarScreenPoint(), position)
         Catch
 
         End Try
@@ -251,12 +251,12 @@ Partial Public NotInheritable Class PageToolbar
 
         AddHandler sb.Completed, Sub()
                                      Me.Left = leftValue
-                                     RaiseEvent PopupPlacementChanged(GetPenStartPoint(), position)
-                                     positionHelper = False
+                                     RaiseEvent PopupPlacementChanged(GetToolbarScreenPoint(), position)
+                                     isSnapAnimating = False
                                  End Sub
         ' Set before Begin so that any SnapToEdge call made while the slide is running is
         ' ignored.
-        positionHelper = True
+        isSnapAnimating = True
         ' Target names resolve in the window's name scope because the window is passed as the
         ' containing object.
         sb.Begin(Window.GetWindow(Me))
@@ -325,7 +325,7 @@ Partial Public NotInheritable Class PageToolbar
         menuOption119.SetResourceReference(HeaderedItemsControl.HeaderProperty, resourceKey)
     End Sub
 
-    Private Sub LocalFloatToolBar_MouseMove(ByVal sender As Object, ByVal e As MouseButtonEventArgs)
+    Private Sub dragHandle_MouseLeftButtonDown(ByVal sender As Object, ByVal e As MouseButtonEventArgs)
 
     End Sub
 
@@ -346,14 +346,14 @@ Partial Public NotInheritable Class PageToolbar
 
     End Sub
 
-    Friend Sub DockToEdge(halfScreen As String)
+    Friend Sub DockToEdge(side As String)
         Dim wd = Window.GetWindow(Me)
         If wd Is Nothing Then Return
         Dim bounds = WpfScreen.GetScreenFrom(wd).VirtualDeviceBounds
 
         ' Lower-casing makes the match case-insensitive. Any value that matches neither key
         ' leaves the toolbar where it is.
-        Select Case halfScreen.ToLower
+        Select Case side.ToLower
             Case StringDecoder.GetString(-2143492012)
                 position = DockSide.HiddenLeft
                 Left = bounds.Left - Me.ActualWidth
@@ -792,7 +792,7 @@ Partial Public NotInheritable Class PageToolbar
 
     End Sub
 
-    Private Function GetPenStartPoint() As Point
+    Private Function GetToolbarScreenPoint() As Point
 
         Dim mp As New Point(Me.Left, Me.Top)
         Dim wnd = Window.GetWindow(Me)
