@@ -157,8 +157,8 @@ Partial Public NotInheritable Class PageToolbar
     ''' <summary>
     ''' 隐藏时关闭所有展开的弹出面板
     ''' </summary>
-    Private Sub IsVisible_Changed(ByVal sender As Object, ByVal eException As DependencyPropertyChangedEventArgs) Handles Me.IsVisibleChanged
-        If eException.NewValue = False Then
+    Private Sub IsVisible_Changed(ByVal sender As Object, ByVal e As DependencyPropertyChangedEventArgs) Handles Me.IsVisibleChanged
+        If e.NewValue = False Then
             ' The pen-type popup is unpinned so it does not stay pinned after a hide. The
             ' other popups close without changing their pin state.
             If Me.splitBtnPenType.IsPinned Then
@@ -391,7 +391,7 @@ Partial Public NotInheritable Class PageToolbar
                                 End Sub
     End Sub
 
-    Private Sub LocalFloatToolBar_Loaded(ByVal sender As Object, ByVal eException As RoutedEventArgs) Handles Me.Loaded
+    Private Sub LocalFloatToolBar_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Me.Loaded
         If DesignerProperties.GetIsInDesignMode(Me) Then
             Return
         End If
@@ -501,8 +501,8 @@ Partial Public NotInheritable Class PageToolbar
         End If
     End Sub
 
-    Private Sub Grid_PreviewTouchDown(ByVal sender As Object, ByVal eException As TouchEventArgs)
-        Dim s = eException.GetTouchPoint(Nothing).Size
+    Private Sub Grid_PreviewTouchDown(ByVal sender As Object, ByVal e As TouchEventArgs)
+        Dim s = e.GetTouchPoint(Nothing).Size
         ' A touch whose contact size fits within AppState.PenSize selects the fine-pen tab.
         ' This uses the app setting rather than the board flag that UpdateFinePenVisibility
         ' checks.
@@ -512,8 +512,8 @@ Partial Public NotInheritable Class PageToolbar
         tabItemFinePen.IsSelected = flag
     End Sub
 
-    Private Sub radioBtnShengxiao_IsVisibleChanged(ByVal sender As Object, ByVal eException As DependencyPropertyChangedEventArgs)
-        If eException.NewValue = False Then
+    Private Sub radioBtnShengxiao_IsVisibleChanged(ByVal sender As Object, ByVal e As DependencyPropertyChangedEventArgs)
+        If e.NewValue = False Then
             ' StaysOpen is cleared before closing, so the menu does not remain open once its
             ' button is hidden.
             Me.finePenMenu.StaysOpen = False
@@ -522,7 +522,7 @@ Partial Public NotInheritable Class PageToolbar
 
     End Sub
 
-    Private Sub finePen_Checked(ByVal sender As Object, ByVal eException As RoutedEventArgs)
+    Private Sub finePen_Checked(ByVal sender As Object, ByVal e As RoutedEventArgs)
         ' The style is looked up on every click. FindResource throws if the key is missing
         ' from application resources.
         Me.finePenMenu.Style = Application.Current.FindResource(ColorPickerResources.ColorPickerContextMenuStyleKey)
@@ -530,11 +530,11 @@ Partial Public NotInheritable Class PageToolbar
 
     End Sub
 
-    Private Sub luobogeCanvas_MouseLeftButtonDown(ByVal sender As Object, ByVal eException As MouseButtonEventArgs)
+    Private Sub luobogeCanvas_MouseLeftButtonDown(ByVal sender As Object, ByVal e As MouseButtonEventArgs)
         ' A mouse-up that comes from an item directly under the tab control is marked handled
         ' and goes no further.
-        If LogicalTreeHelper.GetParent(eException.Source) Is Me.tabCtrlColorPicker Then
-            eException.Handled = True
+        If LogicalTreeHelper.GetParent(e.Source) Is Me.tabCtrlColorPicker Then
+            e.Handled = True
         End If
     End Sub
 
@@ -695,7 +695,7 @@ Partial Public NotInheritable Class PageToolbar
             If LanguageManager.Current.CurrentCultureLanguage.ToLower = langCode.ToLower Then
                 languageItem.IsChecked = True
             End If
-            AddHandler languageItem.Checked, Sub(sender As Object, eException As RoutedEventArgs)
+            AddHandler languageItem.Checked, Sub(sender As Object, e As RoutedEventArgs)
                                                  Dim mi = CType(sender, MenuItem)
                                                  ' Every item in menuItemsPaints must be a MenuItem,
                                                  ' or this loop throws.
@@ -1512,16 +1512,16 @@ Partial Public NotInheritable Class PageToolbar
         Me.splitBtnPageThumb.IsPopupOpened = Not Me.splitBtnPageThumb.IsPopupOpened
     End Sub
 
-    Private Sub PageThumbnail_DoubleMouseDown(ByVal sender As Object, ByVal eException As MouseButtonEventArgs)
+    Private Sub PageThumbnail_DoubleMouseDown(ByVal sender As Object, ByVal e As MouseButtonEventArgs)
         ' Only a double click in single-selection mode closes the popup; a single click just
         ' selects.
-        If (Me.listBox_Pages_Bum.SelectionMode = SelectionMode.Single) AndAlso eException.ClickCount = 2 Then
+        If (Me.listBox_Pages_Bum.SelectionMode = SelectionMode.Single) AndAlso e.ClickCount = 2 Then
             Me.splitBtnPageThumb.IsPopupOpened = False
         End If
 
     End Sub
 
-    Protected Sub PageThumbnail_DoubleTouchDown(ByVal sender As Object, ByVal eException As TouchEventArgs)
+    Protected Sub PageThumbnail_DoubleTouchDown(ByVal sender As Object, ByVal e As TouchEventArgs)
         If (Me.listBox_Pages_Bum.SelectionMode = SelectionMode.Single) Then
 
             Me.splitBtnPageThumb.IsPopupOpened = False
@@ -2000,8 +2000,8 @@ Partial Public NotInheritable Class PageToolbar
     ''' <summary>
     ''' 设置面板是否显示
     ''' </summary>
-    Private Sub PoupupGroupIsVisible_Changed(ByVal sender As Object, ByVal eException As DependencyPropertyChangedEventArgs)
-        If eException.NewValue = False Then
+    Private Sub PoupupGroupIsVisible_Changed(ByVal sender As Object, ByVal e As DependencyPropertyChangedEventArgs)
+        If e.NewValue = False Then
             ' Hiding the page tools ends page select mode.
             MainViewModel.Current.InPageSelectMode = False
         End If
