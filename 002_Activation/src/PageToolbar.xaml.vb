@@ -487,13 +487,13 @@ Partial Public NotInheritable Class PageToolbar
     End Sub
 
     Friend Sub UpdateFinePenVisibility()
-        Dim flag As Boolean = False
+        Dim showFinePen As Boolean = False
 
         ' The fine-pen tab appears only when the board's fine pen is enabled and the brush
         ' tool is active.
-        flag = MainViewModel.Current.IDrawBoard.IsFinePenEnabled AndAlso MainViewModel.Current.IDrawBoard.CurrentTool = ToolType.brush
-        tabItemFinePen.Visibility = IIf(flag, Visibility.Visible, Visibility.Collapsed)
-        If Not flag Then
+        showFinePen = MainViewModel.Current.IDrawBoard.IsFinePenEnabled AndAlso MainViewModel.Current.IDrawBoard.CurrentTool = ToolType.brush
+        tabItemFinePen.Visibility = IIf(showFinePen, Visibility.Visible, Visibility.Collapsed)
+        If Not showFinePen Then
             ' While hidden, the first tab is forced active so a collapsed tab is never left
             ' selected.
             Me.tabCtrlColorPicker.SelectedIndex = 0
@@ -501,18 +501,18 @@ Partial Public NotInheritable Class PageToolbar
         End If
     End Sub
 
-    Private Sub Grid_PreviewTouchDown(ByVal sender As Object, ByVal e As TouchEventArgs)
+    Private Sub btnFinePen_PreviewTouchDown(ByVal sender As Object, ByVal e As TouchEventArgs)
         Dim s = e.GetTouchPoint(Nothing).Size
         ' A touch whose contact size fits within AppState.PenSize selects the fine-pen tab.
         ' This uses the app setting rather than the board flag that UpdateFinePenVisibility
         ' checks.
-        Dim flag = AppSettings.Current.FinePenEnabled AndAlso MainViewModel.Current.IDrawBoard.CurrentTool = ToolType.brush AndAlso Evdenex.Ex.Extensions.SizeExtension.In(s, AppState.PenSize)
+        Dim isFinePenTouch = AppSettings.Current.FinePenEnabled AndAlso MainViewModel.Current.IDrawBoard.CurrentTool = ToolType.brush AndAlso Evdenex.Ex.Extensions.SizeExtension.In(s, AppState.PenSize)
 
         tabCtrlColorPicker.SelectedIndex = 0
-        tabItemFinePen.IsSelected = flag
+        tabItemFinePen.IsSelected = isFinePenTouch
     End Sub
 
-    Private Sub radioBtnShengxiao_IsVisibleChanged(ByVal sender As Object, ByVal e As DependencyPropertyChangedEventArgs)
+    Private Sub btnFinePen_IsVisibleChanged(ByVal sender As Object, ByVal e As DependencyPropertyChangedEventArgs)
         If e.NewValue = False Then
             ' StaysOpen is cleared before closing, so the menu does not remain open once its
             ' button is hidden.
@@ -522,7 +522,7 @@ Partial Public NotInheritable Class PageToolbar
 
     End Sub
 
-    Private Sub finePen_Checked(ByVal sender As Object, ByVal e As RoutedEventArgs)
+    Private Sub btnFinePen_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
         ' The style is looked up on every click. FindResource throws if the key is missing
         ' from application resources.
         Me.finePenMenu.Style = Application.Current.FindResource(ColorPickerResources.ColorPickerContextMenuStyleKey)
@@ -530,7 +530,7 @@ Partial Public NotInheritable Class PageToolbar
 
     End Sub
 
-    Private Sub luobogeCanvas_MouseLeftButtonDown(ByVal sender As Object, ByVal e As MouseButtonEventArgs)
+    Private Sub tabCtrlColorPicker_MouseUp(ByVal sender As Object, ByVal e As MouseButtonEventArgs)
         ' A mouse-up that comes from an item directly under the tab control is marked handled
         ' and goes no further.
         If LogicalTreeHelper.GetParent(e.Source) Is Me.tabCtrlColorPicker Then
