@@ -414,12 +414,12 @@ Partial Public NotInheritable Class PageToolbar
         Me.Initialize_SplitListBum()
         Me.LoadLanguages()
         Me.InitializeThemeComboBox()
-        ' LoadImageButtons and LoadBackgroundButtonList1 cast the last popup item to
+        ' LoadImageButtons and LoadBackgroundButtons cast the last popup item to
         ' SplitButton. ButtonManager must supply a SplitButton as the final entry of those
         ' lists, or the cast throws.
         Me.LoadImageButtons()
-        Me.LoadSplitButtonGridErase()
-        Me.LoadBackgroundButtonList1()
+        Me.LoadUtilitiesButtons()
+        Me.LoadBackgroundButtons()
         Me.LoadSplitButtonList()
         Me.LoadToolLauncher()
 
@@ -661,7 +661,7 @@ Partial Public NotInheritable Class PageToolbar
         Catch
         End Try
         Try
-            Me.LoadSplitButtonGridPen()
+            Me.LoadBuiltInPenTypes()
         Catch
         End Try
     End Sub
@@ -725,13 +725,13 @@ Partial Public NotInheritable Class PageToolbar
                                                                                                                 MainViewModel.Current.WaterMark = UiHelpers.GetResourceString(StringDecoder.GetString(-2143496369))
                                                                                                             End If
 
-                                                                                                            Me.LoadBackgroundButtonList1()
+                                                                                                            Me.LoadBackgroundButtons()
                                                                                                             Try
                                                                                                                 Me.LoadCustomTools()
                                                                                                             Catch
                                                                                                             End Try
                                                                                                             Try
-                                                                                                                Me.LoadSplitButtonGridPen()
+                                                                                                                Me.LoadBuiltInPenTypes()
                                                                                                             Catch
                                                                                                             End Try
                                                                                                         End Sub))
@@ -826,15 +826,15 @@ Partial Public NotInheritable Class PageToolbar
 
     Private Sub LoadImageButtons()
 
-        Me.LoadImageButtons_SplitButton()
-        Me.LoadImageButtons_Utilities()
+        Me.LoadImageButtons_PenErase()
+        Me.LoadImageButtons_PenType()
     End Sub
 
-    Private Sub LoadImageButtons_SplitButton()
+    Private Sub LoadImageButtons_PenErase()
         Me.GetRealMaterialLibraryFolderPath()
         ' Only these four extensions pass. ArrayList.Contains compares exactly, so the case of
         ' a file's extension must match.
-        Dim exceptionArray As ArrayList = New ArrayList(New String() {StringDecoder.GetString(-2143488172), StringDecoder.GetString(-2143495227), StringDecoder.GetString(-2143486643), StringDecoder.GetString(-2143495618)})
+        Dim imageExtensions As ArrayList = New ArrayList(New String() {StringDecoder.GetString(-2143488172), StringDecoder.GetString(-2143495227), StringDecoder.GetString(-2143486643), StringDecoder.GetString(-2143495618)})
 
         For Each info In ButtonManager.GetStrokesButtonInfo().Children
             Me.splitBtnPenErase.PopupContent.Add(MainViewModel.Current.CreateButtonControl(info))
@@ -854,7 +854,7 @@ Partial Public NotInheritable Class PageToolbar
                 If i >= 5 Then
                     Exit For
                 End If
-                If Not exceptionArray.Contains(fc.Extension) Then
+                If Not imageExtensions.Contains(fc.Extension) Then
                     Continue For
                 End If
                 MainViewModel.Current.AddImageItem(lastGroup.PopupContent, fc.FullName)
@@ -865,9 +865,9 @@ Partial Public NotInheritable Class PageToolbar
 
     End Sub
 
-    Private Sub LoadImageButtons_Utilities()
+    Private Sub LoadImageButtons_PenType()
         Me.GetRealMaterialLibraryFolderPath()
-        Dim exceptionArray As ArrayList = New ArrayList(New String() {StringDecoder.GetString(-2143488172), StringDecoder.GetString(-2143495227), StringDecoder.GetString(-2143486643), StringDecoder.GetString(-2143495618)})
+        Dim imageExtensions As ArrayList = New ArrayList(New String() {StringDecoder.GetString(-2143488172), StringDecoder.GetString(-2143495227), StringDecoder.GetString(-2143486643), StringDecoder.GetString(-2143495618)})
 
         For Each info In ButtonManager.GetDrawingButtonInfo().Children
             Me.splitBtnPenType.PopupContent.Add(MainViewModel.Current.CreateButtonControl(info))
@@ -886,7 +886,7 @@ Partial Public NotInheritable Class PageToolbar
                 If i >= 5 Then
                     Exit For
                 End If
-                If Not exceptionArray.Contains(fc.Extension) Then
+                If Not imageExtensions.Contains(fc.Extension) Then
                     Continue For
                 End If
                 MainViewModel.Current.AddStampItem(lastGroup.PopupContent, fc.FullName)
@@ -953,7 +953,7 @@ Partial Public NotInheritable Class PageToolbar
 
     End Sub
 
-    Private Sub GetRecentlyDrawing()
+    Private Sub GetBuiltInPenTypePath()
         Try
             ' The 32-bit registry view is read. A missing key or value throws and is caught,
             ' which leaves the previous path in place (initially empty).
@@ -968,7 +968,7 @@ Partial Public NotInheritable Class PageToolbar
     ''' <summary>
     ''' 加载内置的批注样式
     ''' </summary>
-    Private Sub LoadSplitButtonGridPen()
+    Private Sub LoadBuiltInPenTypes()
         If Me.isLoadingBuiltIn_PenType Then
             ' A request that arrives while a load is running is not dropped. The counter makes
             ' the running Do loop go round once more, and each pass resets it to zero first.
@@ -987,7 +987,7 @@ Partial Public NotInheritable Class PageToolbar
             ' full pass in which no new request came in.
             Do
                 Me.builtIn_LoadCount = 0
-                Me.GetRecentlyDrawing()
+                Me.GetBuiltInPenTypePath()
 
                 '然后删除旧版本
                 Dim index As Integer = -1
@@ -1039,7 +1039,7 @@ Partial Public NotInheritable Class PageToolbar
                                                                               ' rebuilt menu reflects the edits.
                                                                               catalogEditor.SaveCatalog()
                                                                               Try
-                                                                                  Me.LoadSplitButtonGridPen()
+                                                                                  Me.LoadBuiltInPenTypes()
                                                                               Catch
                                                                               End Try
                                                                               waitDialog.Close()
@@ -1112,20 +1112,20 @@ Partial Public NotInheritable Class PageToolbar
                 RB.Tag = penFile
                 RB.Text = fd.Title
 
-                Dim lp_Captialed As Boolean = False
+                Dim hasIcon As Boolean = False
                 If fd.Icon <> String.Empty Then
                     Dim iconPath As String = ConvertToFullPath(Me.buildIn_PenTypePath, fd.Icon)
                     If File.Exists(iconPath) Then
                         Dim bi = UiHelpers.LoadBitmapResized(iconPath, -1, -1)
                         bi.Freeze()
                         RB.Icon = bi
-                        lp_Captialed = True
+                        hasIcon = True
 
                     End If
                 End If
 
                 ' With no usable icon, the pen's XAML is rendered into a 32 × 32 image.
-                If Not lp_Captialed Then
+                If Not hasIcon Then
 
                     Try
                         Dim dp = Me.GetDrawingPen(penFile)
@@ -1229,7 +1229,7 @@ Partial Public NotInheritable Class PageToolbar
     ''' <summary>
     ''' 加载实用工具按钮
     ''' </summary>
-    Private Sub LoadSplitButtonGridErase()
+    Private Sub LoadUtilitiesButtons()
         ' Rebuilt from scratch, so repeated calls do not duplicate entries.
         Me.splitBtnUtilities.PopupContent.Clear()
 
@@ -1578,9 +1578,9 @@ Partial Public NotInheritable Class PageToolbar
     ''' <summary>
     ''' 使用 用户的材料库中的 文件在图片中加载到背景按钮中
     ''' </summary>
-    Private Sub LoadBackgroundButtonList1()
+    Private Sub LoadBackgroundButtons()
         Me.GetRealMaterialLibraryFolderPath()
-        Dim exceptionArray As ArrayList = New ArrayList(New String() {StringDecoder.GetString(-2143488172), StringDecoder.GetString(-2143495227), StringDecoder.GetString(-2143486643), StringDecoder.GetString(-2143495618)})
+        Dim imageExtensions As ArrayList = New ArrayList(New String() {StringDecoder.GetString(-2143488172), StringDecoder.GetString(-2143495227), StringDecoder.GetString(-2143486643), StringDecoder.GetString(-2143495618)})
         ' Rebuilt from scratch on every call, including after each language change.
         Me.splitBtnBackground.PopupContent.Clear()
         ' The favourite button was among those cleared; AddBackgroundItem marks it anew.
@@ -1614,7 +1614,7 @@ Partial Public NotInheritable Class PageToolbar
                     Exit For
                 End If
 
-                If Not exceptionArray.Contains(fc.Extension) Then
+                If Not imageExtensions.Contains(fc.Extension) Then
                     Continue For
                 End If
                 newBg = New PaperBackground
