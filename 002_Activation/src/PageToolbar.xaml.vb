@@ -697,9 +697,9 @@ Partial Public NotInheritable Class PageToolbar
             End If
             AddHandler languageItem.Checked, Sub(sender As Object, e As RoutedEventArgs)
                                                  Dim mi = CType(sender, MenuItem)
-                                                 ' Every item in menuItemsPaints must be a MenuItem,
+                                                 ' Every item in menuItemLanguages must be a MenuItem,
                                                  ' or this loop throws.
-                                                 For Each daMenuItem As MenuItem In Me.menuItemsPaints.Items
+                                                 For Each daMenuItem As MenuItem In Me.menuItemLanguages.Items
                                                      If daMenuItem IsNot mi Then daMenuItem.IsChecked = False
                                                  Next
 
@@ -710,7 +710,7 @@ Partial Public NotInheritable Class PageToolbar
                                                  LanguageManager.Current.LoadLanguageByCultureName(cc)
                                                  AppSettings.Current.Locale = LanguageManager.Current.CurrentCultureLanguage
                                                  AppSettings.Current.SaveSettings()
-                                                 LoadResources(cc)
+                                                 UpdateCultureMenuItems(cc)
 
                                                  MainViewModel.Current.IDrawBoard.NotifyCultureChanged(New CultureInfo(cc))
 
@@ -736,7 +736,7 @@ Partial Public NotInheritable Class PageToolbar
                                                                                                             End Try
                                                                                                         End Sub))
                                              End Sub
-            Me.menuItemsPaints.Items.Add(languageItem)
+            Me.menuItemLanguages.Items.Add(languageItem)
 
         Next
         ' Both items start hidden. Only the two message keys below can show them.
@@ -759,11 +759,11 @@ Partial Public NotInheritable Class PageToolbar
         End If
         ' Applies the culture-dependent visibilities once at start-up. Language changes
         ' reapply them.
-        LoadResources(LanguageManager.Current.CurrentCultureLanguage)
+        UpdateCultureMenuItems(LanguageManager.Current.CurrentCultureLanguage)
 
     End Sub
 
-    Private Sub LoadResources(cc As String)
+    Private Sub UpdateCultureMenuItems(cc As String)
 
         ' menuItemMatrix is visible for this one culture only.
         If cc = StringDecoder.GetString(-2143501032) Then
@@ -902,7 +902,7 @@ Partial Public NotInheritable Class PageToolbar
     ''' </summary>
     Friend Sub RefreshToolStates()
 
-        Me.radioBtnPan.IsChecked = MainViewModel.Current.IDrawBoard.CurrentTool = ToolType.pen
+        Me.radioBtnPen.IsChecked = MainViewModel.Current.IDrawBoard.CurrentTool = ToolType.pen
         ' The finger button is checked for tool value 1.
         Me.radioBtnFinger.IsChecked = MainViewModel.Current.IDrawBoard.CurrentTool = CType(1, ToolType)
 
@@ -1530,7 +1530,7 @@ Partial Public NotInheritable Class PageToolbar
 
     End Sub
 
-    Private Sub paperListDeleteCurrentPage_Btn_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub paperListDeleteEmptyPages_Btn_Click(sender As Object, e As RoutedEventArgs)
         ' This removes every empty page, not the selected one.
         MainViewModel.Current.RemoveEmptyPages()
 
@@ -1839,7 +1839,7 @@ Partial Public NotInheritable Class PageToolbar
     ''' <summary>
     ''' 启动截屏程序
     ''' </summary>
-    Private Sub StartStickers(ByVal sender As Object, ByVal e As RoutedEventArgs)
+    Private Sub StartScreenshot(ByVal sender As Object, ByVal e As RoutedEventArgs)
         Dim proSsnapFromScreen As Process = Evdenex.Ex.Extensions.ProcessExtension.ReStartOneInstance(New ProcessStartInfo(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, StringDecoder.GetString(-2143500370)), StringDecoder.GetString(-2143500353) & LanguageManager.Current.CurrentCultureLanguage))
         ' The process ID is recorded once, even when the same instance is returned again.
         If Not AppState.SelectedIds.Contains(proSsnapFromScreen.Id) Then
@@ -1850,7 +1850,7 @@ Partial Public NotInheritable Class PageToolbar
 
     End Sub
 
-    Private Sub DefaultValue_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub ShowContextMenuAbove_Click(sender As Object, e As RoutedEventArgs)
         Dim btn = CType(sender, Button)
         ' A left click opens the button's context menu above it.
         btn.ContextMenu.Placement = PlacementMode.Top
@@ -1858,7 +1858,7 @@ Partial Public NotInheritable Class PageToolbar
         btn.ContextMenu.IsOpen = True
     End Sub
 
-    Private Sub RightButtonDefaultValue_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub ShowContextMenu_Click(sender As Object, e As RoutedEventArgs)
         Dim btn = CType(sender, Button)
         ' The same as above, but with the menu's own placement.
         btn.ContextMenu.PlacementTarget = btn
