@@ -322,7 +322,7 @@ Partial Public NotInheritable Class PageToolbar
     ''' CloseDualScreenMode).
     ''' </summary>
     Friend Sub UpdateText(resourceKey As String)
-        menuOption119.SetResourceReference(HeaderedItemsControl.HeaderProperty, resourceKey)
+        menuItemDualScreen.SetResourceReference(HeaderedItemsControl.HeaderProperty, resourceKey)
     End Sub
 
     Private Sub dragHandle_MouseLeftButtonDown(ByVal sender As Object, ByVal e As MouseButtonEventArgs)
