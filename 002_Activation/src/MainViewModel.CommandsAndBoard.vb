@@ -69,11 +69,11 @@ Partial Friend NotInheritable Class MainViewModel
                                         End Sub)
                                 End Sub) With {.IsBackground = True}
                         bw.Start()
-                        MainController2.GetInstance().GetCanvasOverlay().SetToolbarEnabled(True)
+                        MainController2.GetInstance().GetCanvasOverlay().SetDrawingToolsHidden(True)
                         Current.SetDrawingTool(ToolType.Pointer, False)
                     ElseIf reason = SlideshowState.AlreadyInitialized Then
                         AppState.IsLoaded = False
-                        MainController2.GetInstance().GetCanvasOverlay().SetToolbarEnabled(False)
+                        MainController2.GetInstance().GetCanvasOverlay().SetDrawingToolsHidden(False)
                         _drawingHost = Nothing
                         Current.SetDrawingTool(_drawingBoard.CurrentTool, False)
 

@@ -1923,11 +1923,11 @@ Partial Public NotInheritable Class PageToolbar
         WidthFlip()
     End Sub
 
-    Friend Sub SetToolbarEnabled(enable As Boolean)
+    Friend Sub SetDrawingToolsHidden(hidden As Boolean)
         ' The flag works in reverse for the pen-type button: true disables it and hides the
         ' drawing lists and the opacity button.
-        Me.splitBtnPenType.IsEnabled = Not enable
-        If enable Then
+        Me.splitBtnPenType.IsEnabled = Not hidden
+        If hidden Then
             Me.drawingToolList1.Visibility = Visibility.Collapsed
             Me.drawingToolList2.Visibility = Visibility.Collapsed
             Me.btnOpacity.Visibility = Visibility.Collapsed
