@@ -100,7 +100,7 @@ Partial Public NotInheritable Class PageToolbar
     ''' False while the tool panel is expanded. True while it is collapsed, with its height held
     ''' at 0 and the button turned 180 degrees.
     ''' </summary>
-    Private previousWidthFlipAnimationEndAngel As Boolean = False
+    Private isToolPanelCollapsed As Boolean = False
 
     ''' <summary>
     ''' The default is Right. Code that calls SetValue directly, such as XAML or bindings, skips
@@ -1877,7 +1877,7 @@ Partial Public NotInheritable Class PageToolbar
         Dim myWidthFlip As New Storyboard()
         myWidthFlip.Children.Add(anim)
         myWidthFlip.Children.Add(myDoubleAnimation)
-        If previousWidthFlipAnimationEndAngel Then
+        If isToolPanelCollapsed Then
 
             anim.To = Me.stackPanel_Tool_popupGroup.ActualHeight
             anim.Duration = New Duration(TimeSpan.FromSeconds(0.5))
@@ -1915,7 +1915,7 @@ Partial Public NotInheritable Class PageToolbar
                 Me.Top = 0
             End If
         End If
-        previousWidthFlipAnimationEndAngel = Not previousWidthFlipAnimationEndAngel
+        isToolPanelCollapsed = Not isToolPanelCollapsed
         Me.UpdateLayout()
     End Sub
 
