@@ -1663,18 +1663,18 @@ Partial Public NotInheritable Class PageToolbar
 
     End Sub
 
-    Friend Sub AddBackgroundItem(imageFile As Control)
+    Friend Sub AddBackgroundItem(backgroundButton As Control)
         ' Only CustomRadioButton items get the set-as-default menu; other controls pass
         ' through unchanged.
-        If imageFile.GetType = GetType(CustomRadioButton) Then
+        If backgroundButton.GetType = GetType(CustomRadioButton) Then
             Dim rb As CustomRadioButton
             Dim menuItemPopyToDefaultBackGround = New MenuItem
             menuItemPopyToDefaultBackGround.SetResourceReference(HeaderedItemsControl.HeaderProperty, StringDecoder.GetString(-2143500739))
 
             AddHandler menuItemPopyToDefaultBackGround.Click, Sub()
                                                                   Dim selectedButton As CustomRadioButton
-                                                                  Dim bgx As Boolean = False
-                                                                  selectedButton = CType(imageFile, CustomRadioButton)
+                                                                  Dim needsBackup As Boolean = False
+                                                                  selectedButton = CType(backgroundButton, CustomRadioButton)
 
                                                                   ' CommandParameter is either a PaperBackground or a
                                                                   ' background name string.
@@ -1683,13 +1683,13 @@ Partial Public NotInheritable Class PageToolbar
 
                                                                       If MainViewModel.Current.IDrawBoard.DefaultBackground.Type = BgType.image OrElse
                                                                           MainViewModel.Current.IDrawBoard.DefaultBackground.Type = BgType.video Then
-                                                                          bgx = True
+                                                                          needsBackup = True
                                                                       End If
 
                                                                   Else
                                                                       MainViewModel.Current.IDrawBoard.DefaultBackground = MainViewModel.CreateBackgroundFromName(CStr(selectedButton.CommandParameter))
                                                                   End If
-                                                                  If bgx Then
+                                                                  If needsBackup Then
                                                                       Dim imageFileName = MainViewModel.Current.IDrawBoard.DefaultBackground.ImageURIString
 
                                                                       ' Older backups are deleted first, so normally only
@@ -1724,8 +1724,8 @@ Partial Public NotInheritable Class PageToolbar
             Dim paper As PaperBackground
             Dim menu = New ContextMenu()
             menu.Items.Add(menuItemPopyToDefaultBackGround)
-            imageFile.ContextMenu = menu
-            rb = CType(imageFile, CustomRadioButton)
+            backgroundButton.ContextMenu = menu
+            rb = CType(backgroundButton, CustomRadioButton)
             If rb.CommandParameter.GetType = GetType(PaperBackground) Then
                 paper = CType(rb.CommandParameter, PaperBackground)
             Else
