@@ -1784,7 +1784,7 @@ Partial Public NotInheritable Class PageToolbar
 
                     If catlog IsNot Nothing Then
 
-                        Me.AddRadioButtonToDirList(_CustomFolderNameDictionary, catlog, materialLibraryFolderPath)
+                        Me.AddFolderNames(_CustomFolderNameDictionary, catlog, materialLibraryFolderPath)
 
                     End If
                 End If
@@ -1822,7 +1822,7 @@ Partial Public NotInheritable Class PageToolbar
         End Try
     End Sub
 
-    Private Sub AddRadioButtonToDirList(ByRef coll As IDictionary, catlog As Catalog, reletivePath As String)
+    Private Sub AddFolderNames(ByRef coll As IDictionary, catlog As Catalog, reletivePath As String)
         Dim folderPath = Path.Combine(reletivePath, catlog.Folder)
         If Not coll.Contains(folderPath) Then
             coll.Add(folderPath, catlog.Text)
@@ -1830,7 +1830,7 @@ Partial Public NotInheritable Class PageToolbar
 
         If catlog.CatalogList IsNot Nothing Then
             For Each cg In catlog.CatalogList
-                AddRadioButtonToDirList(coll, cg, folderPath)
+                AddFolderNames(coll, cg, folderPath)
             Next
         End If
 
