@@ -436,7 +436,7 @@ Partial Public NotInheritable Class PageToolbar
                 Dim icon As BitmapImage = CType(UiHelpers.LoadBitmapResized(item.GetSecond(), -1, -1), BitmapImage)
                 icon.Freeze()
                 Dim toolButton As New Evdenex.Controls.SplitButtonWithPopupList.SplitButtonWithPopupList() With {
-                    .Mode = CType(2, Evdenex.Controls.SplitButtonWithPopupList.SplitButtonMode),
+                    .Mode = Evdenex.Controls.SplitButtonWithPopupList.SplitButtonMode.Button,
                     .ToolTip = item.GetFourth(),
                     .Tag = item,
                     .Content = New Image() With {.Source = icon}}
@@ -903,13 +903,13 @@ Partial Public NotInheritable Class PageToolbar
     Friend Sub RefreshToolStates()
 
         Me.radioBtnPen.IsChecked = MainViewModel.Current.IDrawBoard.CurrentTool = ToolType.pen
-        ' The finger button is checked for tool value 1.
-        Me.radioBtnFinger.IsChecked = MainViewModel.Current.IDrawBoard.CurrentTool = CType(1, ToolType)
+        ' The finger button is checked for the pointer tool.
+        Me.radioBtnFinger.IsChecked = MainViewModel.Current.IDrawBoard.CurrentTool = ToolType.Pointer
 
         Select Case MainViewModel.Current.IDrawBoard.CurrentTool
-            ' A numeric range: every ToolType value from brush through 16 counts as a pen
+            ' A numeric range: every ToolType value from brush through Icaros_Lineament counts as a pen
             ' type. Reordering the enum changes which tools fall in here.
-            Case ToolType.brush To CType(16, ToolType)
+            Case ToolType.brush To ToolType.Icaros_Lineament
                 Dim toolName As String = MainViewModel.Current.IDrawBoard.CurrentTool.ToString
 
                 Me.splitBtnPenType.CommandParameter = toolName
