@@ -220,7 +220,7 @@ Partial Public NotInheritable Class PageToolbar
         ' This comparison is case-sensitive, unlike DockToEdge, which lower-cases its
         ' argument. Any other value docks left.
         If floatDirection = StringDecoder.GetString(-2143495089) Then
-            Me.Left = IIf(hasPeDB, -102, 0) + (screenRect.Width - Me.ActualWidth) * 1
+            Me.Left = IIf(hasPeDB, -102, 0) + (screenRect.Width - Me.ActualWidth)
         Else
             Me.Left = 10 + IIf(hasPeDB, 102, 0)
         End If
@@ -1394,8 +1394,7 @@ Partial Public NotInheritable Class PageToolbar
             MainController2.GetInstance().ShowMessage(UiHelpers.GetResourceString(StringDecoder.GetString(-2143494476)), String.Empty)
             Return
         End If
-        Dim sourcePath As String = framePath
-        frameHost.Source = New Uri(sourcePath)
+        frameHost.Source = New Uri(framePath)
         wnd = New Window()
         ' NaN means the catalog left this size unset, so the window keeps its default.
         If Not Double.IsNaN(definition.Width) Then
