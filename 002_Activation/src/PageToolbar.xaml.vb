@@ -1788,15 +1788,15 @@ Partial Public NotInheritable Class PageToolbar
                     End If
                 End If
                 FileSystemObjectViewModel.CustomFolderNameDictionary.Clear()
-                For Each dd In _CustomFolderNameDictionary
-                    FileSystemObjectViewModel.CustomFolderNameDictionary.Add(dd.Key, dd.Value)
+                For Each pair In _CustomFolderNameDictionary
+                    FileSystemObjectViewModel.CustomFolderNameDictionary.Add(pair.Key, pair.Value)
                 Next
 
-                For Each nnn In New DirectoryInfo(locFolder).GetDirectories
+                For Each folder In New DirectoryInfo(locFolder).GetDirectories
 
-                    Dim nn = New FileSystemObjectViewModel(nnn.FullName, FileSystemObjectViewModel.Instance)
-                    FileSystemObjectViewModel.Instance.Folders.Add(nn)
-                    nn.IsExpanded = True
+                    Dim folderModel = New FileSystemObjectViewModel(folder.FullName, FileSystemObjectViewModel.Instance)
+                    FileSystemObjectViewModel.Instance.Folders.Add(folderModel)
+                    folderModel.IsExpanded = True
 
                 Next
             End If
