@@ -2019,12 +2019,12 @@ Partial Public NotInheritable Class PageToolbar
 
             ' A theme without optional colours gets a menu item with nothing beneath it.
             If t.OptionalColors.Count > 0 Then
-                Dim _s = 0
+                Dim colorIndex = 0
                 For Each optionColor In t.OptionalColors
                     Dim ttb As New TextBlock
-                    ' Colours are labelled by index: the third option, with _s = 2, is shown
+                    ' Colours are labelled by index: the third option, with colorIndex = 2, is shown
                     ' as "C".
-                    ttb.Text = Convert.ToChar(Asc("A") + _s)
+                    ttb.Text = Convert.ToChar(Asc("A") + colorIndex)
                     ttb.Foreground = optionColor.Foreground
                     ttb.FontStyle = FontStyles.Italic
                     ttb.HorizontalAlignment = HorizontalAlignment.Center
@@ -2040,10 +2040,10 @@ Partial Public NotInheritable Class PageToolbar
 
                     Dim smi As New MenuItem With {
                             .DataContext = t,
-                            .Tag = _s,
+                            .Tag = colorIndex,
                             .Header = b,
                             .IsCheckable = True,
-                            .IsChecked = (currentTheme Is t AndAlso indexColor = _s)
+                            .IsChecked = (currentTheme Is t AndAlso indexColor = colorIndex)
                         }
                     AddHandler smi.Click, Sub(x As Object, y As RoutedEventArgs)
                                               Dim tmp = CType(x, MenuItem)
@@ -2062,7 +2062,7 @@ Partial Public NotInheritable Class PageToolbar
                                           End Sub
                     themeItem.Items.Add(smi)
 
-                    _s += 1
+                    colorIndex += 1
                 Next
             End If
 
