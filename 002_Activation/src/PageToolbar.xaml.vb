@@ -30,8 +30,8 @@ Partial Public NotInheritable Class PageToolbar
     ''' 悬浮工具条PopupPlacement值发生变化的委托
     ''' </summary>
     ''' <param name="p">悬浮工具条左上角的坐标</param>
-    ''' <param name="q">悬浮工具条位于屏幕的哪侧</param>
-    Public Delegate Sub PositionHandler(p As Point, q As DockSide)
+    ''' <param name="side">悬浮工具条位于屏幕的哪侧</param>
+    Public Delegate Sub PositionHandler(p As Point, side As DockSide)
 
     Public Delegate Sub CommandHandler(sender As Object, mode As DisplayMode)
 
@@ -54,7 +54,7 @@ Partial Public NotInheritable Class PageToolbar
     ''' so the animated Left is not classified part-way. The storyboard's Completed handler
     ''' resets it.
     ''' </summary>
-    Private positionHelper As Boolean = False
+    Private isSnapAnimating As Boolean = False
     Private isInitialize As Boolean = False
     Private buildIn_PenTypePath As String = String.Empty
     ''' <summary>
@@ -100,7 +100,7 @@ Partial Public NotInheritable Class PageToolbar
     ''' False while the tool panel is expanded. True while it is collapsed, with its height held
     ''' at 0 and the button turned 180 degrees.
     ''' </summary>
-    Private previousWidthFlipAnimationEndAngel As Boolean = False
+    Private isToolPanelCollapsed As Boolean = False
 
     ''' <summary>
     ''' The default is Right. Code that calls SetValue directly, such as XAML or bindings, skips
@@ -157,8 +157,8 @@ Partial Public NotInheritable Class PageToolbar
     ''' <summary>
     ''' 隐藏时关闭所有展开的弹出面板
     ''' </summary>
-    Private Sub IsVisible_Changed(ByVal sender As Object, ByVal eException As DependencyPropertyChangedEventArgs) Handles Me.IsVisibleChanged
-        If eException.NewValue = False Then
+    Private Sub IsVisible_Changed(ByVal sender As Object, ByVal e As DependencyPropertyChangedEventArgs) Handles Me.IsVisibleChanged
+        If e.NewValue = False Then
             ' The pen-type popup is unpinned so it does not stay pinned after a hide. The
             ' other popups close without changing their pin state.
             If Me.splitBtnPenType.IsPinned Then
@@ -177,7 +177,7 @@ Partial Public NotInheritable Class PageToolbar
     ''' 判断悬浮工具条位于屏幕的左侧还是右侧
     ''' </summary>
     Friend Sub SnapToEdge()
-        If positionHelper Then
+        If isSnapAnimating Then
             Return
         End If
 
@@ -200,7 +200,7 @@ Partial Public NotInheritable Class PageToolbar
         Try
             ' Exceptions from subscribers are swallowed so that a failing handler cannot break
             ' the end of a drag.
-            RaiseEvent PopupPlacementChanged(GetPenStartPoint(), position)
+            RaiseEvent PopupPlacementChanged(GetToolbarScreenPoint(), position)
         Catch
 
         End Try
@@ -220,7 +220,7 @@ Partial Public NotInheritable Class PageToolbar
         ' This comparison is case-sensitive, unlike DockToEdge, which lower-cases its
         ' argument. Any other value docks left.
         If floatDirection = StringDecoder.GetString(-2143495089) Then
-            Me.Left = IIf(hasPeDB, -102, 0) + (screenRect.Width - Me.ActualWidth) * 1
+            Me.Left = IIf(hasPeDB, -102, 0) + (screenRect.Width - Me.ActualWidth)
         Else
             Me.Left = 10 + IIf(hasPeDB, 102, 0)
         End If
@@ -251,12 +251,12 @@ Partial Public NotInheritable Class PageToolbar
 
         AddHandler sb.Completed, Sub()
                                      Me.Left = leftValue
-                                     RaiseEvent PopupPlacementChanged(GetPenStartPoint(), position)
-                                     positionHelper = False
+                                     RaiseEvent PopupPlacementChanged(GetToolbarScreenPoint(), position)
+                                     isSnapAnimating = False
                                  End Sub
         ' Set before Begin so that any SnapToEdge call made while the slide is running is
         ' ignored.
-        positionHelper = True
+        isSnapAnimating = True
         ' Target names resolve in the window's name scope because the window is passed as the
         ' containing object.
         sb.Begin(Window.GetWindow(Me))
@@ -322,10 +322,10 @@ Partial Public NotInheritable Class PageToolbar
     ''' CloseDualScreenMode).
     ''' </summary>
     Friend Sub UpdateText(resourceKey As String)
-        menuOption119.SetResourceReference(HeaderedItemsControl.HeaderProperty, resourceKey)
+        menuItemDualScreen.SetResourceReference(HeaderedItemsControl.HeaderProperty, resourceKey)
     End Sub
 
-    Private Sub LocalFloatToolBar_MouseMove(ByVal sender As Object, ByVal e As MouseButtonEventArgs)
+    Private Sub dragHandle_MouseLeftButtonDown(ByVal sender As Object, ByVal e As MouseButtonEventArgs)
 
     End Sub
 
@@ -346,14 +346,14 @@ Partial Public NotInheritable Class PageToolbar
 
     End Sub
 
-    Friend Sub DockToEdge(halfScreen As String)
+    Friend Sub DockToEdge(side As String)
         Dim wd = Window.GetWindow(Me)
         If wd Is Nothing Then Return
         Dim bounds = WpfScreen.GetScreenFrom(wd).VirtualDeviceBounds
 
         ' Lower-casing makes the match case-insensitive. Any value that matches neither key
         ' leaves the toolbar where it is.
-        Select Case halfScreen.ToLower
+        Select Case side.ToLower
             Case StringDecoder.GetString(-2143492012)
                 position = DockSide.HiddenLeft
                 Left = bounds.Left - Me.ActualWidth
@@ -391,7 +391,7 @@ Partial Public NotInheritable Class PageToolbar
                                 End Sub
     End Sub
 
-    Private Sub LocalFloatToolBar_Loaded(ByVal sender As Object, ByVal eException As RoutedEventArgs) Handles Me.Loaded
+    Private Sub LocalFloatToolBar_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Me.Loaded
         If DesignerProperties.GetIsInDesignMode(Me) Then
             Return
         End If
@@ -414,12 +414,12 @@ Partial Public NotInheritable Class PageToolbar
         Me.Initialize_SplitListBum()
         Me.LoadLanguages()
         Me.InitializeThemeComboBox()
-        ' LoadImageButtons and LoadBackgroundButtonList1 cast the last popup item to
+        ' LoadImageButtons and LoadBackgroundButtons cast the last popup item to
         ' SplitButton. ButtonManager must supply a SplitButton as the final entry of those
         ' lists, or the cast throws.
         Me.LoadImageButtons()
-        Me.LoadSplitButtonGridErase()
-        Me.LoadBackgroundButtonList1()
+        Me.LoadUtilitiesButtons()
+        Me.LoadBackgroundButtons()
         Me.LoadSplitButtonList()
         Me.LoadToolLauncher()
 
@@ -436,7 +436,7 @@ Partial Public NotInheritable Class PageToolbar
                 Dim icon As BitmapImage = CType(UiHelpers.LoadBitmapResized(item.GetIconPath(), -1, -1), BitmapImage)
                 icon.Freeze()
                 Dim toolButton As New Evdenex.Controls.SplitButtonWithPopupList.SplitButtonWithPopupList() With {
-                    .Mode = CType(2, Evdenex.Controls.SplitButtonWithPopupList.SplitButtonMode),
+                    .Mode = Evdenex.Controls.SplitButtonWithPopupList.SplitButtonMode.Button,
                     .ToolTip = item.GetToolTip(),
                     .Tag = item,
                     .Content = New Image() With {.Source = icon}}
@@ -487,13 +487,13 @@ Partial Public NotInheritable Class PageToolbar
     End Sub
 
     Friend Sub UpdateFinePenVisibility()
-        Dim flag As Boolean = False
+        Dim showFinePen As Boolean = False
 
         ' The fine-pen tab appears only when the board's fine pen is enabled and the brush
         ' tool is active.
-        flag = MainViewModel.Current.IDrawBoard.IsFinePenEnabled AndAlso MainViewModel.Current.IDrawBoard.CurrentTool = ToolType.brush
-        tabItemFinePen.Visibility = IIf(flag, Visibility.Visible, Visibility.Collapsed)
-        If Not flag Then
+        showFinePen = MainViewModel.Current.IDrawBoard.IsFinePenEnabled AndAlso MainViewModel.Current.IDrawBoard.CurrentTool = ToolType.brush
+        tabItemFinePen.Visibility = IIf(showFinePen, Visibility.Visible, Visibility.Collapsed)
+        If Not showFinePen Then
             ' While hidden, the first tab is forced active so a collapsed tab is never left
             ' selected.
             Me.tabCtrlColorPicker.SelectedIndex = 0
@@ -501,19 +501,19 @@ Partial Public NotInheritable Class PageToolbar
         End If
     End Sub
 
-    Private Sub Grid_PreviewTouchDown(ByVal sender As Object, ByVal eException As TouchEventArgs)
-        Dim s = eException.GetTouchPoint(Nothing).Size
+    Private Sub btnFinePen_PreviewTouchDown(ByVal sender As Object, ByVal e As TouchEventArgs)
+        Dim s = e.GetTouchPoint(Nothing).Size
         ' A touch whose contact size fits within AppState.PenSize selects the fine-pen tab.
         ' This uses the app setting rather than the board flag that UpdateFinePenVisibility
         ' checks.
-        Dim flag = AppSettings.Current.FinePenEnabled AndAlso MainViewModel.Current.IDrawBoard.CurrentTool = ToolType.brush AndAlso Evdenex.Ex.Extensions.SizeExtension.In(s, AppState.PenSize)
+        Dim isFinePenTouch = AppSettings.Current.FinePenEnabled AndAlso MainViewModel.Current.IDrawBoard.CurrentTool = ToolType.brush AndAlso Evdenex.Ex.Extensions.SizeExtension.In(s, AppState.PenSize)
 
         tabCtrlColorPicker.SelectedIndex = 0
-        tabItemFinePen.IsSelected = flag
+        tabItemFinePen.IsSelected = isFinePenTouch
     End Sub
 
-    Private Sub radioBtnShengxiao_IsVisibleChanged(ByVal sender As Object, ByVal eException As DependencyPropertyChangedEventArgs)
-        If eException.NewValue = False Then
+    Private Sub btnFinePen_IsVisibleChanged(ByVal sender As Object, ByVal e As DependencyPropertyChangedEventArgs)
+        If e.NewValue = False Then
             ' StaysOpen is cleared before closing, so the menu does not remain open once its
             ' button is hidden.
             Me.finePenMenu.StaysOpen = False
@@ -522,7 +522,7 @@ Partial Public NotInheritable Class PageToolbar
 
     End Sub
 
-    Private Sub finePen_Checked(ByVal sender As Object, ByVal eException As RoutedEventArgs)
+    Private Sub btnFinePen_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
         ' The style is looked up on every click. FindResource throws if the key is missing
         ' from application resources.
         Me.finePenMenu.Style = Application.Current.FindResource(ColorPickerResources.ColorPickerContextMenuStyleKey)
@@ -530,11 +530,11 @@ Partial Public NotInheritable Class PageToolbar
 
     End Sub
 
-    Private Sub luobogeCanvas_MouseLeftButtonDown(ByVal sender As Object, ByVal eException As MouseButtonEventArgs)
+    Private Sub tabCtrlColorPicker_MouseUp(ByVal sender As Object, ByVal e As MouseButtonEventArgs)
         ' A mouse-up that comes from an item directly under the tab control is marked handled
         ' and goes no further.
-        If LogicalTreeHelper.GetParent(eException.Source) Is Me.tabCtrlColorPicker Then
-            eException.Handled = True
+        If LogicalTreeHelper.GetParent(e.Source) Is Me.tabCtrlColorPicker Then
+            e.Handled = True
         End If
     End Sub
 
@@ -661,7 +661,7 @@ Partial Public NotInheritable Class PageToolbar
         Catch
         End Try
         Try
-            Me.LoadSplitButtonGridPen()
+            Me.LoadBuiltInPenTypes()
         Catch
         End Try
     End Sub
@@ -695,11 +695,11 @@ Partial Public NotInheritable Class PageToolbar
             If LanguageManager.Current.CurrentCultureLanguage.ToLower = langCode.ToLower Then
                 languageItem.IsChecked = True
             End If
-            AddHandler languageItem.Checked, Sub(sender As Object, eException As RoutedEventArgs)
+            AddHandler languageItem.Checked, Sub(sender As Object, e As RoutedEventArgs)
                                                  Dim mi = CType(sender, MenuItem)
-                                                 ' Every item in menuItemsPaints must be a MenuItem,
+                                                 ' Every item in menuItemLanguages must be a MenuItem,
                                                  ' or this loop throws.
-                                                 For Each daMenuItem As MenuItem In Me.menuItemsPaints.Items
+                                                 For Each daMenuItem As MenuItem In Me.menuItemLanguages.Items
                                                      If daMenuItem IsNot mi Then daMenuItem.IsChecked = False
                                                  Next
 
@@ -710,7 +710,7 @@ Partial Public NotInheritable Class PageToolbar
                                                  LanguageManager.Current.LoadLanguageByCultureName(cc)
                                                  AppSettings.Current.Locale = LanguageManager.Current.CurrentCultureLanguage
                                                  AppSettings.Current.SaveSettings()
-                                                 LoadResources(cc)
+                                                 UpdateCultureMenuItems(cc)
 
                                                  MainViewModel.Current.IDrawBoard.NotifyCultureChanged(New CultureInfo(cc))
 
@@ -725,18 +725,18 @@ Partial Public NotInheritable Class PageToolbar
                                                                                                                 MainViewModel.Current.WaterMark = UiHelpers.GetResourceString(StringDecoder.GetString(-2143496369))
                                                                                                             End If
 
-                                                                                                            Me.LoadBackgroundButtonList1()
+                                                                                                            Me.LoadBackgroundButtons()
                                                                                                             Try
                                                                                                                 Me.LoadCustomTools()
                                                                                                             Catch
                                                                                                             End Try
                                                                                                             Try
-                                                                                                                Me.LoadSplitButtonGridPen()
+                                                                                                                Me.LoadBuiltInPenTypes()
                                                                                                             Catch
                                                                                                             End Try
                                                                                                         End Sub))
                                              End Sub
-            Me.menuItemsPaints.Items.Add(languageItem)
+            Me.menuItemLanguages.Items.Add(languageItem)
 
         Next
         ' Both items start hidden. Only the two message keys below can show them.
@@ -759,11 +759,11 @@ Partial Public NotInheritable Class PageToolbar
         End If
         ' Applies the culture-dependent visibilities once at start-up. Language changes
         ' reapply them.
-        LoadResources(LanguageManager.Current.CurrentCultureLanguage)
+        UpdateCultureMenuItems(LanguageManager.Current.CurrentCultureLanguage)
 
     End Sub
 
-    Private Sub LoadResources(cc As String)
+    Private Sub UpdateCultureMenuItems(cc As String)
 
         ' menuItemMatrix is visible for this one culture only.
         If cc = StringDecoder.GetString(-2143501032) Then
@@ -792,7 +792,7 @@ Partial Public NotInheritable Class PageToolbar
 
     End Sub
 
-    Private Function GetPenStartPoint() As Point
+    Private Function GetToolbarScreenPoint() As Point
 
         Dim mp As New Point(Me.Left, Me.Top)
         Dim wnd = Window.GetWindow(Me)
@@ -826,15 +826,15 @@ Partial Public NotInheritable Class PageToolbar
 
     Private Sub LoadImageButtons()
 
-        Me.LoadImageButtons_SplitButton()
-        Me.LoadImageButtons_Utilities()
+        Me.LoadImageButtons_PenErase()
+        Me.LoadImageButtons_PenType()
     End Sub
 
-    Private Sub LoadImageButtons_SplitButton()
+    Private Sub LoadImageButtons_PenErase()
         Me.GetRealMaterialLibraryFolderPath()
         ' Only these four extensions pass. ArrayList.Contains compares exactly, so the case of
         ' a file's extension must match.
-        Dim exceptionArray As ArrayList = New ArrayList(New String() {StringDecoder.GetString(-2143488172), StringDecoder.GetString(-2143495227), StringDecoder.GetString(-2143486643), StringDecoder.GetString(-2143495618)})
+        Dim imageExtensions As ArrayList = New ArrayList(New String() {StringDecoder.GetString(-2143488172), StringDecoder.GetString(-2143495227), StringDecoder.GetString(-2143486643), StringDecoder.GetString(-2143495618)})
 
         For Each info In ButtonManager.GetStrokesButtonInfo().Children
             Me.splitBtnPenErase.PopupContent.Add(MainViewModel.Current.CreateButtonControl(info))
@@ -854,7 +854,7 @@ Partial Public NotInheritable Class PageToolbar
                 If i >= 5 Then
                     Exit For
                 End If
-                If Not exceptionArray.Contains(fc.Extension) Then
+                If Not imageExtensions.Contains(fc.Extension) Then
                     Continue For
                 End If
                 MainViewModel.Current.AddImageItem(lastGroup.PopupContent, fc.FullName)
@@ -865,9 +865,9 @@ Partial Public NotInheritable Class PageToolbar
 
     End Sub
 
-    Private Sub LoadImageButtons_Utilities()
+    Private Sub LoadImageButtons_PenType()
         Me.GetRealMaterialLibraryFolderPath()
-        Dim exceptionArray As ArrayList = New ArrayList(New String() {StringDecoder.GetString(-2143488172), StringDecoder.GetString(-2143495227), StringDecoder.GetString(-2143486643), StringDecoder.GetString(-2143495618)})
+        Dim imageExtensions As ArrayList = New ArrayList(New String() {StringDecoder.GetString(-2143488172), StringDecoder.GetString(-2143495227), StringDecoder.GetString(-2143486643), StringDecoder.GetString(-2143495618)})
 
         For Each info In ButtonManager.GetDrawingButtonInfo().Children
             Me.splitBtnPenType.PopupContent.Add(MainViewModel.Current.CreateButtonControl(info))
@@ -886,7 +886,7 @@ Partial Public NotInheritable Class PageToolbar
                 If i >= 5 Then
                     Exit For
                 End If
-                If Not exceptionArray.Contains(fc.Extension) Then
+                If Not imageExtensions.Contains(fc.Extension) Then
                     Continue For
                 End If
                 MainViewModel.Current.AddStampItem(lastGroup.PopupContent, fc.FullName)
@@ -902,14 +902,14 @@ Partial Public NotInheritable Class PageToolbar
     ''' </summary>
     Friend Sub RefreshToolStates()
 
-        Me.radioBtnPan.IsChecked = MainViewModel.Current.IDrawBoard.CurrentTool = ToolType.pen
-        ' The finger button is checked for tool value 1.
-        Me.radioBtnFinger.IsChecked = MainViewModel.Current.IDrawBoard.CurrentTool = CType(1, ToolType)
+        Me.radioBtnPen.IsChecked = MainViewModel.Current.IDrawBoard.CurrentTool = ToolType.pen
+        ' The finger button is checked for the pointer tool.
+        Me.radioBtnFinger.IsChecked = MainViewModel.Current.IDrawBoard.CurrentTool = ToolType.Pointer
 
         Select Case MainViewModel.Current.IDrawBoard.CurrentTool
-            ' A numeric range: every ToolType value from brush through 16 counts as a pen
+            ' A numeric range: every ToolType value from brush through Icaros_Lineament counts as a pen
             ' type. Reordering the enum changes which tools fall in here.
-            Case ToolType.brush To CType(16, ToolType)
+            Case ToolType.brush To ToolType.Icaros_Lineament
                 Dim toolName As String = MainViewModel.Current.IDrawBoard.CurrentTool.ToString
 
                 Me.splitBtnPenType.CommandParameter = toolName
@@ -953,7 +953,7 @@ Partial Public NotInheritable Class PageToolbar
 
     End Sub
 
-    Private Sub GetRecentlyDrawing()
+    Private Sub GetBuiltInPenTypePath()
         Try
             ' The 32-bit registry view is read. A missing key or value throws and is caught,
             ' which leaves the previous path in place (initially empty).
@@ -968,7 +968,7 @@ Partial Public NotInheritable Class PageToolbar
     ''' <summary>
     ''' 加载内置的批注样式
     ''' </summary>
-    Private Sub LoadSplitButtonGridPen()
+    Private Sub LoadBuiltInPenTypes()
         If Me.isLoadingBuiltIn_PenType Then
             ' A request that arrives while a load is running is not dropped. The counter makes
             ' the running Do loop go round once more, and each pass resets it to zero first.
@@ -987,7 +987,7 @@ Partial Public NotInheritable Class PageToolbar
             ' full pass in which no new request came in.
             Do
                 Me.builtIn_LoadCount = 0
-                Me.GetRecentlyDrawing()
+                Me.GetBuiltInPenTypePath()
 
                 '然后删除旧版本
                 Dim index As Integer = -1
@@ -1039,7 +1039,7 @@ Partial Public NotInheritable Class PageToolbar
                                                                               ' rebuilt menu reflects the edits.
                                                                               catalogEditor.SaveCatalog()
                                                                               Try
-                                                                                  Me.LoadSplitButtonGridPen()
+                                                                                  Me.LoadBuiltInPenTypes()
                                                                               Catch
                                                                               End Try
                                                                               waitDialog.Close()
@@ -1112,20 +1112,20 @@ Partial Public NotInheritable Class PageToolbar
                 RB.Tag = penFile
                 RB.Text = fd.Title
 
-                Dim lp_Captialed As Boolean = False
+                Dim hasIcon As Boolean = False
                 If fd.Icon <> String.Empty Then
                     Dim iconPath As String = ConvertToFullPath(Me.buildIn_PenTypePath, fd.Icon)
                     If File.Exists(iconPath) Then
                         Dim bi = UiHelpers.LoadBitmapResized(iconPath, -1, -1)
                         bi.Freeze()
                         RB.Icon = bi
-                        lp_Captialed = True
+                        hasIcon = True
 
                     End If
                 End If
 
                 ' With no usable icon, the pen's XAML is rendered into a 32 × 32 image.
-                If Not lp_Captialed Then
+                If Not hasIcon Then
 
                     Try
                         Dim dp = Me.GetDrawingPen(penFile)
@@ -1229,7 +1229,7 @@ Partial Public NotInheritable Class PageToolbar
     ''' <summary>
     ''' 加载实用工具按钮
     ''' </summary>
-    Private Sub LoadSplitButtonGridErase()
+    Private Sub LoadUtilitiesButtons()
         ' Rebuilt from scratch, so repeated calls do not duplicate entries.
         Me.splitBtnUtilities.PopupContent.Clear()
 
@@ -1394,8 +1394,7 @@ Partial Public NotInheritable Class PageToolbar
             MainController2.GetInstance().ShowMessage(UiHelpers.GetResourceString(StringDecoder.GetString(-2143494476)), String.Empty)
             Return
         End If
-        Dim sourcePath As String = framePath
-        frameHost.Source = New Uri(sourcePath)
+        frameHost.Source = New Uri(framePath)
         wnd = New Window()
         ' NaN means the catalog left this size unset, so the window keeps its default.
         If Not Double.IsNaN(definition.Width) Then
@@ -1512,16 +1511,16 @@ Partial Public NotInheritable Class PageToolbar
         Me.splitBtnPageThumb.IsPopupOpened = Not Me.splitBtnPageThumb.IsPopupOpened
     End Sub
 
-    Private Sub PageThumbnail_DoubleMouseDown(ByVal sender As Object, ByVal eException As MouseButtonEventArgs)
+    Private Sub PageThumbnail_DoubleMouseDown(ByVal sender As Object, ByVal e As MouseButtonEventArgs)
         ' Only a double click in single-selection mode closes the popup; a single click just
         ' selects.
-        If (Me.listBox_Pages_Bum.SelectionMode = SelectionMode.Single) AndAlso eException.ClickCount = 2 Then
+        If (Me.listBox_Pages_Bum.SelectionMode = SelectionMode.Single) AndAlso e.ClickCount = 2 Then
             Me.splitBtnPageThumb.IsPopupOpened = False
         End If
 
     End Sub
 
-    Protected Sub PageThumbnail_DoubleTouchDown(ByVal sender As Object, ByVal eException As TouchEventArgs)
+    Protected Sub PageThumbnail_DoubleTouchDown(ByVal sender As Object, ByVal e As TouchEventArgs)
         If (Me.listBox_Pages_Bum.SelectionMode = SelectionMode.Single) Then
 
             Me.splitBtnPageThumb.IsPopupOpened = False
@@ -1530,7 +1529,7 @@ Partial Public NotInheritable Class PageToolbar
 
     End Sub
 
-    Private Sub paperListDeleteCurrentPage_Btn_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub paperListDeleteEmptyPages_Btn_Click(sender As Object, e As RoutedEventArgs)
         ' This removes every empty page, not the selected one.
         MainViewModel.Current.RemoveEmptyPages()
 
@@ -1578,9 +1577,9 @@ Partial Public NotInheritable Class PageToolbar
     ''' <summary>
     ''' 使用 用户的材料库中的 文件在图片中加载到背景按钮中
     ''' </summary>
-    Private Sub LoadBackgroundButtonList1()
+    Private Sub LoadBackgroundButtons()
         Me.GetRealMaterialLibraryFolderPath()
-        Dim exceptionArray As ArrayList = New ArrayList(New String() {StringDecoder.GetString(-2143488172), StringDecoder.GetString(-2143495227), StringDecoder.GetString(-2143486643), StringDecoder.GetString(-2143495618)})
+        Dim imageExtensions As ArrayList = New ArrayList(New String() {StringDecoder.GetString(-2143488172), StringDecoder.GetString(-2143495227), StringDecoder.GetString(-2143486643), StringDecoder.GetString(-2143495618)})
         ' Rebuilt from scratch on every call, including after each language change.
         Me.splitBtnBackground.PopupContent.Clear()
         ' The favourite button was among those cleared; AddBackgroundItem marks it anew.
@@ -1614,7 +1613,7 @@ Partial Public NotInheritable Class PageToolbar
                     Exit For
                 End If
 
-                If Not exceptionArray.Contains(fc.Extension) Then
+                If Not imageExtensions.Contains(fc.Extension) Then
                     Continue For
                 End If
                 newBg = New PaperBackground
@@ -1663,18 +1662,18 @@ Partial Public NotInheritable Class PageToolbar
 
     End Sub
 
-    Friend Sub AddBackgroundItem(imageFile As Control)
+    Friend Sub AddBackgroundItem(backgroundButton As Control)
         ' Only CustomRadioButton items get the set-as-default menu; other controls pass
         ' through unchanged.
-        If imageFile.GetType = GetType(CustomRadioButton) Then
+        If backgroundButton.GetType = GetType(CustomRadioButton) Then
             Dim rb As CustomRadioButton
             Dim menuItemPopyToDefaultBackGround = New MenuItem
             menuItemPopyToDefaultBackGround.SetResourceReference(HeaderedItemsControl.HeaderProperty, StringDecoder.GetString(-2143500739))
 
             AddHandler menuItemPopyToDefaultBackGround.Click, Sub()
                                                                   Dim selectedButton As CustomRadioButton
-                                                                  Dim bgx As Boolean = False
-                                                                  selectedButton = CType(imageFile, CustomRadioButton)
+                                                                  Dim needsBackup As Boolean = False
+                                                                  selectedButton = CType(backgroundButton, CustomRadioButton)
 
                                                                   ' CommandParameter is either a PaperBackground or a
                                                                   ' background name string.
@@ -1683,13 +1682,13 @@ Partial Public NotInheritable Class PageToolbar
 
                                                                       If MainViewModel.Current.IDrawBoard.DefaultBackground.Type = BgType.image OrElse
                                                                           MainViewModel.Current.IDrawBoard.DefaultBackground.Type = BgType.video Then
-                                                                          bgx = True
+                                                                          needsBackup = True
                                                                       End If
 
                                                                   Else
                                                                       MainViewModel.Current.IDrawBoard.DefaultBackground = MainViewModel.CreateBackgroundFromName(CStr(selectedButton.CommandParameter))
                                                                   End If
-                                                                  If bgx Then
+                                                                  If needsBackup Then
                                                                       Dim imageFileName = MainViewModel.Current.IDrawBoard.DefaultBackground.ImageURIString
 
                                                                       ' Older backups are deleted first, so normally only
@@ -1724,8 +1723,8 @@ Partial Public NotInheritable Class PageToolbar
             Dim paper As PaperBackground
             Dim menu = New ContextMenu()
             menu.Items.Add(menuItemPopyToDefaultBackGround)
-            imageFile.ContextMenu = menu
-            rb = CType(imageFile, CustomRadioButton)
+            backgroundButton.ContextMenu = menu
+            rb = CType(backgroundButton, CustomRadioButton)
             If rb.CommandParameter.GetType = GetType(PaperBackground) Then
                 paper = CType(rb.CommandParameter, PaperBackground)
             Else
@@ -1784,20 +1783,20 @@ Partial Public NotInheritable Class PageToolbar
 
                     If catlog IsNot Nothing Then
 
-                        Me.AddRadioButtonToDirList(_CustomFolderNameDictionary, catlog, materialLibraryFolderPath)
+                        Me.AddFolderNames(_CustomFolderNameDictionary, catlog, materialLibraryFolderPath)
 
                     End If
                 End If
                 FileSystemObjectViewModel.CustomFolderNameDictionary.Clear()
-                For Each dd In _CustomFolderNameDictionary
-                    FileSystemObjectViewModel.CustomFolderNameDictionary.Add(dd.Key, dd.Value)
+                For Each pair In _CustomFolderNameDictionary
+                    FileSystemObjectViewModel.CustomFolderNameDictionary.Add(pair.Key, pair.Value)
                 Next
 
-                For Each nnn In New DirectoryInfo(locFolder).GetDirectories
+                For Each folder In New DirectoryInfo(locFolder).GetDirectories
 
-                    Dim nn = New FileSystemObjectViewModel(nnn.FullName, FileSystemObjectViewModel.Instance)
-                    FileSystemObjectViewModel.Instance.Folders.Add(nn)
-                    nn.IsExpanded = True
+                    Dim folderModel = New FileSystemObjectViewModel(folder.FullName, FileSystemObjectViewModel.Instance)
+                    FileSystemObjectViewModel.Instance.Folders.Add(folderModel)
+                    folderModel.IsExpanded = True
 
                 Next
             End If
@@ -1822,7 +1821,7 @@ Partial Public NotInheritable Class PageToolbar
         End Try
     End Sub
 
-    Private Sub AddRadioButtonToDirList(ByRef coll As IDictionary, catlog As Catalog, reletivePath As String)
+    Private Sub AddFolderNames(ByRef coll As IDictionary, catlog As Catalog, reletivePath As String)
         Dim folderPath = Path.Combine(reletivePath, catlog.Folder)
         If Not coll.Contains(folderPath) Then
             coll.Add(folderPath, catlog.Text)
@@ -1830,7 +1829,7 @@ Partial Public NotInheritable Class PageToolbar
 
         If catlog.CatalogList IsNot Nothing Then
             For Each cg In catlog.CatalogList
-                AddRadioButtonToDirList(coll, cg, folderPath)
+                AddFolderNames(coll, cg, folderPath)
             Next
         End If
 
@@ -1839,7 +1838,7 @@ Partial Public NotInheritable Class PageToolbar
     ''' <summary>
     ''' 启动截屏程序
     ''' </summary>
-    Private Sub StartStickers(ByVal sender As Object, ByVal e As RoutedEventArgs)
+    Private Sub StartScreenshot(ByVal sender As Object, ByVal e As RoutedEventArgs)
         Dim proSsnapFromScreen As Process = Evdenex.Ex.Extensions.ProcessExtension.ReStartOneInstance(New ProcessStartInfo(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, StringDecoder.GetString(-2143500370)), StringDecoder.GetString(-2143500353) & LanguageManager.Current.CurrentCultureLanguage))
         ' The process ID is recorded once, even when the same instance is returned again.
         If Not AppState.HelperProcessIds.Contains(proSsnapFromScreen.Id) Then
@@ -1850,7 +1849,7 @@ Partial Public NotInheritable Class PageToolbar
 
     End Sub
 
-    Private Sub DefaultValue_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub ShowContextMenuAbove_Click(sender As Object, e As RoutedEventArgs)
         Dim btn = CType(sender, Button)
         ' A left click opens the button's context menu above it.
         btn.ContextMenu.Placement = PlacementMode.Top
@@ -1858,7 +1857,7 @@ Partial Public NotInheritable Class PageToolbar
         btn.ContextMenu.IsOpen = True
     End Sub
 
-    Private Sub RightButtonDefaultValue_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub ShowContextMenu_Click(sender As Object, e As RoutedEventArgs)
         Dim btn = CType(sender, Button)
         ' The same as above, but with the menu's own placement.
         btn.ContextMenu.PlacementTarget = btn
@@ -1877,7 +1876,7 @@ Partial Public NotInheritable Class PageToolbar
         Dim myWidthFlip As New Storyboard()
         myWidthFlip.Children.Add(anim)
         myWidthFlip.Children.Add(myDoubleAnimation)
-        If previousWidthFlipAnimationEndAngel Then
+        If isToolPanelCollapsed Then
 
             anim.To = Me.stackPanel_Tool_popupGroup.ActualHeight
             anim.Duration = New Duration(TimeSpan.FromSeconds(0.5))
@@ -1915,7 +1914,7 @@ Partial Public NotInheritable Class PageToolbar
                 Me.Top = 0
             End If
         End If
-        previousWidthFlipAnimationEndAngel = Not previousWidthFlipAnimationEndAngel
+        isToolPanelCollapsed = Not isToolPanelCollapsed
         Me.UpdateLayout()
     End Sub
 
@@ -1923,11 +1922,11 @@ Partial Public NotInheritable Class PageToolbar
         WidthFlip()
     End Sub
 
-    Friend Sub SetToolbarEnabled(enable As Boolean)
+    Friend Sub SetDrawingToolsHidden(hidden As Boolean)
         ' The flag works in reverse for the pen-type button: true disables it and hides the
         ' drawing lists and the opacity button.
-        Me.splitBtnPenType.IsEnabled = Not enable
-        If enable Then
+        Me.splitBtnPenType.IsEnabled = Not hidden
+        If hidden Then
             Me.drawingToolList1.Visibility = Visibility.Collapsed
             Me.drawingToolList2.Visibility = Visibility.Collapsed
             Me.btnOpacity.Visibility = Visibility.Collapsed
@@ -2000,8 +1999,8 @@ Partial Public NotInheritable Class PageToolbar
     ''' <summary>
     ''' 设置面板是否显示
     ''' </summary>
-    Private Sub PoupupGroupIsVisible_Changed(ByVal sender As Object, ByVal eException As DependencyPropertyChangedEventArgs)
-        If eException.NewValue = False Then
+    Private Sub PoupupGroupIsVisible_Changed(ByVal sender As Object, ByVal e As DependencyPropertyChangedEventArgs)
+        If e.NewValue = False Then
             ' Hiding the page tools ends page select mode.
             MainViewModel.Current.InPageSelectMode = False
         End If
@@ -2020,12 +2019,12 @@ Partial Public NotInheritable Class PageToolbar
 
             ' A theme without optional colours gets a menu item with nothing beneath it.
             If t.OptionalColors.Count > 0 Then
-                Dim _s = 0
+                Dim colorIndex = 0
                 For Each optionColor In t.OptionalColors
                     Dim ttb As New TextBlock
-                    ' Colours are labelled by index: the third option, with _s = 2, is shown
+                    ' Colours are labelled by index: the third option, with colorIndex = 2, is shown
                     ' as "C".
-                    ttb.Text = Convert.ToChar(Asc("A") + _s)
+                    ttb.Text = Convert.ToChar(Asc("A") + colorIndex)
                     ttb.Foreground = optionColor.Foreground
                     ttb.FontStyle = FontStyles.Italic
                     ttb.HorizontalAlignment = HorizontalAlignment.Center
@@ -2041,10 +2040,10 @@ Partial Public NotInheritable Class PageToolbar
 
                     Dim smi As New MenuItem With {
                             .DataContext = t,
-                            .Tag = _s,
+                            .Tag = colorIndex,
                             .Header = b,
                             .IsCheckable = True,
-                            .IsChecked = (currentTheme Is t AndAlso indexColor = _s)
+                            .IsChecked = (currentTheme Is t AndAlso indexColor = colorIndex)
                         }
                     AddHandler smi.Click, Sub(x As Object, y As RoutedEventArgs)
                                               Dim tmp = CType(x, MenuItem)
@@ -2063,7 +2062,7 @@ Partial Public NotInheritable Class PageToolbar
                                           End Sub
                     themeItem.Items.Add(smi)
 
-                    _s += 1
+                    colorIndex += 1
                 Next
             End If
 
