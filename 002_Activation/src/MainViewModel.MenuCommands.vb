@@ -286,29 +286,29 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property FileCloseCommand() As ICommand
         Get
-            If _saveCommand Is Nothing Then _saveCommand = New DelegateCommand(AddressOf CloseFile)
-            Return _saveCommand
+            If _closeFileCommand Is Nothing Then _closeFileCommand = New DelegateCommand(AddressOf CloseFile)
+            Return _closeFileCommand
         End Get
     End Property
 
     Public ReadOnly Property FileSaveCommand() As ICommand
         Get
-            If _saveAsCommand Is Nothing Then _saveAsCommand = New DelegateCommand(AddressOf Save)
-            Return _saveAsCommand
+            If _saveCommand Is Nothing Then _saveCommand = New DelegateCommand(AddressOf Save)
+            Return _saveCommand
         End Get
     End Property
 
     Public ReadOnly Property FileSaveAsCommand() As ICommand
         Get
-            If _fileSaveAsCommand Is Nothing Then _fileSaveAsCommand = New DelegateCommand(AddressOf SaveTemplate)
-            Return _fileSaveAsCommand
+            If _saveAsCommand Is Nothing Then _saveAsCommand = New DelegateCommand(AddressOf SaveTemplate)
+            Return _saveAsCommand
         End Get
     End Property
 
     Public ReadOnly Property FileImportCommand() As ICommand
         Get
-            If _exportWordCommand Is Nothing Then
-                _exportWordCommand = New DelegateCommand(
+            If _importCommand Is Nothing Then
+                _importCommand = New DelegateCommand(
                     Sub()
                         Dim dlg As New Microsoft.Win32.OpenFileDialog()
                         dlg.CheckFileExists = True
@@ -387,27 +387,27 @@ Partial Friend NotInheritable Class MainViewModel
                     End Sub,
                     Function() True)
             End If
-            Return _exportWordCommand
+            Return _importCommand
         End Get
     End Property
 
     Public ReadOnly Property FileReadInCommand() As ICommand
         Get
-            If _exportPowerPointCommand Is Nothing Then
+            If _readInCommand Is Nothing Then
                 ' CanExecute always returns False, so this menu item stays disabled.
-                _exportPowerPointCommand = New DelegateCommand(
+                _readInCommand = New DelegateCommand(
                     Sub()
                     End Sub,
                     Function() False)
             End If
-            Return _exportPowerPointCommand
+            Return _readInCommand
         End Get
     End Property
 
     Public ReadOnly Property FileExportCommand() As ICommand
         Get
-            If _exportSpreadsheetCommand Is Nothing Then _exportSpreadsheetCommand = New DelegateCommand(Sub() ShowCustomDialog())
-            Return _exportSpreadsheetCommand
+            If _exportCommand Is Nothing Then _exportCommand = New DelegateCommand(Sub() ShowCustomDialog())
+            Return _exportCommand
         End Get
     End Property
 
@@ -420,19 +420,19 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property FileInfoCommand() As ICommand
         Get
-            If _undoCommand Is Nothing Then
-                _undoCommand = New DelegateCommand(
+            If _fileInfoCommand Is Nothing Then
+                _fileInfoCommand = New DelegateCommand(
                     Sub()
                     End Sub)
             End If
-            Return _undoCommand
+            Return _fileInfoCommand
         End Get
     End Property
 
     Public ReadOnly Property FileExitCommand() As ICommand
         Get
-            If _redoCommand Is Nothing Then _redoCommand = New DelegateCommand(AddressOf [Exit])
-            Return _redoCommand
+            If _exitCommand Is Nothing Then _exitCommand = New DelegateCommand(AddressOf [Exit])
+            Return _exitCommand
         End Get
     End Property
 #End Region
@@ -441,10 +441,10 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property EditUndoCommand() As ICommand
         Get
-            If _editUndoCommand Is Nothing Then _editUndoCommand = New DelegateCommand(
+            If _undoCommand Is Nothing Then _undoCommand = New DelegateCommand(
                                             Sub() _drawingBoard.Undo(),
                                             Function() True)
-            Return _editUndoCommand
+            Return _undoCommand
         End Get
     End Property
 

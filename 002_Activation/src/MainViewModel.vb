@@ -12,16 +12,16 @@ Partial Friend NotInheritable Class MainViewModel
     Private _fileName As String = String.Empty
     Private _newFileCommand As DelegateCommand
     Private _openFileCommand As DelegateCommand
+    Private _closeFileCommand As DelegateCommand
     Private _saveCommand As DelegateCommand
     Private _saveAsCommand As DelegateCommand
-    Private _fileSaveAsCommand As DelegateCommand
-    Private _exportWordCommand As DelegateCommand
-    Private _exportPowerPointCommand As DelegateCommand
-    Private _exportSpreadsheetCommand As DelegateCommand
+    Private _importCommand As DelegateCommand
+    Private _readInCommand As DelegateCommand
+    Private _exportCommand As DelegateCommand
     Private _printCommand As DelegateCommand
+    Private _fileInfoCommand As DelegateCommand
     Private _undoCommand As DelegateCommand
-    Private _editUndoCommand As DelegateCommand
-    Private _redoCommand As DelegateCommand
+    Private _exitCommand As DelegateCommand
     Private _copyCommand As DelegateCommand
     Private _pasteCommand As DelegateCommand
     Private _deleteCommand As DelegateCommand
