@@ -450,10 +450,10 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property EditRedoCommand() As ICommand
         Get
-            If _copyCommand Is Nothing Then _copyCommand = New DelegateCommand(
+            If _redoCommand Is Nothing Then _redoCommand = New DelegateCommand(
                                             Sub() _drawingBoard.Redo(),
                                             Function() True)
-            Return _copyCommand
+            Return _redoCommand
         End Get
     End Property
 
@@ -461,47 +461,47 @@ Partial Friend NotInheritable Class MainViewModel
         Get
             ' These CanExecute tests read _drawingBoard directly, so it must be set before WPF
             ' first queries the command state.
-            If _pasteCommand Is Nothing Then _pasteCommand = New DelegateCommand(
+            If _copyCommand Is Nothing Then _copyCommand = New DelegateCommand(
                                             Sub() _drawingBoard.Copy(),
                                             Function() _drawingBoard.CanCopy)
-            Return _pasteCommand
+            Return _copyCommand
         End Get
     End Property
 
     Public ReadOnly Property EditCutCommand() As ICommand
         Get
-            If _deleteCommand Is Nothing Then _deleteCommand = New DelegateCommand(
+            If _cutCommand Is Nothing Then _cutCommand = New DelegateCommand(
                                              Sub() _drawingBoard.Cut(),
                                              Function() _drawingBoard.CanCut)
-            Return _deleteCommand
+            Return _cutCommand
         End Get
     End Property
 
     Public ReadOnly Property EditPasteCommand() As ICommand
         Get
-            If _selectAllCommand Is Nothing Then _selectAllCommand = New DelegateCommand(
+            If _pasteCommand Is Nothing Then _pasteCommand = New DelegateCommand(
                                             Sub() _drawingBoard.Paste(),
                                             Function() _drawingBoard.CanPaste)
-            Return _selectAllCommand
+            Return _pasteCommand
         End Get
     End Property
 
     Public ReadOnly Property EditCloneCommand() As ICommand
         Get
             ' Clone is enabled by the same test as Copy.
-            If _zoomInCommand Is Nothing Then _zoomInCommand = New DelegateCommand(
+            If _cloneCommand Is Nothing Then _cloneCommand = New DelegateCommand(
                                              Sub() _drawingBoard.Clone(),
                                              Function() _drawingBoard.CanCopy)
-            Return _zoomInCommand
+            Return _cloneCommand
         End Get
     End Property
 
     Public ReadOnly Property EditSelectAllCommand() As ICommand
         Get
-            If _zoomOutCommand Is Nothing Then _zoomOutCommand = New DelegateCommand(
+            If _selectAllCommand Is Nothing Then _selectAllCommand = New DelegateCommand(
                                              Sub() _drawingBoard.SelectAll(),
                                              Function() _drawingBoard.CanSelectAll)
-            Return _zoomOutCommand
+            Return _selectAllCommand
         End Get
     End Property
 
@@ -517,19 +517,19 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property EditUnSelectedCommand() As ICommand
         Get
-            If _insertImageCommand Is Nothing Then _insertImageCommand = New DelegateCommand(
+            If _unSelectedCommand Is Nothing Then _unSelectedCommand = New DelegateCommand(
                                               Sub() _drawingBoard.DeSelectAll(),
                                               Function() _drawingBoard.CanDeSelectAll)
-            Return _insertImageCommand
+            Return _unSelectedCommand
         End Get
     End Property
 
     Public ReadOnly Property EditDeleteCommand() As ICommand
         Get
-            If _insertTextCommand Is Nothing Then _insertTextCommand = New DelegateCommand(
+            If _deleteCommand Is Nothing Then _deleteCommand = New DelegateCommand(
                                              Sub() _drawingBoard.Del(),
                                              Function() _drawingBoard.CanDel)
-            Return _insertTextCommand
+            Return _deleteCommand
         End Get
     End Property
 
@@ -559,37 +559,37 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property EditGroupCommand() As ICommand
         Get
-            If _alignLeftCommand Is Nothing Then _alignLeftCommand = New DelegateCommand(
+            If _groupCommand Is Nothing Then _groupCommand = New DelegateCommand(
                                               Sub() _drawingBoard.Group(),
                                               Function() _drawingBoard.CanGroup)
-            Return _alignLeftCommand
+            Return _groupCommand
         End Get
     End Property
 
     Public ReadOnly Property EditUnGroupCommand() As ICommand
         Get
-            If _alignCenterCommand Is Nothing Then _alignCenterCommand = New DelegateCommand(
+            If _ungroupCommand Is Nothing Then _ungroupCommand = New DelegateCommand(
                                               Sub() _drawingBoard.Ungroup(),
                                               Function() _drawingBoard.CanUnGroup)
-            Return _alignCenterCommand
+            Return _ungroupCommand
         End Get
     End Property
 
     Public ReadOnly Property EditLockCommand() As ICommand
         Get
-            If _alignRightCommand Is Nothing Then _alignRightCommand = New DelegateCommand(
+            If _lockCommand Is Nothing Then _lockCommand = New DelegateCommand(
                                              Sub() _drawingBoard.Lock(),
                                              Function() _drawingBoard.CanLock)
-            Return _alignRightCommand
+            Return _lockCommand
         End Get
     End Property
 
     Public ReadOnly Property EditUnLockCommand() As ICommand
         Get
-            If _groupCommand Is Nothing Then _groupCommand = New DelegateCommand(
+            If _unlockCommand Is Nothing Then _unlockCommand = New DelegateCommand(
                                              Sub() _drawingBoard.Unlock(),
                                              Function() _drawingBoard.CanUnLock)
-            Return _groupCommand
+            Return _unlockCommand
         End Get
     End Property
 
@@ -622,28 +622,28 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property EditMirrorBelowCommand() As ICommand
         Get
-            If _pageNextCommand Is Nothing Then _pageNextCommand = New DelegateCommand(
+            If _mirrorBelowCommand Is Nothing Then _mirrorBelowCommand = New DelegateCommand(
                                               Sub() _drawingBoard.Mirror(MirrorDirection.Bottom),
                                               Function() _drawingBoard.CanMirror)
-            Return _pageNextCommand
+            Return _mirrorBelowCommand
         End Get
     End Property
 
     Public ReadOnly Property EditVertexCommand() As ICommand
         Get
-            If _pagePreviousCommand Is Nothing Then _pagePreviousCommand = New DelegateCommand(
+            If _vertexCommand Is Nothing Then _vertexCommand = New DelegateCommand(
                                              Sub() _drawingBoard.EditShape(),
                                              Function() _drawingBoard.CanEditShape)
-            Return _pagePreviousCommand
+            Return _vertexCommand
         End Get
     End Property
 
     Public ReadOnly Property EditTextCommand() As ICommand
         Get
-            If _pageRemoveCommand Is Nothing Then _pageRemoveCommand = New DelegateCommand(
+            If _editTextCommand Is Nothing Then _editTextCommand = New DelegateCommand(
                                              Sub() _drawingBoard.EditText(),
                                              Function() _drawingBoard.CanEditText)
-            Return _pageRemoveCommand
+            Return _editTextCommand
         End Get
     End Property
 
@@ -651,37 +651,37 @@ Partial Friend NotInheritable Class MainViewModel
         Get
             ' The four z-order commands from here on are enabled by CanLock, the same test the
             ' Lock command uses.
-            If _ungroupCommand Is Nothing Then _ungroupCommand = New DelegateCommand(
+            If _bringToFrontCommand Is Nothing Then _bringToFrontCommand = New DelegateCommand(
                                             Sub() _drawingBoard.BringToFront(),
                                             Function() _drawingBoard.CanLock)
-            Return _ungroupCommand
+            Return _bringToFrontCommand
         End Get
     End Property
 
     Public ReadOnly Property EditSendToBackCommand() As ICommand
         Get
-            If _bringToFrontCommand Is Nothing Then _bringToFrontCommand = New DelegateCommand(
-                                               Sub() _drawingBoard.SendToBack(),
-                                               Function() _drawingBoard.CanLock)
-            Return _bringToFrontCommand
-        End Get
-    End Property
-
-    Public ReadOnly Property EditBringToTopCommand() As ICommand
-        Get
             If _sendToBackCommand Is Nothing Then _sendToBackCommand = New DelegateCommand(
-                                               Sub() _drawingBoard.BringToTop(),
+                                               Sub() _drawingBoard.SendToBack(),
                                                Function() _drawingBoard.CanLock)
             Return _sendToBackCommand
         End Get
     End Property
 
+    Public ReadOnly Property EditBringToTopCommand() As ICommand
+        Get
+            If _bringToTopCommand Is Nothing Then _bringToTopCommand = New DelegateCommand(
+                                               Sub() _drawingBoard.BringToTop(),
+                                               Function() _drawingBoard.CanLock)
+            Return _bringToTopCommand
+        End Get
+    End Property
+
     Public ReadOnly Property EditSendToBottomCommand() As ICommand
         Get
-            If _lockCommand Is Nothing Then _lockCommand = New DelegateCommand(
+            If _sendToBottomCommand Is Nothing Then _sendToBottomCommand = New DelegateCommand(
                                                Sub() _drawingBoard.SendToBottom(),
                                                Function() _drawingBoard.CanLock)
-            Return _lockCommand
+            Return _sendToBottomCommand
         End Get
     End Property
 
@@ -772,10 +772,10 @@ Partial Friend NotInheritable Class MainViewModel
     Public ReadOnly Property EditSaveAsImageFileCommand() As ICommand
         Get
             ' Saving the selection as an image is enabled by the same test as Copy.
-            If _unlockCommand Is Nothing Then _unlockCommand = New DelegateCommand(
+            If _saveAsImageFileCommand Is Nothing Then _saveAsImageFileCommand = New DelegateCommand(
                                                 Sub() ExportSelection(),
                                                 Function() _drawingBoard.CanCopy)
-            Return _unlockCommand
+            Return _saveAsImageFileCommand
         End Get
     End Property
 

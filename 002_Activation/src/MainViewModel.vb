@@ -22,31 +22,31 @@ Partial Friend NotInheritable Class MainViewModel
     Private _fileInfoCommand As DelegateCommand
     Private _undoCommand As DelegateCommand
     Private _exitCommand As DelegateCommand
+    Private _redoCommand As DelegateCommand
     Private _copyCommand As DelegateCommand
+    Private _cutCommand As DelegateCommand
     Private _pasteCommand As DelegateCommand
-    Private _deleteCommand As DelegateCommand
+    Private _cloneCommand As DelegateCommand
     Private _selectAllCommand As DelegateCommand
-    Private _zoomInCommand As DelegateCommand
-    Private _zoomOutCommand As DelegateCommand
     Private _rotateCommand As DelegateCommand
-    Private _insertImageCommand As DelegateCommand
-    Private _insertTextCommand As DelegateCommand
+    Private _unSelectedCommand As DelegateCommand
+    Private _deleteCommand As DelegateCommand
     Private _insertShapeCommand As DelegateCommand
-    Private _alignLeftCommand As DelegateCommand
-    Private _alignCenterCommand As DelegateCommand
-    Private _alignRightCommand As DelegateCommand
     Private _groupCommand As DelegateCommand
     Private _ungroupCommand As DelegateCommand
-    Private _bringToFrontCommand As DelegateCommand
-    Private _sendToBackCommand As DelegateCommand
     Private _lockCommand As DelegateCommand
     Private _unlockCommand As DelegateCommand
+    Private _bringToFrontCommand As DelegateCommand
+    Private _sendToBackCommand As DelegateCommand
+    Private _bringToTopCommand As DelegateCommand
+    Private _sendToBottomCommand As DelegateCommand
+    Private _saveAsImageFileCommand As DelegateCommand
     Private _hideCommand As DelegateCommand
     Private _showCommand As DelegateCommand
     Private _duplicateCommand As DelegateCommand
-    Private _pageNextCommand As DelegateCommand
-    Private _pagePreviousCommand As DelegateCommand
-    Private _pageRemoveCommand As DelegateCommand
+    Private _mirrorBelowCommand As DelegateCommand
+    Private _vertexCommand As DelegateCommand
+    Private _editTextCommand As DelegateCommand
     Private _pageMoveUpCommand As DelegateCommand
     Private _pageMoveDownCommand As DelegateCommand
     Private _pageDuplicateCommand As DelegateCommand
