@@ -15,8 +15,8 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property UtilitySlideshowCommand As ICommand
         Get
-            If _lassoCommand Is Nothing Then
-                _lassoCommand = New DelegateCommand(
+            If _slideshowCommand Is Nothing Then
+                _slideshowCommand = New DelegateCommand(
                     Sub()
                         Dim dlg = New Microsoft.Win32.OpenFileDialog
                         dlg.CheckFileExists = True
@@ -31,7 +31,7 @@ Partial Friend NotInheritable Class MainViewModel
                     End Sub,
                     Function() AppState.IsLoaded = False AndAlso Evdenex.OfficeAddIn.SlideshowHelperExtentions.IsAvailable)
             End If
-            Return _lassoCommand
+            Return _slideshowCommand
         End Get
     End Property
 
@@ -182,13 +182,13 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property HelpAboutCommand As ICommand
         Get
-            If _selectToolCommand Is Nothing Then
-                _selectToolCommand = New DelegateCommand(
+            If _aboutCommand Is Nothing Then
+                _aboutCommand = New DelegateCommand(
                 Sub()
                     ShowAboutDialog()
                 End Sub)
             End If
-            Return _selectToolCommand
+            Return _aboutCommand
         End Get
     End Property
 
@@ -397,9 +397,9 @@ Partial Friend NotInheritable Class MainViewModel
             System.Windows.Application.Current.Dispatcher.BeginInvoke(
                 New Callback(
                     Sub()
-                        _setPaperBackgroundCommand.RaiseCanExecuteChanged()
-                        _pageSelectCommand.RaiseCanExecuteChanged()
-                        _exitSelectModeCommand.RaiseCanExecuteChanged()
+                        _pageAddCommand.RaiseCanExecuteChanged()
+                        _pagePreviousCommand.RaiseCanExecuteChanged()
+                        _pageNextCommand.RaiseCanExecuteChanged()
                     End Sub),
                 System.Windows.Threading.DispatcherPriority.Background)
         End If
@@ -616,8 +616,8 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property PageAddCommand As ICommand
         Get
-            If _setPaperBackgroundCommand Is Nothing Then
-                _setPaperBackgroundCommand = New DelegateCommand(Of Evdenex.DrawingInterface.PaperBackground)(
+            If _pageAddCommand Is Nothing Then
+                _pageAddCommand = New DelegateCommand(Of Evdenex.DrawingInterface.PaperBackground)(
                     Sub(bg)
                         ' Prevent the re entry to this command execution.
                         ' Return if the previous add operation is not finished yet.
@@ -627,7 +627,7 @@ Partial Friend NotInheritable Class MainViewModel
                         ' mid-add returns at the check above. The can-execute change is raised
                         ' at once so bound controls re-query their state.
                         _isBusy = True
-                        _setPaperBackgroundCommand.RaiseCanExecuteChanged()
+                        _pageAddCommand.RaiseCanExecuteChanged()
                         Try
                             Dim bgg = bg
                             ' When no background is passed, the board's default background is
@@ -691,14 +691,14 @@ Partial Friend NotInheritable Class MainViewModel
                     True)
             End If
 
-            Return _setPaperBackgroundCommand
+            Return _pageAddCommand
         End Get
     End Property
 
     Public ReadOnly Property PageDelCommand As ICommand
         Get
-            If _goToPageCommand Is Nothing Then
-                _goToPageCommand = New DelegateCommand(Of Integer)(
+            If _pageRemoveCommand Is Nothing Then
+                _pageRemoveCommand = New DelegateCommand(Of Integer)(
                         Sub(ind)
                             Dim paper = _drawingBoard.DrawingPapers.GetPaper(ind)
                             ' Confirmation is only asked when the page holds elements or
@@ -718,7 +718,7 @@ Partial Friend NotInheritable Class MainViewModel
                             End If
                         End Sub)
             End If
-            Return _goToPageCommand
+            Return _pageRemoveCommand
         End Get
     End Property
 
@@ -750,8 +750,8 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property PagePrevCommand As ICommand
         Get
-            If _pageSelectCommand Is Nothing Then
-                _pageSelectCommand = New DelegateCommand(
+            If _pagePreviousCommand Is Nothing Then
+                _pagePreviousCommand = New DelegateCommand(
                     Sub()
                         ' While a slideshow is loaded, the command steps the slideshow instead
                         ' of changing pages. Otherwise it is ignored until page loading has
@@ -775,14 +775,14 @@ Partial Friend NotInheritable Class MainViewModel
                         End If
                     End Function, True)
             End If
-            Return _pageSelectCommand
+            Return _pagePreviousCommand
         End Get
     End Property
 
     Public ReadOnly Property PageNextCommand As ICommand
         Get
-            If _exitSelectModeCommand Is Nothing Then
-                _exitSelectModeCommand = New DelegateCommand(
+            If _pageNextCommand Is Nothing Then
+                _pageNextCommand = New DelegateCommand(
                     Sub()
                         If AppState.IsLoaded Then
                             _drawingHost.NextStep()
@@ -803,7 +803,7 @@ Partial Friend NotInheritable Class MainViewModel
                         End If
                     End Function, True)
             End If
-            Return _exitSelectModeCommand
+            Return _pageNextCommand
         End Get
     End Property
 

@@ -805,8 +805,8 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property InsertImageCommand() As ICommand
         Get
-            If _strokeWidthCommand Is Nothing Then _strokeWidthCommand = New DelegateCommand(Sub() OpenFileForInsert(1))
-            Return _strokeWidthCommand
+            If _insertImageCommand Is Nothing Then _insertImageCommand = New DelegateCommand(Sub() OpenFileForInsert(1))
+            Return _insertImageCommand
         End Get
     End Property
 

@@ -423,23 +423,23 @@ Partial Friend NotInheritable Class MainViewModel
     ''' </summary>
     Public ReadOnly Property ZoomInCommand As ICommand
         Get
-            If _exportPagesCommand Is Nothing Then
-                _exportPagesCommand = New DelegateCommand(Sub()
+            If _zoomInCommand Is Nothing Then
+                _zoomInCommand = New DelegateCommand(Sub()
                                                               _drawingBoard.DrawingPapers.CurrentPaper.ZoomIn()
                                                           End Sub)
             End If
-            Return _exportPagesCommand
+            Return _zoomInCommand
         End Get
     End Property
 
     Public ReadOnly Property ZoomOutCommand As ICommand
         Get
-            If _shareCommand Is Nothing Then
-                _shareCommand = New DelegateCommand(Sub()
+            If _zoomOutCommand Is Nothing Then
+                _zoomOutCommand = New DelegateCommand(Sub()
                                                         _drawingBoard.DrawingPapers.CurrentPaper.ZoomOut()
                                                     End Sub)
             End If
-            Return _shareCommand
+            Return _zoomOutCommand
         End Get
     End Property
 
@@ -468,12 +468,12 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property ZoomToFitCommand As ICommand
         Get
-            If _aboutCommand Is Nothing Then
-                _aboutCommand = New DelegateCommand(Sub()
+            If _zoomToFitCommand Is Nothing Then
+                _zoomToFitCommand = New DelegateCommand(Sub()
                                                         _drawingBoard.DrawingPapers.CurrentPaper.ZoomToFit()
                                                     End Sub)
             End If
-            Return _aboutCommand
+            Return _zoomToFitCommand
         End Get
     End Property
 
@@ -482,15 +482,15 @@ Partial Friend NotInheritable Class MainViewModel
 #Region "背景模板设置"
     Public ReadOnly Property SetBackgroundCommand As ICommand
         Get
-            If _languageCommand Is Nothing Then
+            If _setBackgroundCommand Is Nothing Then
                 ' A named background is turned into a PaperBackground and then passed through
                 ' SetCustomBackgroundCommand, so both paths share one way of applying it.
-                _languageCommand = New DelegateCommand(Of String)(Sub(value)
+                _setBackgroundCommand = New DelegateCommand(Of String)(Sub(value)
                                                                       Dim bg = CreateBackgroundFromName(value)
                                                                       SetCustomBackgroundCommand.Execute(bg)
                                                                   End Sub)
             End If
-            Return _languageCommand
+            Return _setBackgroundCommand
         End Get
     End Property
     ''' <summary>

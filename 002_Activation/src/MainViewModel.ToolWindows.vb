@@ -476,9 +476,9 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property ToggleDualScreenModeCommand As ICommand
         Get
-            ' Created on first read and cached in _pageAddCommandSource.
-            If _pageAddCommandSource Is Nothing Then
-                _pageAddCommandSource = New DelegateCommand(Sub()
+            ' Created on first read and cached in _toggleDualScreenModeCommand.
+            If _toggleDualScreenModeCommand Is Nothing Then
+                _toggleDualScreenModeCommand = New DelegateCommand(Sub()
                                                                 ' Execute can be called without CanExecute, so the
                                                                 ' flag is checked again here.
                                                                 If CanDualScreenMode Then
@@ -496,7 +496,7 @@ Partial Friend NotInheritable Class MainViewModel
                                                                          Return CanDualScreenMode
                                                                      End Function)
             End If
-            Return _pageAddCommandSource
+            Return _toggleDualScreenModeCommand
         End Get
     End Property
 

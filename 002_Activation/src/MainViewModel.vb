@@ -57,15 +57,15 @@ Partial Friend NotInheritable Class MainViewModel
     Private _fontSizeUpCommand As DelegateCommand
     Private _fontSizeDownCommand As DelegateCommand
     Private _colorPickCommand As DelegateCommand
-    Private _strokeWidthCommand As DelegateCommand
+    Private _insertImageCommand As DelegateCommand
     Private _eraserCommand As DelegateCommand
     Private _penCommand As DelegateCommand
     Private _highlighterCommand As DelegateCommand
-    Private _lassoCommand As DelegateCommand
+    Private _slideshowCommand As DelegateCommand
     Private _textToolCommand As DelegateCommand
     Private _shapeToolCommand As DelegateCommand
     Private _toolOptionsCommand As DelegateCommand
-    Private _selectToolCommand As DelegateCommand
+    Private _aboutCommand As DelegateCommand
     Private _panToolCommand As DelegateCommand
     Private _laserPointerCommand As DelegateCommand
     Private _annotationToOfficeCommand As DelegateCommand
@@ -74,23 +74,23 @@ Partial Friend NotInheritable Class MainViewModel
     Private _drawingBoard As IDrawingBoard
     Private _lastPath As String
     Private _selectedPages As List(Of Integer)
-    Private _setPaperBackgroundCommand As DelegateCommand(Of PaperBackground)
+    Private _pageAddCommand As DelegateCommand(Of PaperBackground)
     Private _isBusy As Boolean = False
-    Private _goToPageCommand As DelegateCommand(Of Integer)
-    Private _pageSelectCommand As DelegateCommand
-    Private _exitSelectModeCommand As DelegateCommand
+    Private _pageRemoveCommand As DelegateCommand(Of Integer)
+    Private _pagePreviousCommand As DelegateCommand
+    Private _pageNextCommand As DelegateCommand
     Private _waitDialog As Technewlogic.WpfDialogManagement.Contracts.IWaitDialog
     Private _inPageSelectMode As Boolean = False
     Private _pageIndexBeforeSelect As Integer = 0
     Private _removeItemsCmd As DelegateCommand(Of Object)
     Private _exportItemsCmd As DelegateCommand(Of Object)
     Private _openRecentCommand As DelegateCommand(Of String)
-    Private _exportPagesCommand As DelegateCommand
-    Private _shareCommand As DelegateCommand
+    Private _zoomInCommand As DelegateCommand
+    Private _zoomOutCommand As DelegateCommand
     Private _emailCommand As DelegateCommand
     Private _publishCommand As DelegateCommand
-    Private _aboutCommand As DelegateCommand
-    Private _languageCommand As DelegateCommand(Of String)
+    Private _zoomToFitCommand As DelegateCommand
+    Private _setBackgroundCommand As DelegateCommand(Of String)
     Private _applyBackgroundCommand As DelegateCommand(Of PaperBackground)
     Private _moreBackgroundCmd As DelegateCommand(Of Object)
     Private _renameCommand As DelegateCommand(Of String)
@@ -104,7 +104,7 @@ Partial Friend NotInheritable Class MainViewModel
     Private _dualScreenMode As Boolean = False
     Private _dualScreenAllowed As Boolean = False
     Private _isAutoSaveEnabled As Boolean = True
-    Private _pageAddCommandSource As ICommand
+    Private _toggleDualScreenModeCommand As ICommand
     Private _cloudService As New CloudService()
     Private _cloudStorageCommand As DelegateCommand
     Private _cloudDownloadCommand As DelegateCommand
