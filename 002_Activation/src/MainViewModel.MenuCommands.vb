@@ -30,9 +30,9 @@ Partial Friend NotInheritable Class MainViewModel
         ' returns at once, outside the Try. The Finally below clears the flag, even when the
         ' dialog or the insert throws, only for the request that set it, so the menu is never
         ' left locked.
-        If Me._isInstanceCreated = True Then Exit Sub
+        If Me._isInserting = True Then Exit Sub
         Try
-            Me._isInstanceCreated = True
+            Me._isInserting = True
 
             Dim fileName As String = String.Empty
             Dim dlg As New Microsoft.Win32.OpenFileDialog()
@@ -66,7 +66,7 @@ Partial Friend NotInheritable Class MainViewModel
             Throw ex
         Finally
             ' Always reset so the next insert request is accepted.
-            Me._isInstanceCreated = False
+            Me._isInserting = False
         End Try
     End Sub
 

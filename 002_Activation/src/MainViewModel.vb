@@ -111,7 +111,7 @@ Partial Friend NotInheritable Class MainViewModel
 
     'Define single instance properties
     Private Shared _instance As MainViewModel = Nothing
-    Private Shared _isInstanceCreated As Boolean = False
+    Private Shared _isInserting As Boolean = False
 
 #Region " Constructors "
     'Private Constructor
