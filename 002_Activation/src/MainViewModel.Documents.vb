@@ -628,7 +628,7 @@ Partial Friend NotInheritable Class MainViewModel
             ' The handler has to be removed while Recorder still refers to the window, because
             ' Recorder is set to Nothing right after.
             RemoveHandler Recorder.RecordStateChanged, AddressOf Owner.OnRecorderWindowStateChanged
-            Owner._isDirty = False
+            Owner._isRecorderActive = False
             Recorder = Nothing
         End Sub
     End Class

@@ -241,15 +241,15 @@ Partial Friend NotInheritable Class MainViewModel
     Private Sub DisposeRecorder()
         ' The recorder controller is disposed only after a recorder has been shown and not yet
         ' stopped.
-        If _isDirty Then
+        If _isRecorderActive Then
             Evdenex.Utilities.ScreenRecord.Core.MainController.Current.Dispose()
             GC.Collect()
         End If
     End Sub
     Private Sub ShowScreenRecorder(a As Boolean)
-        ' The recorder opens only while _isDirty is False and the codec library sits beside the
+        ' The recorder opens only while _isRecorderActive is False and the codec library sits beside the
         ' executable; otherwise the call does nothing and shows no message.
-        If Not _isDirty AndAlso IO.File.Exists(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Microsoft.WindowsAPICodePack.dll")) Then
+        If Not _isRecorderActive AndAlso IO.File.Exists(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Microsoft.WindowsAPICodePack.dll")) Then
             ' Clearing the menu panel is what lets EnsureControlPanel add a fresh control panel
             ' when the next recording starts.
             MainController2.GetInstance().GetCanvasOverlay().GetPopupContentPanel().Children.Clear()
@@ -293,7 +293,7 @@ Partial Friend NotInheritable Class MainViewModel
             End If
             ' Set after every show, which blocks further opens until the window is closed (its
             ' RecorderContext clears it) or a recording stops.
-            _isDirty = True
+            _isRecorderActive = True
         End If
     End Sub
 
@@ -303,9 +303,9 @@ Partial Friend NotInheritable Class MainViewModel
             ' panel already holds children, the window stays open.
             If EnsureControlPanel() Then
                 CType(sender, Window).Close()
-                ' Closing the window cleared _isDirty; it is set again while recording, so the
+                ' Closing the window cleared _isRecorderActive; it is set again while recording, so the
                 ' recorder cannot be reopened until the control panel reports a stop.
-                _isDirty = True
+                _isRecorderActive = True
             End If
         End If
     End Sub
@@ -327,11 +327,11 @@ Partial Friend NotInheritable Class MainViewModel
         ' Both stop states end the recording and hand back to the recorder window.
         If e = Evdenex.Utilities.ScreenRecord.Core.RecordStatusEnum.Stopped OrElse e = Evdenex.Utilities.ScreenRecord.Core.RecordStatusEnum.Stopped_InQueue Then
             Dim videocontrol As Evdenex.Utilities.ScreenRecord.Core.ScreenRecordControlPanel = sender
-            ' Detach first so this panel cannot call back again. _isDirty must be cleared before
+            ' Detach first so this panel cannot call back again. _isRecorderActive must be cleared before
             ' ShowScreenRecorder, which refuses to open while it is True; passing True makes the
             ' window list the recorded videos.
             RemoveHandler videocontrol.RecordStateChanged, AddressOf OnControlPanelStateChanged
-            _isDirty = False
+            _isRecorderActive = False
             ShowScreenRecorder(True)
         End If
     End Sub

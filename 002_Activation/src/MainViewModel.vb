@@ -99,7 +99,7 @@ Partial Friend NotInheritable Class MainViewModel
     Private _moreStampCmd As DelegateCommand(Of Object)
     Private _filterCommand As DelegateCommand(Of String)
     Private _password As String = String.Empty
-    Private _isDirty As Boolean = False
+    Private _isRecorderActive As Boolean = False
     Private _isReadOnly As Boolean = False
     Private _dualScreenMode As Boolean = False
     Private _dualScreenAllowed As Boolean = False
