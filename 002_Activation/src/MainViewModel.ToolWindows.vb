@@ -403,7 +403,7 @@ Partial Friend NotInheritable Class MainViewModel
 
     ''' <summary>
     ''' True spans the bounding box of all monitors; False confines the board to one monitor.
-    ''' _isAutoSaveEnabled holds whether the reference window sits on the primary screen, and it
+    ''' _isOnPrimaryScreen holds whether the reference window sits on the primary screen, and it
     ''' picks the overlay text and IDrawBoard.IsHomeScreen.
     ''' </summary>
     Friend Sub ApplyScreenMode(enableDualScreenMode As Boolean)
@@ -411,13 +411,13 @@ Partial Friend NotInheritable Class MainViewModel
             ' IIf evaluates both arguments, so GetStrokeWindow and GetMainWindow are both called
             ' every time. The screen of the stroke window (Floating mode) or of the main window
             ' decides the flag.
-            _isAutoSaveEnabled = WpfScreen.GetScreenFrom(IIf(MainController2.GetInstance().GetMode() = DisplayMode.Floating, MainController2.GetInstance().GetStrokeWindow(), MainController2.GetInstance().GetMainWindow())).IsPrimary()
+            _isOnPrimaryScreen = WpfScreen.GetScreenFrom(IIf(MainController2.GetInstance().GetMode() = DisplayMode.Floating, MainController2.GetInstance().GetStrokeWindow(), MainController2.GetInstance().GetMainWindow())).IsPrimary()
             ' With a 1920x1080 primary at (0,0) and a 1920x1080 monitor to its left, this is
             ' Rect(-1920,0,3840,1080).
             Dim bounds = New Rect(SystemParameters.VirtualScreenLeft, SystemParameters.VirtualScreenTop, SystemParameters.VirtualScreenWidth, SystemParameters.VirtualScreenHeight)
             MainController2.GetInstance().SetScreenBounds(bounds)
             MainController2.GetInstance().HideFloatingToolbar()
-            If _isAutoSaveEnabled Then
+            If _isOnPrimaryScreen Then
                 MainController2.GetInstance().GetCanvasOverlay().UpdateText("CloseDualScreenMode")
             Else
                 MainController2.GetInstance().GetCanvasOverlay().UpdateText("OpenDualScreenMode")
@@ -427,13 +427,13 @@ Partial Friend NotInheritable Class MainViewModel
             End If
         Else
             If MainController2.GetInstance().GetMode() = DisplayMode.Floating Then
-                _isAutoSaveEnabled = WpfScreen.GetScreenFrom(MainController2.GetInstance().GetStrokeWindow()).IsPrimary()
+                _isOnPrimaryScreen = WpfScreen.GetScreenFrom(MainController2.GetInstance().GetStrokeWindow()).IsPrimary()
             Else
                 ' Outside Floating mode the screen is chosen from the canvas overlay's top-left
                 ' corner, not from its centre.
-                _isAutoSaveEnabled = WpfScreen.GetScreenFrom(New Point(MainController2.GetInstance().GetCanvasOverlay().Left, MainController2.GetInstance().GetCanvasOverlay().Top)).IsPrimary()
+                _isOnPrimaryScreen = WpfScreen.GetScreenFrom(New Point(MainController2.GetInstance().GetCanvasOverlay().Left, MainController2.GetInstance().GetCanvasOverlay().Top)).IsPrimary()
             End If
-            If _isAutoSaveEnabled Then
+            If _isOnPrimaryScreen Then
                 MainController2.GetInstance().SetScreenBounds(WpfScreen.Primary.VirtualDeviceBounds)
                 MainController2.GetInstance().GetCanvasOverlay().UpdateText("CloseDualScreenMode")
             Else
@@ -451,7 +451,7 @@ Partial Friend NotInheritable Class MainViewModel
             End If
             If IDrawBoard IsNot Nothing Then
                 IDrawBoard.ChangeScreenMode(False)
-                IDrawBoard.IsHomeScreen = _isAutoSaveEnabled
+                IDrawBoard.IsHomeScreen = _isOnPrimaryScreen
             End If
             ' Only the single-screen branch re-shows the windows in Default mode.
             MainController2.GetInstance().ShowOnScreens(DisplayMode.Default)

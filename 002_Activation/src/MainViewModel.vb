@@ -103,7 +103,7 @@ Partial Friend NotInheritable Class MainViewModel
     Private _isReadOnly As Boolean = False
     Private _dualScreenMode As Boolean = False
     Private _dualScreenAllowed As Boolean = False
-    Private _isAutoSaveEnabled As Boolean = True
+    Private _isOnPrimaryScreen As Boolean = True
     Private _toggleDualScreenModeCommand As ICommand
     Private _cloudService As New CloudService()
     Private _cloudStorageCommand As DelegateCommand
