@@ -46,7 +46,7 @@ Partial Friend NotInheritable Class MainViewModel
             ' The current dual-screen mode is stored here and restored in the
             ' AlreadyInitialized branch below. The slideshow session can therefore change
             ' IsDualScreenMode without losing the user's setting.
-            _isLoading = IsDualScreenMode
+            _dualScreenModeBeforeSlideshow = IsDualScreenMode
             MainController2.GetInstance().SetScreenBounds(Evdenex.Ex.WpfScreen.Primary.VirtualDeviceBounds)
             MainController2.GetInstance().GetCanvasOverlay().DockToEdge(StringDecoder.GetString(-2143492012))
 
@@ -88,7 +88,7 @@ Partial Friend NotInheritable Class MainViewModel
                                         End Sub)
                                 End Sub) With {.IsBackground = True}
                         showThread.Start()
-                        IsDualScreenMode = _isLoading
+                        IsDualScreenMode = _dualScreenModeBeforeSlideshow
                     End If
 
                     ' Runs for every callback reason, including ones matched by neither branch

@@ -69,7 +69,7 @@ Partial Friend NotInheritable Class MainViewModel
     Private _panToolCommand As DelegateCommand
     Private _laserPointerCommand As DelegateCommand
     Private _annotationToOfficeCommand As DelegateCommand
-    Private _isLoading As Boolean
+    Private _dualScreenModeBeforeSlideshow As Boolean
     Private _drawingHost As AppContext
     Private _drawingBoard As IDrawingBoard
     Private _lastPath As String
