@@ -532,10 +532,10 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public Property WaterMark As String
         Get
-            Return Me._lastPath
+            Return Me._waterMark
         End Get
         Set(value As String)
-            _lastPath = value
+            _waterMark = value
             RaisePropertyChanged(StringDecoder.GetString(-2143496369))
         End Set
     End Property

@@ -72,7 +72,7 @@ Partial Friend NotInheritable Class MainViewModel
     Private _dualScreenModeBeforeSlideshow As Boolean
     Private _drawingHost As AppContext
     Private _drawingBoard As IDrawingBoard
-    Private _lastPath As String
+    Private _waterMark As String
     Private _selectedPages As List(Of Integer)
     Private _pageAddCommand As DelegateCommand(Of PaperBackground)
     Private _isBusy As Boolean = False
