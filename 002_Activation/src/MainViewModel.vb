@@ -136,11 +136,11 @@ Partial Friend NotInheritable Class MainViewModel
         End Get
     End Property
 
-    Public Sub FileOpen(a As String, [as] As Action)
+    Public Sub FileOpen(filePath As String, onComplete As Action)
         Dim state As New OpenFileState
         state.Owner = Me
-        state.SavePath = a
-        state.OnComplete = [as]
+        state.SavePath = filePath
+        state.OnComplete = onComplete
 
         ' An empty path does nothing and keeps the current document. Otherwise the current
         ' document is exited before the new one loads, with no unsaved-work prompt here.
@@ -161,21 +161,21 @@ Partial Friend NotInheritable Class MainViewModel
 
     End Sub
 
-    Public Sub ReadCloudFile(a As String)
+    Public Sub ReadCloudFile(filePath As String)
         Dim state As New CloudReadState
         state.Owner = Me
-        state.FilePath = a
+        state.FilePath = filePath
         ' Unsaved work is confirmed before the cloud file replaces the current document.
         ConfirmUnsavedThen(AddressOf state.OpenFileAndReset)
     End Sub
 
-    Public Sub FileAppend(a As String)
+    Public Sub FileAppend(filePath As String)
         ' Empty or missing paths are ignored silently. The current document is not exited first.
         ' Any exception is replaced by a fixed message, so its own text is lost.
-        If a.Length > 0 Then
-            If System.IO.File.Exists(a) Then
+        If filePath.Length > 0 Then
+            If System.IO.File.Exists(filePath) Then
                 Try
-                    _drawingBoard.FileOpenPackage(a, False)
+                    _drawingBoard.FileOpenPackage(filePath, False)
                 Catch
                     MainController2.GetInstance().ShowMessage(UiHelpers.GetResourceString(StringDecoder.GetString(-2143493751)), String.Empty)
                 End Try
