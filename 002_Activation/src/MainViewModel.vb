@@ -197,7 +197,7 @@ Partial Friend NotInheritable Class MainViewModel
     ''' False; otherwise the action runs at once, and a Nothing action is skipped. If the dialog
     ''' returns anything other than Yes or No, the action never runs.
     ''' </summary>
-    Friend Sub ConfirmUnsavedThen(a As Action)
+    Friend Sub ConfirmUnsavedThen(action As Action)
 
         If AppState.IsClosing = False AndAlso ActionRunner.GetInstance().IsRunningCommand() = False Then
             ' Closes every dialog of this process first, so none is left open under the
@@ -212,13 +212,13 @@ Partial Friend NotInheritable Class MainViewModel
                     AppState.IsRecording = dlg.GetIsChecked()
                     ' The action is handed to SaveFile rather than run here. So if the user
                     ' cancels the save-path dialog, the action does not run either.
-                    SaveFile(a)
+                    SaveFile(action)
                 Case MessageBoxResult.No
-                    a()
+                    action()
             End Select
 
         Else
-            If a IsNot Nothing Then a()
+            If action IsNot Nothing Then action()
         End If
     End Sub
 
@@ -239,10 +239,10 @@ Partial Friend NotInheritable Class MainViewModel
         SaveFile(Nothing)
     End Sub
 
-    Private Sub SaveFile(a As Action)
+    Private Sub SaveFile(onSaved As Action)
         Dim state As New SaveState
         state.Owner = Me
-        state.OnSaved = a
+        state.OnSaved = onSaved
         state.FilePathToSave = String.Empty
 
         ' With no current file name the user picks a path. Cancelling leaves FilePathToSave empty,
