@@ -246,7 +246,7 @@ Partial Friend NotInheritable Class MainViewModel
             GC.Collect()
         End If
     End Sub
-    Private Sub ShowScreenRecorder(a As Boolean)
+    Private Sub ShowScreenRecorder(listVideos As Boolean)
         ' The recorder opens only while _isRecorderActive is False and the codec library sits beside the
         ' executable; otherwise the call does nothing and shows no message.
         If Not _isRecorderActive AndAlso IO.File.Exists(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Microsoft.WindowsAPICodePack.dll")) Then
@@ -288,7 +288,7 @@ Partial Friend NotInheritable Class MainViewModel
                 win.Owner = MainController2.GetInstance().GetMainWindow()
             End If
             win.Show()
-            If a Then
+            If listVideos Then
                 win.ListVideos(True)
             End If
             ' Set after every show, which blocks further opens until the window is closed (its

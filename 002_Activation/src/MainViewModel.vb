@@ -362,14 +362,14 @@ Partial Friend NotInheritable Class MainViewModel
     ''' to an image in a temporary folder, then combines the images by extension. The extension is
     ''' lowercased, so the match ignores case. An unmatched extension returns False with no message.
     ''' </summary>
-    Friend Function SaveByExtension(a As String) As Boolean
-        Dim dir As String = System.IO.Path.GetDirectoryName(a)
-        Dim nameWithoutExtension As String = System.IO.Path.GetFileNameWithoutExtension(a)
-        Dim extension As String = System.IO.Path.GetExtension(a).ToLower
+    Friend Function SaveByExtension(filePath As String) As Boolean
+        Dim dir As String = System.IO.Path.GetDirectoryName(filePath)
+        Dim nameWithoutExtension As String = System.IO.Path.GetFileNameWithoutExtension(filePath)
+        Dim extension As String = System.IO.Path.GetExtension(filePath).ToLower
         Dim tempFolder As String = Nothing
         Try
             If extension = StringDecoder.GetString(-2143488826) OrElse extension = StringDecoder.GetString(-2143493592) Then
-                _drawingBoard.FileSavePackage(a, Nothing, True)
+                _drawingBoard.FileSavePackage(filePath, Nothing, True)
                 NotificationWindow.ShowNotificationsFromText(_drawingBoard.Apps(Nothing), False)
                 Return True
             End If
@@ -395,17 +395,17 @@ Partial Friend NotInheritable Class MainViewModel
             Dim splitImages As String() = DirectCast(list.ToArray(GetType(String)), String())
             Select Case extension
                 Case StringDecoder.GetString(-2143493577)
-                    result = WriteWordDocument(splitImages, a)
+                    result = WriteWordDocument(splitImages, filePath)
                 Case StringDecoder.GetString(-2143493181)
-                    result = WritePresentation(splitImages, a)
+                    result = WritePresentation(splitImages, filePath)
                 Case StringDecoder.GetString(-2143493169)
-                    result = WriteSpreadsheet(splitImages, a)
+                    result = WriteSpreadsheet(splitImages, filePath)
                 Case StringDecoder.GetString(-2143492206)
-                    result = WritePdfDocument(splitImages, a)
+                    result = WritePdfDocument(splitImages, filePath)
                 Case StringDecoder.GetString(-2143493405)
-                    result = ExportWordFile(splitImages, a)
+                    result = ExportWordFile(splitImages, filePath)
                 Case StringDecoder.GetString(-2143493157), StringDecoder.GetString(-2143493146), StringDecoder.GetString(-2143493139)
-                    result = ExportPowerPointFile(splitImages, a)
+                    result = ExportPowerPointFile(splitImages, filePath)
             End Select
             Return result
         Catch ex As Exception
@@ -527,14 +527,14 @@ Partial Friend NotInheritable Class MainViewModel
         dlg.Show()
     End Sub
 
-    Private Sub ExportItems(a As Array)
+    Private Sub ExportItems(pageNumbers As Array)
         Dim context As New ExportContext
         context.Owner = Me
-        context.PageNumbers = a
+        context.PageNumbers = pageNumbers
         Dim worker As ExportPagesWorker = Nothing
 
         ' A Nothing or empty array returns before any dialog is shown.
-        If a Is Nothing OrElse a.Length = 0 Then Exit Sub
+        If pageNumbers Is Nothing OrElse pageNumbers.Length = 0 Then Exit Sub
         context.PackagePath = String.Empty
 
         Dim ofn As New Microsoft.Win32.SaveFileDialog
