@@ -1,16 +1,16 @@
 Partial Friend NotInheritable Class MainViewModel
 
     ''' <summary>
-    ''' The page-selection dialog of FileExportCommand (ShowCustomDialog): on OK the pages chosen in Archive are exported
+    ''' The page-selection dialog of FileExportCommand (ShowCustomDialog): on OK the pages chosen in SelectionPanel are exported
     ''' by Host.
     ''' </summary>
-    Friend NotInheritable Class AboutDialogState
+    Friend NotInheritable Class PageExportDialogState
         Public Host As MainViewModel
-        Public Archive As PaperSelectionPanel
+        Public SelectionPanel As PaperSelectionPanel
 
-        Friend Sub ApplyArchive()
-            Archive.CollectSelectedPapers()
-            Host.ExportItems(Archive.GetSelectedPapers())
+        Friend Sub ExportSelectedPapers()
+            SelectionPanel.CollectSelectedPapers()
+            Host.ExportItems(SelectionPanel.GetSelectedPapers())
         End Sub
     End Class
 

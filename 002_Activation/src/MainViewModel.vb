@@ -515,15 +515,15 @@ Partial Friend NotInheritable Class MainViewModel
 #End Region
 
     Private Sub ShowCustomDialog()
-        Dim state As New AboutDialogState
+        Dim state As New PageExportDialogState
         state.Host = Me
-        state.Archive = New PaperSelectionPanel()
+        state.SelectionPanel = New PaperSelectionPanel()
 
-        Dim dlg = MainController2.GetInstance().GetDialogManager().CreateCustomContentDialog(state.Archive, UiHelpers.GetResourceString(StringDecoder.GetString(-2143493295)), Technewlogic.WpfDialogManagement.DialogMode.OkCancel)
+        Dim dlg = MainController2.GetInstance().GetDialogManager().CreateCustomContentDialog(state.SelectionPanel, UiHelpers.GetResourceString(StringDecoder.GetString(-2143493295)), Technewlogic.WpfDialogManagement.DialogMode.OkCancel)
         dlg.OkText = UiHelpers.GetResourceString(StringDecoder.GetString(-2143489523))
         dlg.CancelText = UiHelpers.GetResourceString(StringDecoder.GetString(-2143493260))
-        ' ApplyArchive runs only when the dialog is confirmed with OK.
-        dlg.Ok = AddressOf state.ApplyArchive
+        ' ExportSelectedPapers runs only when the dialog is confirmed with OK.
+        dlg.Ok = AddressOf state.ExportSelectedPapers
         dlg.Show()
     End Sub
 
