@@ -162,8 +162,8 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property HelpContentCommand As ICommand
         Get
-            If _toolOptionsCommand Is Nothing Then
-                _toolOptionsCommand = New DelegateCommand(
+            If _helpContentCommand Is Nothing Then
+                _helpContentCommand = New DelegateCommand(
                 Sub()
                     ' The message key decides between opening the process target and switching
                     ' to Desktop mode, or launching the companion app.
@@ -176,7 +176,7 @@ Partial Friend NotInheritable Class MainViewModel
                     End If
                 End Sub)
             End If
-            Return _toolOptionsCommand
+            Return _helpContentCommand
         End Get
     End Property
 

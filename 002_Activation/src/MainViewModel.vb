@@ -64,7 +64,7 @@ Partial Friend NotInheritable Class MainViewModel
     Private _slideshowCommand As DelegateCommand
     Private _textToolCommand As DelegateCommand
     Private _shapeToolCommand As DelegateCommand
-    Private _toolOptionsCommand As DelegateCommand
+    Private _helpContentCommand As DelegateCommand
     Private _aboutCommand As DelegateCommand
     Private _panToolCommand As DelegateCommand
     Private _laserPointerCommand As DelegateCommand
