@@ -84,14 +84,14 @@ Partial Friend NotInheritable Class MainViewModel
         Get
             ' The command is built once. Any exception from a tool is swallowed, so a toolbar
             ' click never fails.
-            If _filterCommand Is Nothing Then _filterCommand = New DelegateCommand(Of String)(Sub(command)
+            If _openUtilitiesCommand Is Nothing Then _openUtilitiesCommand = New DelegateCommand(Of String)(Sub(command)
                                                                                                   Try
                                                                                                       Current.ExecuteToolCommand(command, Rect.Empty)
                                                                                                   Catch ex As Exception
 
                                                                                                   End Try
                                                                                               End Sub)
-            Return _filterCommand
+            Return _openUtilitiesCommand
         End Get
     End Property
 

@@ -97,7 +97,7 @@ Partial Friend NotInheritable Class MainViewModel
     Private _moreTextureCmd As DelegateCommand(Of Object)
     Private _searchCommand As DelegateCommand(Of String)
     Private _moreStampCmd As DelegateCommand(Of Object)
-    Private _filterCommand As DelegateCommand(Of String)
+    Private _openUtilitiesCommand As DelegateCommand(Of String)
     Private _password As String = String.Empty
     Private _isRecorderActive As Boolean = False
     Private _isReadOnly As Boolean = False
