@@ -508,10 +508,10 @@ Partial Friend NotInheritable Class MainViewModel
     Public ReadOnly Property EditRevSelectedCommand() As ICommand
         Get
             ' Inverse selection is enabled by the same test as Select All.
-            If _rotateCommand Is Nothing Then _rotateCommand = New DelegateCommand(
+            If _revSelectedCommand Is Nothing Then _revSelectedCommand = New DelegateCommand(
                                              Sub() _drawingBoard.Inverse(),
                                              Function() _drawingBoard.CanSelectAll)
-            Return _rotateCommand
+            Return _revSelectedCommand
         End Get
     End Property
 
@@ -827,8 +827,8 @@ Partial Friend NotInheritable Class MainViewModel
     Public ReadOnly Property InsertOtherCommand() As ICommand
         Get
             ' The null-conditional call makes this a no-op while no drawing board exists.
-            If _highlighterCommand Is Nothing Then _highlighterCommand = New DelegateCommand(Sub() _drawingBoard?.InsertOther())
-            Return _highlighterCommand
+            If _insertOtherCommand Is Nothing Then _insertOtherCommand = New DelegateCommand(Sub() _drawingBoard?.InsertOther())
+            Return _insertOtherCommand
         End Get
     End Property
 #End Region

@@ -28,7 +28,7 @@ Partial Friend NotInheritable Class MainViewModel
     Private _pasteCommand As DelegateCommand
     Private _cloneCommand As DelegateCommand
     Private _selectAllCommand As DelegateCommand
-    Private _rotateCommand As DelegateCommand
+    Private _revSelectedCommand As DelegateCommand
     Private _unSelectedCommand As DelegateCommand
     Private _deleteCommand As DelegateCommand
     Private _insertShapeCommand As DelegateCommand
@@ -60,7 +60,7 @@ Partial Friend NotInheritable Class MainViewModel
     Private _insertImageCommand As DelegateCommand
     Private _eraserCommand As DelegateCommand
     Private _penCommand As DelegateCommand
-    Private _highlighterCommand As DelegateCommand
+    Private _insertOtherCommand As DelegateCommand
     Private _slideshowCommand As DelegateCommand
     Private _textToolCommand As DelegateCommand
     Private _shapeToolCommand As DelegateCommand
