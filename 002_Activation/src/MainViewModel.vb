@@ -375,7 +375,7 @@ Partial Friend NotInheritable Class MainViewModel
             End If
 
             Dim list = New ArrayList
-            Dim INoise As String = StringDecoder.GetString(-2143488172)
+            Dim imageFormat As String = StringDecoder.GetString(-2143488172)
             ' A random folder name under the temp path keeps separate exports apart.
             tempFolder = Path.Combine(System.IO.Path.GetTempPath, System.IO.Path.GetRandomFileName())
             If Not Directory.Exists(tempFolder) Then Directory.CreateDirectory(tempFolder)
@@ -385,9 +385,9 @@ Partial Friend NotInheritable Class MainViewModel
             ' order.
             Dim digitCount As Integer = _drawingBoard.DrawingPapers.PaperCount.ToString.Length
             For i As Integer = 0 To _drawingBoard.DrawingPapers.PaperCount - 1
-                Dim fullName As String = System.IO.Path.Combine(tempFolder, nameWithoutExtension + CStr(i + 1).PadLeft(digitCount, "0"c) + INoise)
+                Dim fullName As String = System.IO.Path.Combine(tempFolder, nameWithoutExtension + CStr(i + 1).PadLeft(digitCount, "0"c) + imageFormat)
                 ' The same string is both the export format and the file suffix.
-                _drawingBoard.ExportPage(i, INoise, fullName)
+                _drawingBoard.ExportPage(i, imageFormat, fullName)
                 list.Add(fullName)
             Next
 
