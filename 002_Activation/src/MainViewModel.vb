@@ -263,7 +263,7 @@ Partial Friend NotInheritable Class MainViewModel
         If state.FilePathToSave.Length > 0 Then
             ' In mode 0 the save runs as the wait dialog's worker, and this method returns early.
             ' The OnSaved callback below is not reached here; it travels in state.
-            If MainController2.GetInstance().GetMode() = 0 Then
+            If MainController2.GetInstance().GetMode() = DisplayMode.HomeScreen Then
                 Dim wd = MainController2.GetInstance().GetDialogManager().CreateWaitDialog(UiHelpers.GetResourceString(StringDecoder.GetString(-2143493434)), Technewlogic.WpfDialogManagement.DialogMode.None)
                 wd.CloseWhenWorkerFinished = True
                 wd.WorkerReady = AddressOf state.SaveAndNotify
