@@ -30,9 +30,9 @@ Partial Friend NotInheritable Class MainViewModel
         ' returns at once, outside the Try. The Finally below clears the flag, even when the
         ' dialog or the insert throws, only for the request that set it, so the menu is never
         ' left locked.
-        If Me._isInstanceCreated = True Then Exit Sub
+        If Me._isInserting = True Then Exit Sub
         Try
-            Me._isInstanceCreated = True
+            Me._isInserting = True
 
             Dim fileName As String = String.Empty
             Dim dlg As New Microsoft.Win32.OpenFileDialog()
@@ -66,7 +66,7 @@ Partial Friend NotInheritable Class MainViewModel
             Throw ex
         Finally
             ' Always reset so the next insert request is accepted.
-            Me._isInstanceCreated = False
+            Me._isInserting = False
         End Try
     End Sub
 
@@ -286,29 +286,29 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property FileCloseCommand() As ICommand
         Get
-            If _saveCommand Is Nothing Then _saveCommand = New DelegateCommand(AddressOf CloseFile)
-            Return _saveCommand
+            If _closeFileCommand Is Nothing Then _closeFileCommand = New DelegateCommand(AddressOf CloseFile)
+            Return _closeFileCommand
         End Get
     End Property
 
     Public ReadOnly Property FileSaveCommand() As ICommand
         Get
-            If _saveAsCommand Is Nothing Then _saveAsCommand = New DelegateCommand(AddressOf Save)
-            Return _saveAsCommand
+            If _saveCommand Is Nothing Then _saveCommand = New DelegateCommand(AddressOf Save)
+            Return _saveCommand
         End Get
     End Property
 
     Public ReadOnly Property FileSaveAsCommand() As ICommand
         Get
-            If _fileSaveAsCommand Is Nothing Then _fileSaveAsCommand = New DelegateCommand(AddressOf SaveTemplate)
-            Return _fileSaveAsCommand
+            If _saveAsCommand Is Nothing Then _saveAsCommand = New DelegateCommand(AddressOf SaveTemplate)
+            Return _saveAsCommand
         End Get
     End Property
 
     Public ReadOnly Property FileImportCommand() As ICommand
         Get
-            If _exportWordCommand Is Nothing Then
-                _exportWordCommand = New DelegateCommand(
+            If _importCommand Is Nothing Then
+                _importCommand = New DelegateCommand(
                     Sub()
                         Dim dlg As New Microsoft.Win32.OpenFileDialog()
                         dlg.CheckFileExists = True
@@ -387,27 +387,27 @@ Partial Friend NotInheritable Class MainViewModel
                     End Sub,
                     Function() True)
             End If
-            Return _exportWordCommand
+            Return _importCommand
         End Get
     End Property
 
     Public ReadOnly Property FileReadInCommand() As ICommand
         Get
-            If _exportPowerPointCommand Is Nothing Then
+            If _readInCommand Is Nothing Then
                 ' CanExecute always returns False, so this menu item stays disabled.
-                _exportPowerPointCommand = New DelegateCommand(
+                _readInCommand = New DelegateCommand(
                     Sub()
                     End Sub,
                     Function() False)
             End If
-            Return _exportPowerPointCommand
+            Return _readInCommand
         End Get
     End Property
 
     Public ReadOnly Property FileExportCommand() As ICommand
         Get
-            If _exportSpreadsheetCommand Is Nothing Then _exportSpreadsheetCommand = New DelegateCommand(Sub() ShowCustomDialog())
-            Return _exportSpreadsheetCommand
+            If _exportCommand Is Nothing Then _exportCommand = New DelegateCommand(Sub() ShowCustomDialog())
+            Return _exportCommand
         End Get
     End Property
 
@@ -420,19 +420,19 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property FileInfoCommand() As ICommand
         Get
-            If _undoCommand Is Nothing Then
-                _undoCommand = New DelegateCommand(
+            If _fileInfoCommand Is Nothing Then
+                _fileInfoCommand = New DelegateCommand(
                     Sub()
                     End Sub)
             End If
-            Return _undoCommand
+            Return _fileInfoCommand
         End Get
     End Property
 
     Public ReadOnly Property FileExitCommand() As ICommand
         Get
-            If _redoCommand Is Nothing Then _redoCommand = New DelegateCommand(AddressOf [Exit])
-            Return _redoCommand
+            If _exitCommand Is Nothing Then _exitCommand = New DelegateCommand(AddressOf [Exit])
+            Return _exitCommand
         End Get
     End Property
 #End Region
@@ -441,19 +441,19 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property EditUndoCommand() As ICommand
         Get
-            If _editUndoCommand Is Nothing Then _editUndoCommand = New DelegateCommand(
+            If _undoCommand Is Nothing Then _undoCommand = New DelegateCommand(
                                             Sub() _drawingBoard.Undo(),
                                             Function() True)
-            Return _editUndoCommand
+            Return _undoCommand
         End Get
     End Property
 
     Public ReadOnly Property EditRedoCommand() As ICommand
         Get
-            If _copyCommand Is Nothing Then _copyCommand = New DelegateCommand(
+            If _redoCommand Is Nothing Then _redoCommand = New DelegateCommand(
                                             Sub() _drawingBoard.Redo(),
                                             Function() True)
-            Return _copyCommand
+            Return _redoCommand
         End Get
     End Property
 
@@ -461,75 +461,75 @@ Partial Friend NotInheritable Class MainViewModel
         Get
             ' These CanExecute tests read _drawingBoard directly, so it must be set before WPF
             ' first queries the command state.
-            If _pasteCommand Is Nothing Then _pasteCommand = New DelegateCommand(
+            If _copyCommand Is Nothing Then _copyCommand = New DelegateCommand(
                                             Sub() _drawingBoard.Copy(),
                                             Function() _drawingBoard.CanCopy)
-            Return _pasteCommand
+            Return _copyCommand
         End Get
     End Property
 
     Public ReadOnly Property EditCutCommand() As ICommand
         Get
-            If _deleteCommand Is Nothing Then _deleteCommand = New DelegateCommand(
+            If _cutCommand Is Nothing Then _cutCommand = New DelegateCommand(
                                              Sub() _drawingBoard.Cut(),
                                              Function() _drawingBoard.CanCut)
-            Return _deleteCommand
+            Return _cutCommand
         End Get
     End Property
 
     Public ReadOnly Property EditPasteCommand() As ICommand
         Get
-            If _selectAllCommand Is Nothing Then _selectAllCommand = New DelegateCommand(
+            If _pasteCommand Is Nothing Then _pasteCommand = New DelegateCommand(
                                             Sub() _drawingBoard.Paste(),
                                             Function() _drawingBoard.CanPaste)
-            Return _selectAllCommand
+            Return _pasteCommand
         End Get
     End Property
 
     Public ReadOnly Property EditCloneCommand() As ICommand
         Get
             ' Clone is enabled by the same test as Copy.
-            If _zoomInCommand Is Nothing Then _zoomInCommand = New DelegateCommand(
+            If _cloneCommand Is Nothing Then _cloneCommand = New DelegateCommand(
                                              Sub() _drawingBoard.Clone(),
                                              Function() _drawingBoard.CanCopy)
-            Return _zoomInCommand
+            Return _cloneCommand
         End Get
     End Property
 
     Public ReadOnly Property EditSelectAllCommand() As ICommand
         Get
-            If _zoomOutCommand Is Nothing Then _zoomOutCommand = New DelegateCommand(
+            If _selectAllCommand Is Nothing Then _selectAllCommand = New DelegateCommand(
                                              Sub() _drawingBoard.SelectAll(),
                                              Function() _drawingBoard.CanSelectAll)
-            Return _zoomOutCommand
+            Return _selectAllCommand
         End Get
     End Property
 
     Public ReadOnly Property EditRevSelectedCommand() As ICommand
         Get
             ' Inverse selection is enabled by the same test as Select All.
-            If _rotateCommand Is Nothing Then _rotateCommand = New DelegateCommand(
+            If _revSelectedCommand Is Nothing Then _revSelectedCommand = New DelegateCommand(
                                              Sub() _drawingBoard.Inverse(),
                                              Function() _drawingBoard.CanSelectAll)
-            Return _rotateCommand
+            Return _revSelectedCommand
         End Get
     End Property
 
     Public ReadOnly Property EditUnSelectedCommand() As ICommand
         Get
-            If _insertImageCommand Is Nothing Then _insertImageCommand = New DelegateCommand(
+            If _unSelectedCommand Is Nothing Then _unSelectedCommand = New DelegateCommand(
                                               Sub() _drawingBoard.DeSelectAll(),
                                               Function() _drawingBoard.CanDeSelectAll)
-            Return _insertImageCommand
+            Return _unSelectedCommand
         End Get
     End Property
 
     Public ReadOnly Property EditDeleteCommand() As ICommand
         Get
-            If _insertTextCommand Is Nothing Then _insertTextCommand = New DelegateCommand(
+            If _deleteCommand Is Nothing Then _deleteCommand = New DelegateCommand(
                                              Sub() _drawingBoard.Del(),
                                              Function() _drawingBoard.CanDel)
-            Return _insertTextCommand
+            Return _deleteCommand
         End Get
     End Property
 
@@ -559,37 +559,37 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property EditGroupCommand() As ICommand
         Get
-            If _alignLeftCommand Is Nothing Then _alignLeftCommand = New DelegateCommand(
+            If _groupCommand Is Nothing Then _groupCommand = New DelegateCommand(
                                               Sub() _drawingBoard.Group(),
                                               Function() _drawingBoard.CanGroup)
-            Return _alignLeftCommand
+            Return _groupCommand
         End Get
     End Property
 
     Public ReadOnly Property EditUnGroupCommand() As ICommand
         Get
-            If _alignCenterCommand Is Nothing Then _alignCenterCommand = New DelegateCommand(
+            If _ungroupCommand Is Nothing Then _ungroupCommand = New DelegateCommand(
                                               Sub() _drawingBoard.Ungroup(),
                                               Function() _drawingBoard.CanUnGroup)
-            Return _alignCenterCommand
+            Return _ungroupCommand
         End Get
     End Property
 
     Public ReadOnly Property EditLockCommand() As ICommand
         Get
-            If _alignRightCommand Is Nothing Then _alignRightCommand = New DelegateCommand(
+            If _lockCommand Is Nothing Then _lockCommand = New DelegateCommand(
                                              Sub() _drawingBoard.Lock(),
                                              Function() _drawingBoard.CanLock)
-            Return _alignRightCommand
+            Return _lockCommand
         End Get
     End Property
 
     Public ReadOnly Property EditUnLockCommand() As ICommand
         Get
-            If _groupCommand Is Nothing Then _groupCommand = New DelegateCommand(
+            If _unlockCommand Is Nothing Then _unlockCommand = New DelegateCommand(
                                              Sub() _drawingBoard.Unlock(),
                                              Function() _drawingBoard.CanUnLock)
-            Return _groupCommand
+            Return _unlockCommand
         End Get
     End Property
 
@@ -622,28 +622,28 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property EditMirrorBelowCommand() As ICommand
         Get
-            If _pageNextCommand Is Nothing Then _pageNextCommand = New DelegateCommand(
+            If _mirrorBelowCommand Is Nothing Then _mirrorBelowCommand = New DelegateCommand(
                                               Sub() _drawingBoard.Mirror(MirrorDirection.Bottom),
                                               Function() _drawingBoard.CanMirror)
-            Return _pageNextCommand
+            Return _mirrorBelowCommand
         End Get
     End Property
 
     Public ReadOnly Property EditVertexCommand() As ICommand
         Get
-            If _pagePreviousCommand Is Nothing Then _pagePreviousCommand = New DelegateCommand(
+            If _vertexCommand Is Nothing Then _vertexCommand = New DelegateCommand(
                                              Sub() _drawingBoard.EditShape(),
                                              Function() _drawingBoard.CanEditShape)
-            Return _pagePreviousCommand
+            Return _vertexCommand
         End Get
     End Property
 
     Public ReadOnly Property EditTextCommand() As ICommand
         Get
-            If _pageRemoveCommand Is Nothing Then _pageRemoveCommand = New DelegateCommand(
+            If _editTextCommand Is Nothing Then _editTextCommand = New DelegateCommand(
                                              Sub() _drawingBoard.EditText(),
                                              Function() _drawingBoard.CanEditText)
-            Return _pageRemoveCommand
+            Return _editTextCommand
         End Get
     End Property
 
@@ -651,37 +651,37 @@ Partial Friend NotInheritable Class MainViewModel
         Get
             ' The four z-order commands from here on are enabled by CanLock, the same test the
             ' Lock command uses.
-            If _ungroupCommand Is Nothing Then _ungroupCommand = New DelegateCommand(
+            If _bringToFrontCommand Is Nothing Then _bringToFrontCommand = New DelegateCommand(
                                             Sub() _drawingBoard.BringToFront(),
                                             Function() _drawingBoard.CanLock)
-            Return _ungroupCommand
+            Return _bringToFrontCommand
         End Get
     End Property
 
     Public ReadOnly Property EditSendToBackCommand() As ICommand
         Get
-            If _bringToFrontCommand Is Nothing Then _bringToFrontCommand = New DelegateCommand(
-                                               Sub() _drawingBoard.SendToBack(),
-                                               Function() _drawingBoard.CanLock)
-            Return _bringToFrontCommand
-        End Get
-    End Property
-
-    Public ReadOnly Property EditBringToTopCommand() As ICommand
-        Get
             If _sendToBackCommand Is Nothing Then _sendToBackCommand = New DelegateCommand(
-                                               Sub() _drawingBoard.BringToTop(),
+                                               Sub() _drawingBoard.SendToBack(),
                                                Function() _drawingBoard.CanLock)
             Return _sendToBackCommand
         End Get
     End Property
 
+    Public ReadOnly Property EditBringToTopCommand() As ICommand
+        Get
+            If _bringToTopCommand Is Nothing Then _bringToTopCommand = New DelegateCommand(
+                                               Sub() _drawingBoard.BringToTop(),
+                                               Function() _drawingBoard.CanLock)
+            Return _bringToTopCommand
+        End Get
+    End Property
+
     Public ReadOnly Property EditSendToBottomCommand() As ICommand
         Get
-            If _lockCommand Is Nothing Then _lockCommand = New DelegateCommand(
+            If _sendToBottomCommand Is Nothing Then _sendToBottomCommand = New DelegateCommand(
                                                Sub() _drawingBoard.SendToBottom(),
                                                Function() _drawingBoard.CanLock)
-            Return _lockCommand
+            Return _sendToBottomCommand
         End Get
     End Property
 
@@ -772,10 +772,10 @@ Partial Friend NotInheritable Class MainViewModel
     Public ReadOnly Property EditSaveAsImageFileCommand() As ICommand
         Get
             ' Saving the selection as an image is enabled by the same test as Copy.
-            If _unlockCommand Is Nothing Then _unlockCommand = New DelegateCommand(
+            If _saveAsImageFileCommand Is Nothing Then _saveAsImageFileCommand = New DelegateCommand(
                                                 Sub() ExportSelection(),
                                                 Function() _drawingBoard.CanCopy)
-            Return _unlockCommand
+            Return _saveAsImageFileCommand
         End Get
     End Property
 
@@ -805,8 +805,8 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property InsertImageCommand() As ICommand
         Get
-            If _strokeWidthCommand Is Nothing Then _strokeWidthCommand = New DelegateCommand(Sub() OpenFileForInsert(1))
-            Return _strokeWidthCommand
+            If _insertImageCommand Is Nothing Then _insertImageCommand = New DelegateCommand(Sub() OpenFileForInsert(1))
+            Return _insertImageCommand
         End Get
     End Property
 
@@ -827,8 +827,8 @@ Partial Friend NotInheritable Class MainViewModel
     Public ReadOnly Property InsertOtherCommand() As ICommand
         Get
             ' The null-conditional call makes this a no-op while no drawing board exists.
-            If _highlighterCommand Is Nothing Then _highlighterCommand = New DelegateCommand(Sub() _drawingBoard?.InsertOther())
-            Return _highlighterCommand
+            If _insertOtherCommand Is Nothing Then _insertOtherCommand = New DelegateCommand(Sub() _drawingBoard?.InsertOther())
+            Return _insertOtherCommand
         End Get
     End Property
 #End Region

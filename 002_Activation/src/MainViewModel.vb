@@ -12,41 +12,41 @@ Partial Friend NotInheritable Class MainViewModel
     Private _fileName As String = String.Empty
     Private _newFileCommand As DelegateCommand
     Private _openFileCommand As DelegateCommand
+    Private _closeFileCommand As DelegateCommand
     Private _saveCommand As DelegateCommand
     Private _saveAsCommand As DelegateCommand
-    Private _fileSaveAsCommand As DelegateCommand
-    Private _exportWordCommand As DelegateCommand
-    Private _exportPowerPointCommand As DelegateCommand
-    Private _exportSpreadsheetCommand As DelegateCommand
+    Private _importCommand As DelegateCommand
+    Private _readInCommand As DelegateCommand
+    Private _exportCommand As DelegateCommand
     Private _printCommand As DelegateCommand
+    Private _fileInfoCommand As DelegateCommand
     Private _undoCommand As DelegateCommand
-    Private _editUndoCommand As DelegateCommand
+    Private _exitCommand As DelegateCommand
     Private _redoCommand As DelegateCommand
     Private _copyCommand As DelegateCommand
+    Private _cutCommand As DelegateCommand
     Private _pasteCommand As DelegateCommand
-    Private _deleteCommand As DelegateCommand
+    Private _cloneCommand As DelegateCommand
     Private _selectAllCommand As DelegateCommand
-    Private _zoomInCommand As DelegateCommand
-    Private _zoomOutCommand As DelegateCommand
-    Private _rotateCommand As DelegateCommand
-    Private _insertImageCommand As DelegateCommand
-    Private _insertTextCommand As DelegateCommand
+    Private _revSelectedCommand As DelegateCommand
+    Private _unSelectedCommand As DelegateCommand
+    Private _deleteCommand As DelegateCommand
     Private _insertShapeCommand As DelegateCommand
-    Private _alignLeftCommand As DelegateCommand
-    Private _alignCenterCommand As DelegateCommand
-    Private _alignRightCommand As DelegateCommand
     Private _groupCommand As DelegateCommand
     Private _ungroupCommand As DelegateCommand
-    Private _bringToFrontCommand As DelegateCommand
-    Private _sendToBackCommand As DelegateCommand
     Private _lockCommand As DelegateCommand
     Private _unlockCommand As DelegateCommand
+    Private _bringToFrontCommand As DelegateCommand
+    Private _sendToBackCommand As DelegateCommand
+    Private _bringToTopCommand As DelegateCommand
+    Private _sendToBottomCommand As DelegateCommand
+    Private _saveAsImageFileCommand As DelegateCommand
     Private _hideCommand As DelegateCommand
     Private _showCommand As DelegateCommand
     Private _duplicateCommand As DelegateCommand
-    Private _pageNextCommand As DelegateCommand
-    Private _pagePreviousCommand As DelegateCommand
-    Private _pageRemoveCommand As DelegateCommand
+    Private _mirrorBelowCommand As DelegateCommand
+    Private _vertexCommand As DelegateCommand
+    Private _editTextCommand As DelegateCommand
     Private _pageMoveUpCommand As DelegateCommand
     Private _pageMoveDownCommand As DelegateCommand
     Private _pageDuplicateCommand As DelegateCommand
@@ -57,61 +57,61 @@ Partial Friend NotInheritable Class MainViewModel
     Private _fontSizeUpCommand As DelegateCommand
     Private _fontSizeDownCommand As DelegateCommand
     Private _colorPickCommand As DelegateCommand
-    Private _strokeWidthCommand As DelegateCommand
+    Private _insertImageCommand As DelegateCommand
     Private _eraserCommand As DelegateCommand
     Private _penCommand As DelegateCommand
-    Private _highlighterCommand As DelegateCommand
-    Private _lassoCommand As DelegateCommand
+    Private _insertOtherCommand As DelegateCommand
+    Private _slideshowCommand As DelegateCommand
     Private _textToolCommand As DelegateCommand
     Private _shapeToolCommand As DelegateCommand
-    Private _toolOptionsCommand As DelegateCommand
-    Private _selectToolCommand As DelegateCommand
+    Private _helpContentCommand As DelegateCommand
+    Private _aboutCommand As DelegateCommand
     Private _panToolCommand As DelegateCommand
     Private _laserPointerCommand As DelegateCommand
     Private _annotationToOfficeCommand As DelegateCommand
-    Private _isLoading As Boolean
+    Private _dualScreenModeBeforeSlideshow As Boolean
     Private _drawingHost As AppContext
     Private _drawingBoard As IDrawingBoard
-    Private _lastPath As String
+    Private _waterMark As String
     Private _selectedPages As List(Of Integer)
-    Private _setPaperBackgroundCommand As DelegateCommand(Of PaperBackground)
+    Private _pageAddCommand As DelegateCommand(Of PaperBackground)
     Private _isBusy As Boolean = False
-    Private _goToPageCommand As DelegateCommand(Of Integer)
-    Private _pageSelectCommand As DelegateCommand
-    Private _exitSelectModeCommand As DelegateCommand
+    Private _pageRemoveCommand As DelegateCommand(Of Integer)
+    Private _pagePreviousCommand As DelegateCommand
+    Private _pageNextCommand As DelegateCommand
     Private _waitDialog As Technewlogic.WpfDialogManagement.Contracts.IWaitDialog
     Private _inPageSelectMode As Boolean = False
     Private _pageIndexBeforeSelect As Integer = 0
     Private _removeItemsCmd As DelegateCommand(Of Object)
     Private _exportItemsCmd As DelegateCommand(Of Object)
     Private _openRecentCommand As DelegateCommand(Of String)
-    Private _exportPagesCommand As DelegateCommand
-    Private _shareCommand As DelegateCommand
+    Private _zoomInCommand As DelegateCommand
+    Private _zoomOutCommand As DelegateCommand
     Private _emailCommand As DelegateCommand
     Private _publishCommand As DelegateCommand
-    Private _aboutCommand As DelegateCommand
-    Private _languageCommand As DelegateCommand(Of String)
+    Private _zoomToFitCommand As DelegateCommand
+    Private _setBackgroundCommand As DelegateCommand(Of String)
     Private _applyBackgroundCommand As DelegateCommand(Of PaperBackground)
     Private _moreBackgroundCmd As DelegateCommand(Of Object)
     Private _renameCommand As DelegateCommand(Of String)
     Private _moreTextureCmd As DelegateCommand(Of Object)
     Private _searchCommand As DelegateCommand(Of String)
     Private _moreStampCmd As DelegateCommand(Of Object)
-    Private _filterCommand As DelegateCommand(Of String)
+    Private _openUtilitiesCommand As DelegateCommand(Of String)
     Private _password As String = String.Empty
-    Private _isDirty As Boolean = False
+    Private _isRecorderActive As Boolean = False
     Private _isReadOnly As Boolean = False
     Private _dualScreenMode As Boolean = False
     Private _dualScreenAllowed As Boolean = False
-    Private _isAutoSaveEnabled As Boolean = True
-    Private _pageAddCommandSource As ICommand
+    Private _isOnPrimaryScreen As Boolean = True
+    Private _toggleDualScreenModeCommand As ICommand
     Private _cloudService As New CloudService()
     Private _cloudStorageCommand As DelegateCommand
     Private _cloudDownloadCommand As DelegateCommand
 
     'Define single instance properties
     Private Shared _instance As MainViewModel = Nothing
-    Private Shared _isInstanceCreated As Boolean = False
+    Private Shared _isInserting As Boolean = False
 
 #Region " Constructors "
     'Private Constructor
@@ -136,11 +136,11 @@ Partial Friend NotInheritable Class MainViewModel
         End Get
     End Property
 
-    Public Sub FileOpen(a As String, [as] As Action)
+    Public Sub FileOpen(filePath As String, onComplete As Action)
         Dim state As New OpenFileState
         state.Owner = Me
-        state.SavePath = a
-        state.OnComplete = [as]
+        state.SavePath = filePath
+        state.OnComplete = onComplete
 
         ' An empty path does nothing and keeps the current document. Otherwise the current
         ' document is exited before the new one loads, with no unsaved-work prompt here.
@@ -161,21 +161,21 @@ Partial Friend NotInheritable Class MainViewModel
 
     End Sub
 
-    Public Sub ReadCloudFile(a As String)
+    Public Sub ReadCloudFile(filePath As String)
         Dim state As New CloudReadState
         state.Owner = Me
-        state.FilePath = a
+        state.FilePath = filePath
         ' Unsaved work is confirmed before the cloud file replaces the current document.
         ConfirmUnsavedThen(AddressOf state.OpenFileAndReset)
     End Sub
 
-    Public Sub FileAppend(a As String)
+    Public Sub FileAppend(filePath As String)
         ' Empty or missing paths are ignored silently. The current document is not exited first.
         ' Any exception is replaced by a fixed message, so its own text is lost.
-        If a.Length > 0 Then
-            If System.IO.File.Exists(a) Then
+        If filePath.Length > 0 Then
+            If System.IO.File.Exists(filePath) Then
                 Try
-                    _drawingBoard.FileOpenPackage(a, False)
+                    _drawingBoard.FileOpenPackage(filePath, False)
                 Catch
                     MainController2.GetInstance().ShowMessage(UiHelpers.GetResourceString(StringDecoder.GetString(-2143493751)), String.Empty)
                 End Try
@@ -197,7 +197,7 @@ Partial Friend NotInheritable Class MainViewModel
     ''' False; otherwise the action runs at once, and a Nothing action is skipped. If the dialog
     ''' returns anything other than Yes or No, the action never runs.
     ''' </summary>
-    Friend Sub ConfirmUnsavedThen(a As Action)
+    Friend Sub ConfirmUnsavedThen(action As Action)
 
         If AppState.IsClosing = False AndAlso ActionRunner.GetInstance().IsRunningCommand() = False Then
             ' Closes every dialog of this process first, so none is left open under the
@@ -212,13 +212,13 @@ Partial Friend NotInheritable Class MainViewModel
                     AppState.RemoveEmptyPagesOnSave = dlg.GetIsChecked()
                     ' The action is handed to SaveFile rather than run here. So if the user
                     ' cancels the save-path dialog, the action does not run either.
-                    SaveFile(a)
+                    SaveFile(action)
                 Case MessageBoxResult.No
-                    a()
+                    action()
             End Select
 
         Else
-            If a IsNot Nothing Then a()
+            If action IsNot Nothing Then action()
         End If
     End Sub
 
@@ -239,10 +239,10 @@ Partial Friend NotInheritable Class MainViewModel
         SaveFile(Nothing)
     End Sub
 
-    Private Sub SaveFile(a As Action)
+    Private Sub SaveFile(onSaved As Action)
         Dim state As New SaveState
         state.Owner = Me
-        state.OnSaved = a
+        state.OnSaved = onSaved
         state.FilePathToSave = String.Empty
 
         ' With no current file name the user picks a path. Cancelling leaves FilePathToSave empty,
@@ -263,7 +263,7 @@ Partial Friend NotInheritable Class MainViewModel
         If state.FilePathToSave.Length > 0 Then
             ' In mode 0 the save runs as the wait dialog's worker, and this method returns early.
             ' The OnSaved callback below is not reached here; it travels in state.
-            If MainController2.GetInstance().GetMode() = 0 Then
+            If MainController2.GetInstance().GetMode() = DisplayMode.HomeScreen Then
                 Dim wd = MainController2.GetInstance().GetDialogManager().CreateWaitDialog(UiHelpers.GetResourceString(StringDecoder.GetString(-2143493434)), Technewlogic.WpfDialogManagement.DialogMode.None)
                 wd.CloseWhenWorkerFinished = True
                 wd.WorkerReady = AddressOf state.SaveAndNotify
@@ -362,20 +362,20 @@ Partial Friend NotInheritable Class MainViewModel
     ''' to an image in a temporary folder, then combines the images by extension. The extension is
     ''' lowercased, so the match ignores case. An unmatched extension returns False with no message.
     ''' </summary>
-    Friend Function SaveByExtension(a As String) As Boolean
-        Dim dir As String = System.IO.Path.GetDirectoryName(a)
-        Dim nameWithoutExtension As String = System.IO.Path.GetFileNameWithoutExtension(a)
-        Dim extension As String = System.IO.Path.GetExtension(a).ToLower
+    Friend Function SaveByExtension(filePath As String) As Boolean
+        Dim dir As String = System.IO.Path.GetDirectoryName(filePath)
+        Dim nameWithoutExtension As String = System.IO.Path.GetFileNameWithoutExtension(filePath)
+        Dim extension As String = System.IO.Path.GetExtension(filePath).ToLower
         Dim tempFolder As String = Nothing
         Try
             If extension = StringDecoder.GetString(-2143488826) OrElse extension = StringDecoder.GetString(-2143493592) Then
-                _drawingBoard.FileSavePackage(a, Nothing, True)
+                _drawingBoard.FileSavePackage(filePath, Nothing, True)
                 NotificationWindow.ShowNotificationsFromText(_drawingBoard.Apps(Nothing), False)
                 Return True
             End If
 
             Dim list = New ArrayList
-            Dim INoise As String = StringDecoder.GetString(-2143488172)
+            Dim imageFormat As String = StringDecoder.GetString(-2143488172)
             ' A random folder name under the temp path keeps separate exports apart.
             tempFolder = Path.Combine(System.IO.Path.GetTempPath, System.IO.Path.GetRandomFileName())
             If Not Directory.Exists(tempFolder) Then Directory.CreateDirectory(tempFolder)
@@ -385,9 +385,9 @@ Partial Friend NotInheritable Class MainViewModel
             ' order.
             Dim digitCount As Integer = _drawingBoard.DrawingPapers.PaperCount.ToString.Length
             For i As Integer = 0 To _drawingBoard.DrawingPapers.PaperCount - 1
-                Dim fullName As String = System.IO.Path.Combine(tempFolder, nameWithoutExtension + CStr(i + 1).PadLeft(digitCount, "0"c) + INoise)
+                Dim fullName As String = System.IO.Path.Combine(tempFolder, nameWithoutExtension + CStr(i + 1).PadLeft(digitCount, "0"c) + imageFormat)
                 ' The same string is both the export format and the file suffix.
-                _drawingBoard.ExportPage(i, INoise, fullName)
+                _drawingBoard.ExportPage(i, imageFormat, fullName)
                 list.Add(fullName)
             Next
 
@@ -395,17 +395,17 @@ Partial Friend NotInheritable Class MainViewModel
             Dim splitImages As String() = DirectCast(list.ToArray(GetType(String)), String())
             Select Case extension
                 Case StringDecoder.GetString(-2143493577)
-                    result = WriteWordDocument(splitImages, a)
+                    result = WriteWordDocument(splitImages, filePath)
                 Case StringDecoder.GetString(-2143493181)
-                    result = WritePresentation(splitImages, a)
+                    result = WritePresentation(splitImages, filePath)
                 Case StringDecoder.GetString(-2143493169)
-                    result = WriteSpreadsheet(splitImages, a)
+                    result = WriteSpreadsheet(splitImages, filePath)
                 Case StringDecoder.GetString(-2143492206)
-                    result = WritePdfDocument(splitImages, a)
+                    result = WritePdfDocument(splitImages, filePath)
                 Case StringDecoder.GetString(-2143493405)
-                    result = ExportWordFile(splitImages, a)
+                    result = ExportWordFile(splitImages, filePath)
                 Case StringDecoder.GetString(-2143493157), StringDecoder.GetString(-2143493146), StringDecoder.GetString(-2143493139)
-                    result = ExportPowerPointFile(splitImages, a)
+                    result = ExportPowerPointFile(splitImages, filePath)
             End Select
             Return result
         Catch ex As Exception
@@ -515,26 +515,26 @@ Partial Friend NotInheritable Class MainViewModel
 #End Region
 
     Private Sub ShowCustomDialog()
-        Dim state As New AboutDialogState
+        Dim state As New PageExportDialogState
         state.Host = Me
-        state.Archive = New PaperSelectionPanel()
+        state.SelectionPanel = New PaperSelectionPanel()
 
-        Dim dlg = MainController2.GetInstance().GetDialogManager().CreateCustomContentDialog(state.Archive, UiHelpers.GetResourceString(StringDecoder.GetString(-2143493295)), Technewlogic.WpfDialogManagement.DialogMode.OkCancel)
+        Dim dlg = MainController2.GetInstance().GetDialogManager().CreateCustomContentDialog(state.SelectionPanel, UiHelpers.GetResourceString(StringDecoder.GetString(-2143493295)), Technewlogic.WpfDialogManagement.DialogMode.OkCancel)
         dlg.OkText = UiHelpers.GetResourceString(StringDecoder.GetString(-2143489523))
         dlg.CancelText = UiHelpers.GetResourceString(StringDecoder.GetString(-2143493260))
-        ' ApplyArchive runs only when the dialog is confirmed with OK.
-        dlg.Ok = AddressOf state.ApplyArchive
+        ' ExportSelectedPapers runs only when the dialog is confirmed with OK.
+        dlg.Ok = AddressOf state.ExportSelectedPapers
         dlg.Show()
     End Sub
 
-    Private Sub ExportItems(a As Array)
+    Private Sub ExportItems(pageNumbers As Array)
         Dim context As New ExportContext
         context.Owner = Me
-        context.PageNumbers = a
+        context.PageNumbers = pageNumbers
         Dim worker As ExportPagesWorker = Nothing
 
         ' A Nothing or empty array returns before any dialog is shown.
-        If a Is Nothing OrElse a.Length = 0 Then Exit Sub
+        If pageNumbers Is Nothing OrElse pageNumbers.Length = 0 Then Exit Sub
         context.PackagePath = String.Empty
 
         Dim ofn As New Microsoft.Win32.SaveFileDialog
