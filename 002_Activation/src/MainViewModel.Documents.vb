@@ -532,11 +532,11 @@ Partial Friend NotInheritable Class MainViewModel
     End Class
 
     Friend NotInheritable Class OpenFileState
-        Public SavePath As String
+        Public FilePath As String
         Public OnComplete As Action
         Public Owner As MainViewModel
 
-        Friend Sub SaveAsPackage()
+        Friend Sub OpenPackage()
             ' The previous working folder is remembered so it can be restored when opening fails
             ' and deleted when it succeeds.
             Dim previousPath As String = Owner._drawingBoard.LanuchPath
@@ -544,8 +544,8 @@ Partial Friend NotInheritable Class MainViewModel
                 Owner._drawingBoard.CurrentTool = ToolType.Select
                 Owner._drawingBoard.LanuchPath = Path.Combine(AppSettings.Current.AutoSave_WorkingBasePath, Guid.NewGuid().ToString())
                 AppState.IsCapturing = True
-                If Owner._drawingBoard.FileOpenPackage(SavePath, True) Then
-                    Owner.FileName = SavePath
+                If Owner._drawingBoard.FileOpenPackage(FilePath, True) Then
+                    Owner.FileName = FilePath
                     Try
                         ' In VB a Nothing string compares equal to String.Empty, so a missing
                         ' previous path skips the delete.

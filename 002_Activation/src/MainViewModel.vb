@@ -139,20 +139,20 @@ Partial Friend NotInheritable Class MainViewModel
     Public Sub FileOpen(a As String, [as] As Action)
         Dim state As New OpenFileState
         state.Owner = Me
-        state.SavePath = a
+        state.FilePath = a
         state.OnComplete = [as]
 
         ' An empty path does nothing and keeps the current document. Otherwise the current
         ' document is exited before the new one loads, with no unsaved-work prompt here.
-        If state.SavePath.Length > 0 Then
+        If state.FilePath.Length > 0 Then
             ExitDocument()
 
-            NotificationWindow.ShowNotificationsFromText(_drawingBoard.Apps(state.SavePath), True)
+            NotificationWindow.ShowNotificationsFromText(_drawingBoard.Apps(state.FilePath), True)
 
             Dim wd = MainController2.GetInstance().GetDialogManager().CreateWaitDialog(UiHelpers.GetResourceString(StringDecoder.GetString(-2143493787)), Technewlogic.WpfDialogManagement.DialogMode.None)
             wd.BackgroundCover = System.Windows.Media.Brushes.LightGray
             wd.CloseWhenWorkerFinished = True
-            wd.WorkerReady = AddressOf state.SaveAsPackage
+            wd.WorkerReady = AddressOf state.OpenPackage
 
             ' The delegate given to Show only waits. The file work runs in WorkerReady, and
             ' CloseWhenWorkerFinished closes the dialog when that worker ends.
