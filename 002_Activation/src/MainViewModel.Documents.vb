@@ -569,13 +569,13 @@ Partial Friend NotInheritable Class MainViewModel
             Finally
                 ' This block runs after success and failure alike. It clears IsCapturing, goes to
                 ' the first paper, rebinds it, and starts a 500 ms one-shot refresh.
-                Dim timerHandler As New AutoSaveTimerHandler()
-                timerHandler.SaveAs = Me
+                Dim timerHandler As New RefreshTimerHandler()
+                timerHandler.OpenState = Me
                 AppState.IsCapturing = False
                 Owner._drawingBoard.DrawingPapers.GoFirst()
                 Owner.BindCurrentPaper()
                 Dim timer As New DispatcherTimer()
-                timerHandler.TickHandler = New EventHandler(AddressOf timerHandler.OnAutoSaveTick)
+                timerHandler.TickHandler = New EventHandler(AddressOf timerHandler.OnRefreshTick)
                 timer.Interval = TimeSpan.FromMilliseconds(500)
                 AddHandler timer.Tick, timerHandler.TickHandler
                 timer.Start()
@@ -633,18 +633,18 @@ Partial Friend NotInheritable Class MainViewModel
         End Sub
     End Class
 
-    Friend NotInheritable Class AutoSaveTimerHandler
+    Friend NotInheritable Class RefreshTimerHandler
         Public TickHandler As EventHandler
-        Public SaveAs As OpenFileState
+        Public OpenState As OpenFileState
 
-        Friend Sub OnAutoSaveTick(ByVal sender As Object, ByVal e As EventArgs)
+        Friend Sub OnRefreshTick(ByVal sender As Object, ByVal e As EventArgs)
             Dim timer As DispatcherTimer = DirectCast(sender, DispatcherTimer)
             ' The timer is stopped and unhooked before any other work, so the handler runs only
             ' once even if the refresh throws.
             timer.Stop()
             RemoveHandler timer.Tick, TickHandler
             Try
-                SaveAs.Owner.RaiseCommandsCanExecuteChanged()
+                OpenState.Owner.RaiseCommandsCanExecuteChanged()
                 Application.Current.MainWindow.Focus()
             Catch
             End Try
