@@ -651,13 +651,13 @@ Partial Friend NotInheritable Class MainViewModel
         End Sub
     End Class
 
-    Friend NotInheritable Class LoadPageWorker
-        Public PagePath As String
+    Friend NotInheritable Class SaveAsWorker
+        Public SavePath As String
         Public Owner As MainViewModel
 
-        Friend Sub TryLoadPage()
+        Friend Sub TrySave()
             ' The notification appears only when SaveByExtension returns True.
-            If Owner.SaveByExtension(PagePath) Then
+            If Owner.SaveByExtension(SavePath) Then
                 MainController2.GetInstance().NotifyWithKind(UiHelpers.GetResourceString(StringDecoder.GetString(-2143494132)), String.Empty, 3)
             End If
         End Sub

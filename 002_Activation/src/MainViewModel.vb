@@ -333,9 +333,9 @@ Partial Friend NotInheritable Class MainViewModel
     ''' nothing.
     ''' </summary>
     Private Sub SaveTemplate()
-        Dim state As New LoadPageWorker
+        Dim state As New SaveAsWorker
         state.Owner = Me
-        state.PagePath = String.Empty
+        state.SavePath = String.Empty
 
         Dim sfn As New Microsoft.Win32.SaveFileDialog
         sfn.DefaultExt = StringDecoder.GetString(-2143493405)
@@ -344,11 +344,11 @@ Partial Friend NotInheritable Class MainViewModel
         sfn.InitialDirectory = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Desktop)
 
         If sfn.ShowDialog(MainController2.GetInstance().GetMainWindow()) = True Then
-            state.PagePath = sfn.FileName
-            If state.PagePath.Length > 0 Then
+            state.SavePath = sfn.FileName
+            If state.SavePath.Length > 0 Then
                 Dim wd = MainController2.GetInstance().GetDialogManager().CreateWaitDialog(UiHelpers.GetResourceString(StringDecoder.GetString(-2143493621)), Technewlogic.WpfDialogManagement.DialogMode.None)
                 wd.CloseWhenWorkerFinished = True
-                wd.WorkerReady = AddressOf state.TryLoadPage
+                wd.WorkerReady = AddressOf state.TrySave
 
                 wd.Show(Sub() System.Threading.Thread.Sleep(2000))
             End If
