@@ -323,7 +323,7 @@ Partial Friend NotInheritable Class MainViewModel
     Friend NotInheritable Class ProgressWorker
         Public ProgressSignal As AutoResetEvent
         Public ProgressDialog As IProgressDialog
-        Public OpenState As OpenFileState2
+        Public OpenState As ImportDialogState
         Public Callback As Callback
 
         ''' <summary>
@@ -583,11 +583,11 @@ Partial Friend NotInheritable Class MainViewModel
         End Sub
     End Class
 
-    Friend NotInheritable Class OpenFileState2
+    Friend NotInheritable Class ImportDialogState
         Public OpenDialog As Microsoft.Win32.OpenFileDialog
         Public Owner As MainViewModel
 
-        Public Sub New(ByVal other As OpenFileState2)
+        Public Sub New(ByVal other As ImportDialogState)
             If other IsNot Nothing Then
                 OpenDialog = other.OpenDialog
             End If
