@@ -281,7 +281,7 @@ Partial Friend NotInheritable Class MainViewModel
             End If
         End Sub
 
-        Friend Sub SelectPagesAndRefresh()
+        Friend Sub RemovePagesAndRefresh()
             ' The selected papers are removed first. The command refresh then runs on a task that
             ' is not awaited.
             Owner.RemovePapers(SelectedIndexes.ToArray(), True)
