@@ -197,7 +197,7 @@ Partial Friend NotInheritable Class MainViewModel
             If _panToolCommand Is Nothing Then
                 _panToolCommand = New DelegateCommand(
                 Sub()
-                    RequestExit()
+                    StartUpdaterAndExit()
                 End Sub)
             End If
             Return _panToolCommand

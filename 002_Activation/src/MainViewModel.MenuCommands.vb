@@ -215,7 +215,7 @@ Partial Friend NotInheritable Class MainViewModel
         End Try
     End Sub
 
-    Private Sub RequestExit()
+    Private Sub StartUpdaterAndExit()
         Dim checker As New UpdateChecker()
         ' Exit only proceeds when the check returns True. The flagged call runs before Exit.
         If checker.CanUpdate() Then
