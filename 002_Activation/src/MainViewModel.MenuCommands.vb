@@ -54,7 +54,7 @@ Partial Friend NotInheritable Class MainViewModel
 
             dlg.RestoreDirectory = True
             ' Owning the dialog by the main window keeps it modal to that window.
-            result = dlg.ShowDialog(CType(MainController2.GetInstance().GetMainWindow(), Window))
+            result = dlg.ShowDialog(MainController2.GetInstance().GetMainWindow())
 
             ' ShowDialog returns a Boolean?. Comparing Nothing with True gives Nothing, which If
             ' treats as False, so only a confirmed choice inserts.
@@ -318,7 +318,7 @@ Partial Friend NotInheritable Class MainViewModel
                         dlg.InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Desktop)
                         dlg.Multiselect = True
 
-                        If dlg.ShowDialog(CType(MainController2.GetInstance().GetMainWindow(), Window)).GetValueOrDefault() Then
+                        If dlg.ShowDialog(MainController2.GetInstance().GetMainWindow()).GetValueOrDefault() Then
                             Dim fileImportWindow As FileImportWindow = New FileImportWindow()
                             Dim mark As New System.Threading.AutoResetEvent(False)
                             Dim dialog = MainController2.GetInstance().GetDialogManager().CreateProgressDialog(UiHelpers.GetResourceString("Importing"), DialogMode.None)
@@ -376,7 +376,7 @@ Partial Friend NotInheritable Class MainViewModel
 
                                                                   ' The dialogs belong to the UI thread, so they are
                                                                   ' closed through the main window's dispatcher.
-                                                                  CType(MainController2.GetInstance().GetMainWindow(), Window).Dispatcher.Invoke(btn_finish_Click)
+                                                                  MainController2.GetInstance().GetMainWindow().Dispatcher.Invoke(btn_finish_Click)
                                                               End Sub)
 
                             ' A background thread does not keep the process alive if the app exits

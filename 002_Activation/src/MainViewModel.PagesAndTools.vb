@@ -386,7 +386,7 @@ Partial Friend NotInheritable Class MainViewModel
                 ' notice therefore appears only on the first attempt. Later selections do nothing
                 ' without any message.
                 If AppState.IsConfirmed.HasValue = False Then
-                    AppState.IsConfirmed = CType(Evdenex.DrawingLib.Controls.InkAnalysisInkCanvas.IsSupportInkAnalysis(), Boolean?)
+                    AppState.IsConfirmed = Evdenex.DrawingLib.Controls.InkAnalysisInkCanvas.IsSupportInkAnalysis()
                     If AppState.IsConfirmed.Value = False Then
                         MainController2.GetInstance().NotifyWithKind(UiHelpers.GetResourceString(StringDecoder.GetString(-2143496386)), String.Empty, 2)
                     End If
@@ -772,7 +772,7 @@ Partial Friend NotInheritable Class MainViewModel
                                                                                  If iRadioButton IsNot Nothing Then
                                                                                      ' The new entry is checked so the popup shows the
                                                                                      ' texture that was just applied.
-                                                                                     iRadioButton.IsChecked = CType(True, Boolean?)
+                                                                                     iRadioButton.IsChecked = True
 
                                                                                  End If
                                                                              End If
@@ -842,7 +842,7 @@ Partial Friend NotInheritable Class MainViewModel
                                                                            If Not tbtn Is Nothing Then
                                                                                Dim iRadioButton = AddStampItem(CType(tbtn.PopupContent, IList), fName)
                                                                                If iRadioButton IsNot Nothing Then
-                                                                                   iRadioButton.IsChecked = CType(True, Boolean?)
+                                                                                   iRadioButton.IsChecked = True
                                                                                End If
                                                                            End If
                                                                            ' The stamp command gets the GetCacheFile form of
