@@ -239,14 +239,13 @@ Partial Friend NotInheritable Class MainViewModel
         Get
             If _openRecentCommand Is Nothing Then
                 _openRecentCommand = New DelegateCommand(Of String)(Sub(value As String)
-                                                                        Dim _Value As String = value
                                                                         Try
                                                                             ' Enum.Parse is case-sensitive and also accepts
                                                                             ' numeric strings. Any name it rejects throws, the
                                                                             ' empty Catch swallows it, and the current tool
                                                                             ' stays unchanged.
-                                                                            Dim xx = CType([Enum].Parse(GetType(ToolType), _Value), ToolType)
-                                                                            SetDrawingTool(xx)
+                                                                            Dim tool = CType([Enum].Parse(GetType(ToolType), value), ToolType)
+                                                                            SetDrawingTool(tool)
 
                                                                         Catch ex As Exception
 
