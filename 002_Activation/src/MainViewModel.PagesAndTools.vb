@@ -667,9 +667,9 @@ Partial Friend NotInheritable Class MainViewModel
         Select Case AItem.Type
             Case BgType.SolidColor
                 ' ColorString must be readable by ColorConverter, or this line throws.
-                Dim abc As System.Windows.Media.Color = CType(ColorConverter.ConvertFromString(AItem.ColorString), System.Windows.Media.Color)
+                Dim fillColor As System.Windows.Media.Color = CType(ColorConverter.ConvertFromString(AItem.ColorString), System.Windows.Media.Color)
                 Dim rect = New Rectangle()
-                rect.Fill = New SolidColorBrush(abc)
+                rect.Fill = New SolidColorBrush(fillColor)
                 rect.Width = 48
                 rect.Height = 36
                 iBtn.Content = rect
