@@ -575,27 +575,27 @@ Partial Friend NotInheritable Class MainViewModel
             If _moreBackgroundCmd Is Nothing Then
                 _moreBackgroundCmd = New DelegateCommand(Of Object)(Sub(value)
                                                                         Dim tbtn = SplitButtonExtension.FindAncestor(CType(value, DependencyObject))
-                                                                        Dim DeafultBgColor As New PaperBackgroundPicker()
-                                                                        DeafultBgColor.InitialDirectory(AppState.SettingsFilePath)
+                                                                        Dim picker As New PaperBackgroundPicker()
+                                                                        picker.InitialDirectory(AppState.SettingsFilePath)
                                                                         ' The picker opens preset to the current page's
                                                                         ' background.
-                                                                        DeafultBgColor.ApplyBackground(_drawingBoard.DrawingPapers.CurrentPaper.BG)
+                                                                        picker.ApplyBackground(_drawingBoard.DrawingPapers.CurrentPaper.BG)
 
-                                                                        Dim _mdialog = MainController2.GetInstance().GetDialogManager().CreateCustomContentDialog(DeafultBgColor, UiHelpers.GetResourceString(StringDecoder.GetString(-2143494516)), DialogMode.OkCancel)
+                                                                        Dim _mdialog = MainController2.GetInstance().GetDialogManager().CreateCustomContentDialog(picker, UiHelpers.GetResourceString(StringDecoder.GetString(-2143494516)), DialogMode.OkCancel)
                                                                         _mdialog.OkText = UiHelpers.GetResourceString(StringDecoder.GetString(-2143489523))
                                                                         _mdialog.CancelText = UiHelpers.GetResourceString(StringDecoder.GetString(-2143493260))
                                                                         _mdialog.Ok = Sub()
                                                                                           ' A background is applied only when HasText starts
                                                                                           ' False and pushing the typed text to its binding
                                                                                           ' source turns it True.
-                                                                                          If DeafultBgColor.bsp.HasText = False Then
+                                                                                          If picker.bsp.HasText = False Then
                                                                                               '需要尝试将文本更新到数据源
-                                                                                              DeafultBgColor.bsp.UpdateBindingSource()
+                                                                                              picker.bsp.UpdateBindingSource()
 
-                                                                                              If DeafultBgColor.bsp.HasText = True Then
+                                                                                              If picker.bsp.HasText = True Then
                                                                                                   ' After the update, the picker's Tag must hold a
                                                                                                   ' PaperBackgroundLink.
-                                                                                                  Dim link As PaperBackgroundLink = CType(DeafultBgColor.bsp.Tag, PaperBackgroundLink)
+                                                                                                  Dim link As PaperBackgroundLink = CType(picker.bsp.Tag, PaperBackgroundLink)
                                                                                                   Dim _Bg = link.PaperBackground
                                                                                                   SetCustomBackgroundCommand.Execute(_Bg)
                                                                                                   AddBackgroundItem(CType(tbtn.PopupContent, IList), _Bg)
