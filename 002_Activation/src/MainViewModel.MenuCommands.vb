@@ -36,12 +36,11 @@ Partial Friend NotInheritable Class MainViewModel
 
             Dim fileName As String = String.Empty
             Dim dlg As New Microsoft.Win32.OpenFileDialog()
-            Dim tblistIndex As Integer = Param '选择菜单
             Dim result As Boolean? '对话框结果
 
             ' Param 0 to 3 picks the filter. Any other value leaves Filter unset, and
             ' OpenFileDialog then lists every file with no type choice.
-            Select Case tblistIndex
+            Select Case Param
                 Case 0
                     dlg.Filter = "All Supported Files(*.cbf;*.jpg;*.jpeg;*.png;*.bmp;*.gif;*.mp3;*.wav;*.wma;*.mp4;*.mov;*.wmv;*.avi;*.ctt)|*.cbf;*.jpg;*.jpeg;*.png;*.bmp;*.gif;*.mp3;*.wav;*.wma;*.mp4;*.mov;*.wmv;*.avi;*.ctt|Pic file(*.jpg;*.jpeg;*.png;*.bmp;*.gif)|*.jpg;*.jpeg;*.png;*.bmp;*.gif|Audio file(*.mp3;*.wav;*.wma)|*.mp3;*.wav;*.wma|Video file(*.mp4;*.mov;*.wmv;*.avi)|*.mp4;*.mov;*.wmv;*.avi"
                 Case 1
