@@ -256,10 +256,10 @@ Partial Friend NotInheritable Class MainViewModel
         dialog.Show()
     End Sub
 
-    Private Sub SetDocumentSaved(flag As Boolean)
+    Private Sub SetDocumentSaved(saved As Boolean)
         ' Does nothing while no drawing host exists.
         If Not _drawingHost Is Nothing Then
-            _drawingHost.SetPapersSavedState(IIf(flag, AppContext.PapersSavedState.Save, AppContext.PapersSavedState.UnSave))
+            _drawingHost.SetPapersSavedState(IIf(saved, AppContext.PapersSavedState.Save, AppContext.PapersSavedState.UnSave))
         End If
     End Sub
 
