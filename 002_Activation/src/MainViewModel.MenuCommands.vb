@@ -331,7 +331,7 @@ Partial Friend NotInheritable Class MainViewModel
                             ' worker thread starts.
                             DispatcherHelper.DoEvents()
 
-                            Dim btn_finish_Click As Func(Of Boolean) = Function()
+                            Dim closeBothDialogs As Func(Of Boolean) = Function()
                                                                            Technewlogic.WpfDialogManagement.WaitDialog.Current.Close()
                                                                            dialog.Close()
                                                                            Return True
@@ -375,7 +375,7 @@ Partial Friend NotInheritable Class MainViewModel
 
                                                                   ' The dialogs belong to the UI thread, so they are
                                                                   ' closed through the main window's dispatcher.
-                                                                  MainController2.GetInstance().GetMainWindow().Dispatcher.Invoke(btn_finish_Click)
+                                                                  MainController2.GetInstance().GetMainWindow().Dispatcher.Invoke(closeBothDialogs)
                                                               End Sub)
 
                             ' A background thread does not keep the process alive if the app exits
