@@ -223,14 +223,6 @@ Partial Friend NotInheritable Class MainViewModel
         Return Not AppState.IsLoaded AndAlso Not _isSaving
     End Function
 
-    Private Sub ReloadPageView()
-        Me.RaiseCommandsCanExecuteChanged()
-    End Sub
-
-    Private Sub ReloadPageViewOnLoad()
-        Me.RaiseCommandsCanExecuteChanged()
-    End Sub
-
 
     <Serializable>
     Friend NotInheritable Class CachedDelegates
