@@ -540,18 +540,17 @@ Partial Friend NotInheritable Class MainViewModel
                 _applyBackgroundCommand = New DelegateCommand(Of PaperBackground)(Sub(bg As PaperBackground)
 
                                                                                       Try
-                                                                                          Dim Back = bg
                                                                                           ' A user-defined image background is always
                                                                                           ' re-pointed to the current SessionId, whatever
                                                                                           ' string it arrived with.
-                                                                                          If Back.Type = BgType.UserDefinedImage Then
-                                                                                              Back.ImageURIString = AppState.SessionId
+                                                                                          If bg.Type = BgType.UserDefinedImage Then
+                                                                                              bg.ImageURIString = AppState.SessionId
                                                                                           End If
 
                                                                                           ' The order matters here. The page background is set
                                                                                           ' first, then the color set is refreshed and the
                                                                                           ' background mode is applied for the new background.
-                                                                                          _drawingBoard.DrawingPapers.CurrentPaper.BG = Back
+                                                                                          _drawingBoard.DrawingPapers.CurrentPaper.BG = bg
 
                                                                                           RefreshColorSet()
                                                                                           MainController2.GetInstance().ApplyBackgroundMode()
