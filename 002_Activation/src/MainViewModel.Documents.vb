@@ -223,14 +223,6 @@ Partial Friend NotInheritable Class MainViewModel
         Return Not AppState.IsSlideshowLoaded AndAlso Not _isSaving
     End Function
 
-    Private Sub ReloadPageView()
-        Me.RaiseCommandsCanExecuteChanged()
-    End Sub
-
-    Private Sub ReloadPageViewOnLoad()
-        Me.RaiseCommandsCanExecuteChanged()
-    End Sub
-
 
     <Serializable>
     Friend NotInheritable Class CachedDelegates
@@ -281,7 +273,7 @@ Partial Friend NotInheritable Class MainViewModel
             End If
         End Sub
 
-        Friend Sub SelectPagesAndRefresh()
+        Friend Sub RemovePagesAndRefresh()
             ' The selected papers are removed first. The command refresh then runs on a task that
             ' is not awaited.
             Owner.RemovePapers(SelectedIndexes.ToArray(), True)
@@ -323,7 +315,7 @@ Partial Friend NotInheritable Class MainViewModel
     Friend NotInheritable Class ProgressWorker
         Public ProgressSignal As AutoResetEvent
         Public ProgressDialog As IProgressDialog
-        Public OpenState As OpenFileState2
+        Public OpenState As ImportDialogState
         Public Callback As Callback
 
         ''' <summary>
@@ -532,11 +524,11 @@ Partial Friend NotInheritable Class MainViewModel
     End Class
 
     Friend NotInheritable Class OpenFileState
-        Public SavePath As String
+        Public FilePath As String
         Public OnComplete As Action
         Public Owner As MainViewModel
 
-        Friend Sub SaveAsPackage()
+        Friend Sub OpenPackage()
             ' The previous working folder is remembered so it can be restored when opening fails
             ' and deleted when it succeeds.
             Dim previousPath As String = Owner._drawingBoard.LanuchPath
@@ -544,8 +536,8 @@ Partial Friend NotInheritable Class MainViewModel
                 Owner._drawingBoard.CurrentTool = ToolType.Select
                 Owner._drawingBoard.LanuchPath = Path.Combine(AppSettings.Current.AutoSave_WorkingBasePath, Guid.NewGuid().ToString())
                 AppState.IsCapturing = True
-                If Owner._drawingBoard.FileOpenPackage(SavePath, True) Then
-                    Owner.FileName = SavePath
+                If Owner._drawingBoard.FileOpenPackage(FilePath, True) Then
+                    Owner.FileName = FilePath
                     Try
                         ' In VB a Nothing string compares equal to String.Empty, so a missing
                         ' previous path skips the delete.
@@ -569,13 +561,13 @@ Partial Friend NotInheritable Class MainViewModel
             Finally
                 ' This block runs after success and failure alike. It clears IsCapturing, goes to
                 ' the first paper, rebinds it, and starts a 500 ms one-shot refresh.
-                Dim timerHandler As New AutoSaveTimerHandler()
-                timerHandler.SaveAs = Me
+                Dim timerHandler As New RefreshTimerHandler()
+                timerHandler.OpenState = Me
                 AppState.IsCapturing = False
                 Owner._drawingBoard.DrawingPapers.GoFirst()
                 Owner.BindCurrentPaper()
                 Dim timer As New DispatcherTimer()
-                timerHandler.TickHandler = New EventHandler(AddressOf timerHandler.OnAutoSaveTick)
+                timerHandler.TickHandler = New EventHandler(AddressOf timerHandler.OnRefreshTick)
                 timer.Interval = TimeSpan.FromMilliseconds(500)
                 AddHandler timer.Tick, timerHandler.TickHandler
                 timer.Start()
@@ -583,11 +575,11 @@ Partial Friend NotInheritable Class MainViewModel
         End Sub
     End Class
 
-    Friend NotInheritable Class OpenFileState2
+    Friend NotInheritable Class ImportDialogState
         Public OpenDialog As Microsoft.Win32.OpenFileDialog
         Public Owner As MainViewModel
 
-        Public Sub New(ByVal other As OpenFileState2)
+        Public Sub New(ByVal other As ImportDialogState)
             If other IsNot Nothing Then
                 OpenDialog = other.OpenDialog
             End If
@@ -633,31 +625,31 @@ Partial Friend NotInheritable Class MainViewModel
         End Sub
     End Class
 
-    Friend NotInheritable Class AutoSaveTimerHandler
+    Friend NotInheritable Class RefreshTimerHandler
         Public TickHandler As EventHandler
-        Public SaveAs As OpenFileState
+        Public OpenState As OpenFileState
 
-        Friend Sub OnAutoSaveTick(ByVal sender As Object, ByVal e As EventArgs)
+        Friend Sub OnRefreshTick(ByVal sender As Object, ByVal e As EventArgs)
             Dim timer As DispatcherTimer = DirectCast(sender, DispatcherTimer)
             ' The timer is stopped and unhooked before any other work, so the handler runs only
             ' once even if the refresh throws.
             timer.Stop()
             RemoveHandler timer.Tick, TickHandler
             Try
-                SaveAs.Owner.RaiseCommandsCanExecuteChanged()
+                OpenState.Owner.RaiseCommandsCanExecuteChanged()
                 Application.Current.MainWindow.Focus()
             Catch
             End Try
         End Sub
     End Class
 
-    Friend NotInheritable Class LoadPageWorker
-        Public PagePath As String
+    Friend NotInheritable Class SaveAsWorker
+        Public SavePath As String
         Public Owner As MainViewModel
 
-        Friend Sub TryLoadPage()
+        Friend Sub TrySave()
             ' The notification appears only when SaveByExtension returns True.
-            If Owner.SaveByExtension(PagePath) Then
+            If Owner.SaveByExtension(SavePath) Then
                 MainController2.GetInstance().NotifyWithKind(UiHelpers.GetResourceString(StringDecoder.GetString(-2143494132)), String.Empty, 3)
             End If
         End Sub

@@ -36,12 +36,11 @@ Partial Friend NotInheritable Class MainViewModel
 
             Dim fileName As String = String.Empty
             Dim dlg As New Microsoft.Win32.OpenFileDialog()
-            Dim tblistIndex As Integer = Param '选择菜单
             Dim result As Boolean? '对话框结果
 
             ' Param 0 to 3 picks the filter. Any other value leaves Filter unset, and
             ' OpenFileDialog then lists every file with no type choice.
-            Select Case tblistIndex
+            Select Case Param
                 Case 0
                     dlg.Filter = "All Supported Files(*.cbf;*.jpg;*.jpeg;*.png;*.bmp;*.gif;*.mp3;*.wav;*.wma;*.mp4;*.mov;*.wmv;*.avi;*.ctt)|*.cbf;*.jpg;*.jpeg;*.png;*.bmp;*.gif;*.mp3;*.wav;*.wma;*.mp4;*.mov;*.wmv;*.avi;*.ctt|Pic file(*.jpg;*.jpeg;*.png;*.bmp;*.gif)|*.jpg;*.jpeg;*.png;*.bmp;*.gif|Audio file(*.mp3;*.wav;*.wma)|*.mp3;*.wav;*.wma|Video file(*.mp4;*.mov;*.wmv;*.avi)|*.mp4;*.mov;*.wmv;*.avi"
                 Case 1
@@ -54,7 +53,7 @@ Partial Friend NotInheritable Class MainViewModel
 
             dlg.RestoreDirectory = True
             ' Owning the dialog by the main window keeps it modal to that window.
-            result = dlg.ShowDialog(CType(MainController2.GetInstance().GetMainWindow(), Window))
+            result = dlg.ShowDialog(MainController2.GetInstance().GetMainWindow())
 
             ' ShowDialog returns a Boolean?. Comparing Nothing with True gives Nothing, which If
             ' treats as False, so only a confirmed choice inserts.
@@ -215,7 +214,7 @@ Partial Friend NotInheritable Class MainViewModel
         End Try
     End Sub
 
-    Private Sub RequestExit()
+    Private Sub StartUpdaterAndExit()
         Dim checker As New UpdateChecker()
         ' Exit only proceeds when the check returns True. The flagged call runs before Exit.
         If checker.CanUpdate() Then
@@ -257,10 +256,10 @@ Partial Friend NotInheritable Class MainViewModel
         dialog.Show()
     End Sub
 
-    Private Sub SetDocumentSaved(flag As Boolean)
+    Private Sub SetDocumentSaved(saved As Boolean)
         ' Does nothing while no drawing host exists.
         If Not _drawingHost Is Nothing Then
-            _drawingHost.SetPapersSavedState(IIf(flag, AppContext.PapersSavedState.Save, AppContext.PapersSavedState.UnSave))
+            _drawingHost.SetPapersSavedState(IIf(saved, AppContext.PapersSavedState.Save, AppContext.PapersSavedState.UnSave))
         End If
     End Sub
 
@@ -318,7 +317,7 @@ Partial Friend NotInheritable Class MainViewModel
                         dlg.InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Desktop)
                         dlg.Multiselect = True
 
-                        If dlg.ShowDialog(CType(MainController2.GetInstance().GetMainWindow(), Window)).GetValueOrDefault() Then
+                        If dlg.ShowDialog(MainController2.GetInstance().GetMainWindow()).GetValueOrDefault() Then
                             Dim fileImportWindow As FileImportWindow = New FileImportWindow()
                             Dim mark As New System.Threading.AutoResetEvent(False)
                             Dim dialog = MainController2.GetInstance().GetDialogManager().CreateProgressDialog(UiHelpers.GetResourceString("Importing"), DialogMode.None)
@@ -332,7 +331,7 @@ Partial Friend NotInheritable Class MainViewModel
                             ' worker thread starts.
                             DispatcherHelper.DoEvents()
 
-                            Dim btn_finish_Click As Func(Of Boolean) = Function()
+                            Dim closeBothDialogs As Func(Of Boolean) = Function()
                                                                            Technewlogic.WpfDialogManagement.WaitDialog.Current.Close()
                                                                            dialog.Close()
                                                                            Return True
@@ -376,7 +375,7 @@ Partial Friend NotInheritable Class MainViewModel
 
                                                                   ' The dialogs belong to the UI thread, so they are
                                                                   ' closed through the main window's dispatcher.
-                                                                  CType(MainController2.GetInstance().GetMainWindow(), Window).Dispatcher.Invoke(btn_finish_Click)
+                                                                  MainController2.GetInstance().GetMainWindow().Dispatcher.Invoke(closeBothDialogs)
                                                               End Sub)
 
                             ' A background thread does not keep the process alive if the app exits

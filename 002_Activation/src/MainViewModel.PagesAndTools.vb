@@ -239,14 +239,13 @@ Partial Friend NotInheritable Class MainViewModel
         Get
             If _openRecentCommand Is Nothing Then
                 _openRecentCommand = New DelegateCommand(Of String)(Sub(value As String)
-                                                                        Dim _Value As String = value
                                                                         Try
                                                                             ' Enum.Parse is case-sensitive and also accepts
                                                                             ' numeric strings. Any name it rejects throws, the
                                                                             ' empty Catch swallows it, and the current tool
                                                                             ' stays unchanged.
-                                                                            Dim xx = CType([Enum].Parse(GetType(ToolType), _Value), ToolType)
-                                                                            SetDrawingTool(xx)
+                                                                            Dim tool = CType([Enum].Parse(GetType(ToolType), value), ToolType)
+                                                                            SetDrawingTool(tool)
 
                                                                         Catch ex As Exception
 
@@ -386,7 +385,7 @@ Partial Friend NotInheritable Class MainViewModel
                 ' notice therefore appears only on the first attempt. Later selections do nothing
                 ' without any message.
                 If AppState.IsInkAnalysisSupported.HasValue = False Then
-                    AppState.IsInkAnalysisSupported = CType(Evdenex.DrawingLib.Controls.InkAnalysisInkCanvas.IsSupportInkAnalysis(), Boolean?)
+                    AppState.IsInkAnalysisSupported = Evdenex.DrawingLib.Controls.InkAnalysisInkCanvas.IsSupportInkAnalysis()
                     If AppState.IsInkAnalysisSupported.Value = False Then
                         MainController2.GetInstance().NotifyWithKind(UiHelpers.GetResourceString(StringDecoder.GetString(-2143496386)), String.Empty, 2)
                     End If
@@ -541,18 +540,17 @@ Partial Friend NotInheritable Class MainViewModel
                 _applyBackgroundCommand = New DelegateCommand(Of PaperBackground)(Sub(bg As PaperBackground)
 
                                                                                       Try
-                                                                                          Dim Back = bg
                                                                                           ' A user-defined image background is always
                                                                                           ' re-pointed to the current ScreenCaptureFile, whatever
                                                                                           ' string it arrived with.
-                                                                                          If Back.Type = BgType.UserDefinedImage Then
-                                                                                              Back.ImageURIString = AppState.ScreenCaptureFile
+                                                                                          If bg.Type = BgType.UserDefinedImage Then
+                                                                                              bg.ImageURIString = AppState.ScreenCaptureFile
                                                                                           End If
 
                                                                                           ' The order matters here. The page background is set
                                                                                           ' first, then the color set is refreshed and the
                                                                                           ' background mode is applied for the new background.
-                                                                                          _drawingBoard.DrawingPapers.CurrentPaper.BG = Back
+                                                                                          _drawingBoard.DrawingPapers.CurrentPaper.BG = bg
 
                                                                                           RefreshColorSet()
                                                                                           MainController2.GetInstance().ApplyBackgroundMode()
@@ -576,27 +574,27 @@ Partial Friend NotInheritable Class MainViewModel
             If _moreBackgroundCmd Is Nothing Then
                 _moreBackgroundCmd = New DelegateCommand(Of Object)(Sub(value)
                                                                         Dim tbtn = SplitButtonExtension.FindAncestor(CType(value, DependencyObject))
-                                                                        Dim DeafultBgColor As New PaperBackgroundPicker()
-                                                                        DeafultBgColor.InitialDirectory(AppState.MaterialLibraryFolderPath)
+                                                                        Dim picker As New PaperBackgroundPicker()
+                                                                        picker.InitialDirectory(AppState.MaterialLibraryFolderPath)
                                                                         ' The picker opens preset to the current page's
                                                                         ' background.
-                                                                        DeafultBgColor.ApplyBackground(_drawingBoard.DrawingPapers.CurrentPaper.BG)
+                                                                        picker.ApplyBackground(_drawingBoard.DrawingPapers.CurrentPaper.BG)
 
-                                                                        Dim _mdialog = MainController2.GetInstance().GetDialogManager().CreateCustomContentDialog(DeafultBgColor, UiHelpers.GetResourceString(StringDecoder.GetString(-2143494516)), DialogMode.OkCancel)
+                                                                        Dim _mdialog = MainController2.GetInstance().GetDialogManager().CreateCustomContentDialog(picker, UiHelpers.GetResourceString(StringDecoder.GetString(-2143494516)), DialogMode.OkCancel)
                                                                         _mdialog.OkText = UiHelpers.GetResourceString(StringDecoder.GetString(-2143489523))
                                                                         _mdialog.CancelText = UiHelpers.GetResourceString(StringDecoder.GetString(-2143493260))
                                                                         _mdialog.Ok = Sub()
                                                                                           ' A background is applied only when HasText starts
                                                                                           ' False and pushing the typed text to its binding
                                                                                           ' source turns it True.
-                                                                                          If DeafultBgColor.bsp.HasText = False Then
+                                                                                          If picker.bsp.HasText = False Then
                                                                                               '需要尝试将文本更新到数据源
-                                                                                              DeafultBgColor.bsp.UpdateBindingSource()
+                                                                                              picker.bsp.UpdateBindingSource()
 
-                                                                                              If DeafultBgColor.bsp.HasText = True Then
+                                                                                              If picker.bsp.HasText = True Then
                                                                                                   ' After the update, the picker's Tag must hold a
                                                                                                   ' PaperBackgroundLink.
-                                                                                                  Dim link As PaperBackgroundLink = CType(DeafultBgColor.bsp.Tag, PaperBackgroundLink)
+                                                                                                  Dim link As PaperBackgroundLink = CType(picker.bsp.Tag, PaperBackgroundLink)
                                                                                                   Dim _Bg = link.PaperBackground
                                                                                                   SetCustomBackgroundCommand.Execute(_Bg)
                                                                                                   AddBackgroundItem(CType(tbtn.PopupContent, IList), _Bg)
@@ -668,9 +666,9 @@ Partial Friend NotInheritable Class MainViewModel
         Select Case AItem.Type
             Case BgType.SolidColor
                 ' ColorString must be readable by ColorConverter, or this line throws.
-                Dim abc As System.Windows.Media.Color = CType(ColorConverter.ConvertFromString(AItem.ColorString), System.Windows.Media.Color)
+                Dim fillColor As System.Windows.Media.Color = CType(ColorConverter.ConvertFromString(AItem.ColorString), System.Windows.Media.Color)
                 Dim rect = New Rectangle()
-                rect.Fill = New SolidColorBrush(abc)
+                rect.Fill = New SolidColorBrush(fillColor)
                 rect.Width = 48
                 rect.Height = 36
                 iBtn.Content = rect
@@ -772,7 +770,7 @@ Partial Friend NotInheritable Class MainViewModel
                                                                                  If iRadioButton IsNot Nothing Then
                                                                                      ' The new entry is checked so the popup shows the
                                                                                      ' texture that was just applied.
-                                                                                     iRadioButton.IsChecked = CType(True, Boolean?)
+                                                                                     iRadioButton.IsChecked = True
 
                                                                                  End If
                                                                              End If
@@ -842,7 +840,7 @@ Partial Friend NotInheritable Class MainViewModel
                                                                            If Not tbtn Is Nothing Then
                                                                                Dim iRadioButton = AddStampItem(CType(tbtn.PopupContent, IList), fName)
                                                                                If iRadioButton IsNot Nothing Then
-                                                                                   iRadioButton.IsChecked = CType(True, Boolean?)
+                                                                                   iRadioButton.IsChecked = True
                                                                                End If
                                                                            End If
                                                                            ' The stamp command gets the GetCacheFile form of
