@@ -102,8 +102,8 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property UtilityDualScreenSlideshowCommand As ICommand
         Get
-            If _textToolCommand Is Nothing Then
-                _textToolCommand = New DelegateCommand(
+            If _dualScreenSlideshowCommand Is Nothing Then
+                _dualScreenSlideshowCommand = New DelegateCommand(
                     Sub()
                         RunWithDualScreenCheck(
                             Sub()
@@ -129,14 +129,14 @@ Partial Friend NotInheritable Class MainViewModel
                     Function() If(Evdenex.Ex.WpfScreen.AllScreens().Count() < 2, False, Not AppState.IsSlideshowLoaded)
                     )
             End If
-            Return _textToolCommand
+            Return _dualScreenSlideshowCommand
         End Get
     End Property
 
     Public ReadOnly Property HomeworkPublishSettingCommand As ICommand
         Get
-            If _shapeToolCommand Is Nothing Then
-                _shapeToolCommand = New DelegateCommand(
+            If _homeworkPublishSettingCommand Is Nothing Then
+                _homeworkPublishSettingCommand = New DelegateCommand(
                 Sub()
                     Evdenex.Extend.HomeworkPublisher.Controller.Instance _
                         .ShowSettingsDialog(System.Windows.Application.Current.MainWindow)
@@ -145,7 +145,7 @@ Partial Friend NotInheritable Class MainViewModel
                     RecheckHomeworkConfig()
                 End Sub)
             End If
-            Return _shapeToolCommand
+            Return _homeworkPublishSettingCommand
         End Get
     End Property
 
@@ -194,25 +194,25 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property UpdateCheckCommand As ICommand
         Get
-            If _panToolCommand Is Nothing Then
-                _panToolCommand = New DelegateCommand(
+            If _updateCheckCommand Is Nothing Then
+                _updateCheckCommand = New DelegateCommand(
                 Sub()
                     StartUpdaterAndExit()
                 End Sub)
             End If
-            Return _panToolCommand
+            Return _updateCheckCommand
         End Get
     End Property
 
     Public ReadOnly Property UpdateDownloadCenterCommand As ICommand
         Get
-            If _laserPointerCommand Is Nothing Then
-                _laserPointerCommand = New DelegateCommand(
+            If _downloadCenterCommand Is Nothing Then
+                _downloadCenterCommand = New DelegateCommand(
                 Sub()
                     ApplyStartupPage()
                 End Sub)
             End If
-            Return _laserPointerCommand
+            Return _downloadCenterCommand
         End Get
     End Property
 

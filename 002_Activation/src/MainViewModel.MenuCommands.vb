@@ -268,9 +268,8 @@ Partial Friend NotInheritable Class MainViewModel
     Public ReadOnly Property FileNewCommand() As ICommand
         Get
             ' Each command is created once, on first read, and the same instance is returned
-            ' afterwards. The backing field names do not follow the property names, so each field
-            ' must stay tied to exactly one property. Otherwise two menu items would share one
-            ' command.
+            ' afterwards. Each backing field must stay tied to exactly one property. Otherwise two
+            ' menu items would share one command.
             If _newFileCommand Is Nothing Then _newFileCommand = New DelegateCommand(AddressOf NewFile)
             Return _newFileCommand
         End Get
@@ -534,8 +533,8 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property EditClearCommand() As ICommand
         Get
-            If _insertShapeCommand Is Nothing Then
-                _insertShapeCommand = New DelegateCommand(
+            If _clearCommand Is Nothing Then
+                _clearCommand = New DelegateCommand(
                     Sub()
                         _drawingBoard.Clear()
 
@@ -552,7 +551,7 @@ Partial Friend NotInheritable Class MainViewModel
                     End Sub,
                     Function() True)
             End If
-            Return _insertShapeCommand
+            Return _clearCommand
         End Get
     End Property
 
@@ -594,28 +593,28 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property EditMirrorLeftCommand() As ICommand
         Get
-            If _hideCommand Is Nothing Then _hideCommand = New DelegateCommand(
+            If _mirrorLeftCommand Is Nothing Then _mirrorLeftCommand = New DelegateCommand(
                                               Sub() _drawingBoard.Mirror(MirrorDirection.Left),
                                               Function() _drawingBoard.CanMirror)
-            Return _hideCommand
+            Return _mirrorLeftCommand
         End Get
     End Property
 
     Public ReadOnly Property EditMirrorRightCommand() As ICommand
         Get
-            If _showCommand Is Nothing Then _showCommand = New DelegateCommand(
+            If _mirrorRightCommand Is Nothing Then _mirrorRightCommand = New DelegateCommand(
                                               Sub() _drawingBoard.Mirror(MirrorDirection.Right),
                                               Function() _drawingBoard.CanMirror)
-            Return _showCommand
+            Return _mirrorRightCommand
         End Get
     End Property
 
     Public ReadOnly Property EditMirrorAboveCommand() As ICommand
         Get
-            If _duplicateCommand Is Nothing Then _duplicateCommand = New DelegateCommand(
+            If _mirrorAboveCommand Is Nothing Then _mirrorAboveCommand = New DelegateCommand(
                                               Sub() _drawingBoard.Mirror(MirrorDirection.Top),
                                               Function() _drawingBoard.CanMirror)
-            Return _duplicateCommand
+            Return _mirrorAboveCommand
         End Get
     End Property
 
@@ -686,85 +685,85 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property EditRenderNormalCommand() As ICommand
         Get
-            If _pageMoveUpCommand Is Nothing Then _pageMoveUpCommand = New DelegateCommand(
+            If _renderNormalCommand Is Nothing Then _renderNormalCommand = New DelegateCommand(
                                               Sub() _drawingBoard.EditRender(ElementShowKind.Normal),
                                               Function() _drawingBoard.CanRenderNormal)
-            Return _pageMoveUpCommand
+            Return _renderNormalCommand
         End Get
     End Property
 
     Public ReadOnly Property EditRenderAsIconCommand() As ICommand
         Get
-            If _pageMoveDownCommand Is Nothing Then _pageMoveDownCommand = New DelegateCommand(
+            If _renderAsIconCommand Is Nothing Then _renderAsIconCommand = New DelegateCommand(
                                               Sub() _drawingBoard.EditRender(ElementShowKind.Icon),
                                               Function() _drawingBoard.CanRenderAsIcon)
-            Return _pageMoveDownCommand
+            Return _renderAsIconCommand
         End Get
     End Property
 
     Public ReadOnly Property EditRenderHiddenCommand() As ICommand
         Get
-            If _pageDuplicateCommand Is Nothing Then _pageDuplicateCommand = New DelegateCommand(
+            If _renderHiddenCommand Is Nothing Then _renderHiddenCommand = New DelegateCommand(
                                               Sub() _drawingBoard.EditRender(ElementShowKind.Hidden),
                                               Function() _drawingBoard.CanRenderHidden)
-            Return _pageDuplicateCommand
+            Return _renderHiddenCommand
         End Get
     End Property
 
     Public ReadOnly Property EditLinkedSoundCommand() As ICommand
         Get
-            If _pageRotateCommand Is Nothing Then
-                _pageRotateCommand = New DelegateCommand(
+            If _linkedSoundCommand Is Nothing Then
+                _linkedSoundCommand = New DelegateCommand(
                     Sub()
                     End Sub,
                     Function() If(_drawingBoard.DrawingPapers.CurrentPaper Is Nothing, False, _drawingBoard.DrawingPapers.CurrentPaper.CountSelections = 1))
             End If
-            Return _pageRotateCommand
+            Return _linkedSoundCommand
         End Get
     End Property
 
     Public ReadOnly Property EditLinkedHyperLinkCommand() As ICommand
         Get
-            If _fontBoldCommand Is Nothing Then
-                _fontBoldCommand = New DelegateCommand(
+            If _linkedHyperLinkCommand Is Nothing Then
+                _linkedHyperLinkCommand = New DelegateCommand(
                     Sub()
                     End Sub,
                     Function() If(_drawingBoard.DrawingPapers.CurrentPaper Is Nothing, False, _drawingBoard.DrawingPapers.CurrentPaper.CountSelections = 1))
             End If
-            Return _fontBoldCommand
+            Return _linkedHyperLinkCommand
         End Get
     End Property
 
     Public ReadOnly Property EditPlaybackNORefCommand() As ICommand
         Get
-            If _fontItalicCommand Is Nothing Then
-                _fontItalicCommand = New DelegateCommand(
+            If _playbackNoRefCommand Is Nothing Then
+                _playbackNoRefCommand = New DelegateCommand(
                     Sub()
                     End Sub)
             End If
-            Return _fontItalicCommand
+            Return _playbackNoRefCommand
         End Get
     End Property
 
     Public ReadOnly Property EditPlaybackWithRefCommand() As ICommand
         Get
-            If _fontUnderlineCommand Is Nothing Then
-                _fontUnderlineCommand = New DelegateCommand(
+            If _playbackWithRefCommand Is Nothing Then
+                _playbackWithRefCommand = New DelegateCommand(
                     Sub()
                     End Sub)
             End If
-            Return _fontUnderlineCommand
+            Return _playbackWithRefCommand
         End Get
     End Property
 
     Public ReadOnly Property EditPlaybackPageCommand() As ICommand
         Get
-            If _fontSizeUpCommand Is Nothing Then
-                _fontSizeUpCommand = New DelegateCommand(
+            If _playbackPageCommand Is Nothing Then
+                _playbackPageCommand = New DelegateCommand(
                     Sub()
                     End Sub)
             End If
-            Return _fontSizeUpCommand
+            Return _playbackPageCommand
         End Get
     End Property
 
@@ -786,19 +785,19 @@ Partial Friend NotInheritable Class MainViewModel
         Get
             ' Param 0 uses the widest filter, which also offers .cbf and .ctt files. Insert then
             ' routes those by kind and extension.
-            If _fontSizeDownCommand Is Nothing Then _fontSizeDownCommand = New DelegateCommand(Sub() OpenFileForInsert(0))
-            Return _fontSizeDownCommand
+            If _insertCommand Is Nothing Then _insertCommand = New DelegateCommand(Sub() OpenFileForInsert(0))
+            Return _insertCommand
         End Get
     End Property
 
     Public ReadOnly Property InsertElementCommand() As ICommand
         Get
-            If _colorPickCommand Is Nothing Then
-                _colorPickCommand = New DelegateCommand(
+            If _insertElementCommand Is Nothing Then
+                _insertElementCommand = New DelegateCommand(
                     Sub()
                     End Sub)
             End If
-            Return _colorPickCommand
+            Return _insertElementCommand
         End Get
     End Property
 
@@ -811,15 +810,15 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property InsertAudioCommand() As ICommand
         Get
-            If _eraserCommand Is Nothing Then _eraserCommand = New DelegateCommand(Sub() OpenFileForInsert(2))
-            Return _eraserCommand
+            If _insertAudioCommand Is Nothing Then _insertAudioCommand = New DelegateCommand(Sub() OpenFileForInsert(2))
+            Return _insertAudioCommand
         End Get
     End Property
 
     Public ReadOnly Property InsertVideoCommand() As ICommand
         Get
-            If _penCommand Is Nothing Then _penCommand = New DelegateCommand(Sub() OpenFileForInsert(3))
-            Return _penCommand
+            If _insertVideoCommand Is Nothing Then _insertVideoCommand = New DelegateCommand(Sub() OpenFileForInsert(3))
+            Return _insertVideoCommand
         End Get
     End Property
 

@@ -237,8 +237,8 @@ Partial Friend NotInheritable Class MainViewModel
 #Region "切换当前画笔类型"
     Public ReadOnly Property SetCurrentToolCommand As ICommand
         Get
-            If _openRecentCommand Is Nothing Then
-                _openRecentCommand = New DelegateCommand(Of String)(Sub(value As String)
+            If _setCurrentToolCommand Is Nothing Then
+                _setCurrentToolCommand = New DelegateCommand(Of String)(Sub(value As String)
                                                                         Try
                                                                             ' Enum.Parse is case-sensitive and also accepts
                                                                             ' numeric strings. Any name it rejects throws, the
@@ -254,7 +254,7 @@ Partial Friend NotInheritable Class MainViewModel
                                                                     End Sub)
 
             End If
-            Return _openRecentCommand
+            Return _setCurrentToolCommand
         End Get
     End Property
 
@@ -444,24 +444,24 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property Zoom100Command As ICommand
         Get
-            If _emailCommand Is Nothing Then
-                _emailCommand = New DelegateCommand(Sub()
+            If _zoom100Command Is Nothing Then
+                _zoom100Command = New DelegateCommand(Sub()
                                                         _drawingBoard.DrawingPapers.CurrentPaper.Zoom100()
                                                     End Sub)
             End If
-            Return _emailCommand
+            Return _zoom100Command
         End Get
     End Property
 
 
     Public ReadOnly Property ZoomToFillCommand As ICommand
         Get
-            If _publishCommand Is Nothing Then
-                _publishCommand = New DelegateCommand(Sub()
+            If _zoomToFillCommand Is Nothing Then
+                _zoomToFillCommand = New DelegateCommand(Sub()
                                                           _drawingBoard.DrawingPapers.CurrentPaper.ZoomToFill()
                                                       End Sub)
             End If
-            Return _publishCommand
+            Return _zoomToFillCommand
         End Get
     End Property
 
@@ -702,8 +702,8 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property SetTextureBrushCommand As ICommand
         Get
-            If _renameCommand Is Nothing Then
-                _renameCommand = New DelegateCommand(Of String)(Sub(textureUri As String)
+            If _setTextureBrushCommand Is Nothing Then
+                _setTextureBrushCommand = New DelegateCommand(Of String)(Sub(textureUri As String)
                                                                     '设置默认的画刷纹理
                                                                     If Not File.Exists(textureUri) Then
                                                                         MainController2.GetInstance().ShowMessage(UiHelpers.GetResourceString(StringDecoder.GetString(-2143494476)), String.Empty)
@@ -715,7 +715,7 @@ Partial Friend NotInheritable Class MainViewModel
                                                                     End If
                                                                 End Sub)
             End If
-            Return _renameCommand
+            Return _setTextureBrushCommand
         End Get
     End Property
 
@@ -803,8 +803,8 @@ Partial Friend NotInheritable Class MainViewModel
 
     Public ReadOnly Property SetStampCommand As ICommand
         Get
-            If _searchCommand Is Nothing Then
-                _searchCommand = New DelegateCommand(Of String)(Sub(StampUri As String)
+            If _setStampCommand Is Nothing Then
+                _setStampCommand = New DelegateCommand(Of String)(Sub(StampUri As String)
                                                                     If Not File.Exists(StampUri) Then
                                                                         MainController2.GetInstance().ShowMessage(UiHelpers.GetResourceString(StringDecoder.GetString(-2143494476)), String.Empty)
                                                                     Else
@@ -814,7 +814,7 @@ Partial Friend NotInheritable Class MainViewModel
                                                                     End If
                                                                 End Sub)
             End If
-            Return _searchCommand
+            Return _setStampCommand
         End Get
     End Property
 

@@ -31,7 +31,7 @@ Partial Friend NotInheritable Class MainViewModel
     Private _revSelectedCommand As DelegateCommand
     Private _unSelectedCommand As DelegateCommand
     Private _deleteCommand As DelegateCommand
-    Private _insertShapeCommand As DelegateCommand
+    Private _clearCommand As DelegateCommand
     Private _groupCommand As DelegateCommand
     Private _ungroupCommand As DelegateCommand
     Private _lockCommand As DelegateCommand
@@ -41,33 +41,33 @@ Partial Friend NotInheritable Class MainViewModel
     Private _bringToTopCommand As DelegateCommand
     Private _sendToBottomCommand As DelegateCommand
     Private _saveAsImageFileCommand As DelegateCommand
-    Private _hideCommand As DelegateCommand
-    Private _showCommand As DelegateCommand
-    Private _duplicateCommand As DelegateCommand
+    Private _mirrorLeftCommand As DelegateCommand
+    Private _mirrorRightCommand As DelegateCommand
+    Private _mirrorAboveCommand As DelegateCommand
     Private _mirrorBelowCommand As DelegateCommand
     Private _vertexCommand As DelegateCommand
     Private _editTextCommand As DelegateCommand
-    Private _pageMoveUpCommand As DelegateCommand
-    Private _pageMoveDownCommand As DelegateCommand
-    Private _pageDuplicateCommand As DelegateCommand
-    Private _pageRotateCommand As DelegateCommand
-    Private _fontBoldCommand As DelegateCommand
-    Private _fontItalicCommand As DelegateCommand
-    Private _fontUnderlineCommand As DelegateCommand
-    Private _fontSizeUpCommand As DelegateCommand
-    Private _fontSizeDownCommand As DelegateCommand
-    Private _colorPickCommand As DelegateCommand
+    Private _renderNormalCommand As DelegateCommand
+    Private _renderAsIconCommand As DelegateCommand
+    Private _renderHiddenCommand As DelegateCommand
+    Private _linkedSoundCommand As DelegateCommand
+    Private _linkedHyperLinkCommand As DelegateCommand
+    Private _playbackNoRefCommand As DelegateCommand
+    Private _playbackWithRefCommand As DelegateCommand
+    Private _playbackPageCommand As DelegateCommand
+    Private _insertCommand As DelegateCommand
+    Private _insertElementCommand As DelegateCommand
     Private _insertImageCommand As DelegateCommand
-    Private _eraserCommand As DelegateCommand
-    Private _penCommand As DelegateCommand
+    Private _insertAudioCommand As DelegateCommand
+    Private _insertVideoCommand As DelegateCommand
     Private _insertOtherCommand As DelegateCommand
     Private _slideshowCommand As DelegateCommand
-    Private _textToolCommand As DelegateCommand
-    Private _shapeToolCommand As DelegateCommand
+    Private _dualScreenSlideshowCommand As DelegateCommand
+    Private _homeworkPublishSettingCommand As DelegateCommand
     Private _helpContentCommand As DelegateCommand
     Private _aboutCommand As DelegateCommand
-    Private _panToolCommand As DelegateCommand
-    Private _laserPointerCommand As DelegateCommand
+    Private _updateCheckCommand As DelegateCommand
+    Private _downloadCenterCommand As DelegateCommand
     Private _annotationToOfficeCommand As DelegateCommand
     Private _dualScreenModeBeforeSlideshow As Boolean
     Private _drawingHost As AppContext
@@ -84,18 +84,18 @@ Partial Friend NotInheritable Class MainViewModel
     Private _pageIndexBeforeSelect As Integer = 0
     Private _removeItemsCmd As DelegateCommand(Of Object)
     Private _exportItemsCmd As DelegateCommand(Of Object)
-    Private _openRecentCommand As DelegateCommand(Of String)
+    Private _setCurrentToolCommand As DelegateCommand(Of String)
     Private _zoomInCommand As DelegateCommand
     Private _zoomOutCommand As DelegateCommand
-    Private _emailCommand As DelegateCommand
-    Private _publishCommand As DelegateCommand
+    Private _zoom100Command As DelegateCommand
+    Private _zoomToFillCommand As DelegateCommand
     Private _zoomToFitCommand As DelegateCommand
     Private _setBackgroundCommand As DelegateCommand(Of String)
     Private _applyBackgroundCommand As DelegateCommand(Of PaperBackground)
     Private _moreBackgroundCmd As DelegateCommand(Of Object)
-    Private _renameCommand As DelegateCommand(Of String)
+    Private _setTextureBrushCommand As DelegateCommand(Of String)
     Private _moreTextureCmd As DelegateCommand(Of Object)
-    Private _searchCommand As DelegateCommand(Of String)
+    Private _setStampCommand As DelegateCommand(Of String)
     Private _moreStampCmd As DelegateCommand(Of Object)
     Private _openUtilitiesCommand As DelegateCommand(Of String)
     Private _password As String = String.Empty
