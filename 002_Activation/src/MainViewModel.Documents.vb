@@ -477,7 +477,7 @@ Partial Friend NotInheritable Class MainViewModel
                         pages.Add(CInt(Context.PageNumbers(i)))
                     Next
                     Context.Owner._drawingBoard.FileSavePackage(Context.PackagePath, pages, True)
-                    MainController2.GetInstance().NotifyWithKind(UiHelpers.GetResourceString(StringDecoder.GetString(-2143494092)), String.Empty, 3)
+                    MainController2.GetInstance().NotifyWithKind(UiHelpers.GetResourceString(StringDecoder.GetString(-2143494092)), String.Empty, WPFGrowlNotification.NotificationKind.Information)
                     NotificationWindow.ShowNotificationsFromText(Context.Owner._drawingBoard.Apps(Nothing), False)
                 Else
                     ' A single page is written straight to PackagePath. Several pages go into
@@ -495,7 +495,7 @@ Partial Friend NotInheritable Class MainViewModel
                             Context.Owner._drawingBoard.ExportPage(pageIndex, Format, Path.Combine(OutputFolder, FileNamePrefix & CStr(pageIndex + 1).PadLeft(digits, "0"c) & Format))
                         Next
                     End If
-                    MainController2.GetInstance().NotifyWithKind(UiHelpers.GetResourceString(StringDecoder.GetString(-2143494092)), String.Empty, 3)
+                    MainController2.GetInstance().NotifyWithKind(UiHelpers.GetResourceString(StringDecoder.GetString(-2143494092)), String.Empty, WPFGrowlNotification.NotificationKind.Information)
                 End If
             Catch ex As Exception
                 ' Any failure is shown as a message, and files already written stay in place.
@@ -650,7 +650,7 @@ Partial Friend NotInheritable Class MainViewModel
         Friend Sub TrySave()
             ' The notification appears only when SaveByExtension returns True.
             If Owner.SaveByExtension(SavePath) Then
-                MainController2.GetInstance().NotifyWithKind(UiHelpers.GetResourceString(StringDecoder.GetString(-2143494132)), String.Empty, 3)
+                MainController2.GetInstance().NotifyWithKind(UiHelpers.GetResourceString(StringDecoder.GetString(-2143494132)), String.Empty, WPFGrowlNotification.NotificationKind.Information)
             End If
         End Sub
     End Class
@@ -715,7 +715,7 @@ Partial Friend NotInheritable Class MainViewModel
                 End If
                 Owner._drawingBoard.FileSavePackage(FilePathToSave, Owner.GetSelectedPages(), False)
                 Owner.FileName = FilePathToSave
-                MainController2.GetInstance().NotifyWithKind(UiHelpers.GetResourceString(StringDecoder.GetString(-2143493953)), String.Empty, 3)
+                MainController2.GetInstance().NotifyWithKind(UiHelpers.GetResourceString(StringDecoder.GetString(-2143493953)), String.Empty, WPFGrowlNotification.NotificationKind.Information)
                 NotificationWindow.ShowNotificationsFromText(Owner._drawingBoard.Apps(Nothing), False)
             Catch ex As Exception
                 MainController2.GetInstance().ShowMessage(ex.Message, UiHelpers.GetResourceString(StringDecoder.GetString(-2143494047)))
@@ -780,7 +780,7 @@ Partial Friend NotInheritable Class MainViewModel
                     MainController2.GetInstance().GetMainWindow().Show()
                     ' The success notice appears only if at least one picture was inserted.
                     If inserted > 0 Then
-                        MainController2.GetInstance().NotifyWithKind(UiHelpers.GetResourceString(StringDecoder.GetString(-2143493668)), String.Empty, 3)
+                        MainController2.GetInstance().NotifyWithKind(UiHelpers.GetResourceString(StringDecoder.GetString(-2143493668)), String.Empty, WPFGrowlNotification.NotificationKind.Information)
                     End If
                 End If
             Catch ex As Exception

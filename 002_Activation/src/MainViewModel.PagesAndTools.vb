@@ -387,7 +387,7 @@ Partial Friend NotInheritable Class MainViewModel
                 If AppState.IsInkAnalysisSupported.HasValue = False Then
                     AppState.IsInkAnalysisSupported = Evdenex.DrawingLib.Controls.InkAnalysisInkCanvas.IsSupportInkAnalysis()
                     If AppState.IsInkAnalysisSupported.Value = False Then
-                        MainController2.GetInstance().NotifyWithKind(UiHelpers.GetResourceString(StringDecoder.GetString(-2143496386)), String.Empty, 2)
+                        MainController2.GetInstance().NotifyWithKind(UiHelpers.GetResourceString(StringDecoder.GetString(-2143496386)), String.Empty, WPFGrowlNotification.NotificationKind.Error)
                     End If
                 End If
 
@@ -395,7 +395,7 @@ Partial Friend NotInheritable Class MainViewModel
                 ' call.
                 If AppState.IsInkAnalysisSupported.Value = True Then
                     _drawingBoard.CurrentTool = ToolType.InkAnalysis
-                    MainController2.GetInstance().NotifyWithKind(UiHelpers.GetResourceString(StringDecoder.GetString(-2143498020)), String.Empty, 2)
+                    MainController2.GetInstance().NotifyWithKind(UiHelpers.GetResourceString(StringDecoder.GetString(-2143498020)), String.Empty, WPFGrowlNotification.NotificationKind.Error)
                 End If
 
             Case ToolType.AirPen

@@ -596,7 +596,7 @@ Partial Friend NotInheritable Class MainViewModel
 
                 Try
                     _drawingBoard.ExportSelectedElements(extension, OpenFileName)
-                    MainController2.GetInstance().NotifyWithKind(UiHelpers.GetResourceString(StringDecoder.GetString(-2143491047)), String.Empty, 3)
+                    MainController2.GetInstance().NotifyWithKind(UiHelpers.GetResourceString(StringDecoder.GetString(-2143491047)), String.Empty, WPFGrowlNotification.NotificationKind.Information)
                 Catch ex As Exception
                     MainController2.GetInstance().ShowMessage(ex.Message, String.Empty)
                 End Try

@@ -1371,7 +1371,7 @@ Partial Public NotInheritable Class PageToolbar
                                              Catch ex As Exception
                                                  ' Errors from opening the window are reported as a
                                                  ' notification rather than thrown.
-                                                 MainController2.GetInstance().NotifyWithKind(ex.Message, String.Empty, 2)
+                                                 MainController2.GetInstance().NotifyWithKind(ex.Message, String.Empty, WPFGrowlNotification.NotificationKind.Error)
                                              End Try
                                          End Sub
                     items.Add(rb)

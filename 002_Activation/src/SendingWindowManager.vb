@@ -93,7 +93,7 @@ Friend NotInheritable Class SendingWindowManager
             Dim oResult = oSend.ShowDialog()
             ' ShowDialog returns a nullable Boolean; only an explicit True shows the notification.
             If oResult = True Then
-                MainController2.GetInstance().NotifyWithKind(PenMode.NohingMode, String.Empty, 3)
+                MainController2.GetInstance().NotifyWithKind(PenMode.NohingMode, String.Empty, WPFGrowlNotification.NotificationKind.Information)
             End If
         Catch ex As Exception
             ' A failure while rendering, building or showing the dialog is shown as a message.
