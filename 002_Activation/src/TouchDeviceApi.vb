@@ -350,7 +350,7 @@ Partial Friend NotInheritable Class TouchDeviceApi
     ''' <summary>
     ''' Four Integers, 16 bytes, embedded inline wherever this structure is used as a field.
     ''' </summary>
-    Public Structure Rect2
+    Public Structure RECT
         Public Left As Integer
         Public Top As Integer
         Public Right As Integer
@@ -462,7 +462,7 @@ Partial Friend NotInheritable Class TouchDeviceApi
         ''' <summary>
         ''' Embedded inline as 16 bytes, not as a pointer.
         ''' </summary>
-        Public ScreenArea As Rect2
+        Public ScreenArea As RECT
         <MarshalAs(UnmanagedType.ByValArray, SizeConst:=260)>
         Public ModulePath As Byte()
         <MarshalAs(UnmanagedType.ByValArray, SizeConst:=260)>
