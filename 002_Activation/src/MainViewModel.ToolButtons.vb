@@ -98,12 +98,12 @@ Partial Friend NotInheritable Class MainViewModel
     ''' <summary>
     ''' 打开放映互动工具内部调用
     ''' </summary>
-    Friend Sub ExecuteToolCommand(obj As String, param As Rect)
+    Friend Sub ExecuteToolCommand(toolName As String, param As Rect)
         ' Every tool command first resets the drawing tool to normal.
         Current.SetDrawingTool(ToolType.ToolType_Normal, False)
-        Select Case obj
+        Select Case toolName
             Case "CaptureScreenButtons"
-                IDrawBoard.OpenUtilities(obj, param, Nothing)
+                IDrawBoard.OpenUtilities(toolName, param, Nothing)
             Case "ShowPPT"
                 _drawingBoard.CurrentTool = Evdenex.DrawingInterface.ToolType.WebBrowser_Sidebar
                 IDrawBoard.OpenUtilities("ShowPPT", param, Nothing)
@@ -123,35 +123,35 @@ Partial Friend NotInheritable Class MainViewModel
                         End Sub
                 cd.Show()
             Case "PPTPlay"
-                IDrawBoard.OpenUtilities(obj, param, Nothing)
+                IDrawBoard.OpenUtilities(toolName, param, Nothing)
             Case "CloseImageCapture"
                 MainController2.Placeholder.CloseImageCapture()
             Case "CloseBrushEditor"
                 MainController2.Placeholder.CloseBrushEditor()
             Case "CloseImageCaptureTools"
-                IDrawBoard.OpenUtilities(obj, param, Nothing)
+                IDrawBoard.OpenUtilities(toolName, param, Nothing)
             Case "CloseBrushEditorTools"
-                IDrawBoard.OpenUtilities(obj, param, Nothing)
+                IDrawBoard.OpenUtilities(toolName, param, Nothing)
             Case "OpenImageEditor"
                 '打开图片编辑器
-                ShowToolWindow(obj, False, param)
+                ShowToolWindow(toolName, False, param)
             Case "ComputingDebug"
                 '语数外速算测试
-                IDrawBoard.OpenUtilities(obj, param, Nothing)
+                IDrawBoard.OpenUtilities(toolName, param, Nothing)
             Case "StartEagle"
                 '开启老鹰（可拓展）
-                IDrawBoard.OpenUtilities(obj, param, Nothing)
+                IDrawBoard.OpenUtilities(toolName, param, Nothing)
             Case "StopEagle"
                 '停止老鹰（可拓展）
-                IDrawBoard.OpenUtilities(obj, param, Nothing)
+                IDrawBoard.OpenUtilities(toolName, param, Nothing)
             Case "StartSeewo"
-                IDrawBoard.OpenUtilities(obj, param, Nothing)
+                IDrawBoard.OpenUtilities(toolName, param, Nothing)
             Case "EndSeewo"
-                IDrawBoard.OpenUtilities(obj, param, Nothing)
+                IDrawBoard.OpenUtilities(toolName, param, Nothing)
             Case "ShowResourceDialog"
-                IDrawBoard.OpenUtilities(obj, param, Nothing)
+                IDrawBoard.OpenUtilities(toolName, param, Nothing)
             Case "boardCapture"
-                IDrawBoard.OpenUtilities(obj, param, Nothing)
+                IDrawBoard.OpenUtilities(toolName, param, Nothing)
             Case "板书速录"
                 Try
                     ShowScreenRecorder(False)
@@ -175,7 +175,7 @@ Partial Friend NotInheritable Class MainViewModel
                 Catch
                 End Try
             Case "PictureViewer"
-                IDrawBoard.OpenUtilities(obj, param, Nothing)
+                IDrawBoard.OpenUtilities(toolName, param, Nothing)
             Case "LotteryControl"
                 '打开抽奖系统
                 Dim lotteryWindow = New Window With {
@@ -218,7 +218,7 @@ Partial Friend NotInheritable Class MainViewModel
                 lotteryWindow.WindowStyle = WindowStyle.ToolWindow
                 lotteryWindow.Show()
             Case "CarbonCopy"
-                IDrawBoard.OpenUtilities(obj, param, Nothing)
+                IDrawBoard.OpenUtilities(toolName, param, Nothing)
             Case "OpenScreenLock"
                 Dim sl As New Evdenex.ScreenLock.PasswordForm
                 sl.Owner = MainController2.GetInstance().GetMainWindow()
@@ -234,7 +234,7 @@ Partial Friend NotInheritable Class MainViewModel
                     End Try
                 End If
             Case Else
-                ShowToolWindow(obj, True, param)
+                ShowToolWindow(toolName, True, param)
         End Select
     End Sub
 

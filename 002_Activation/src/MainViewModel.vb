@@ -422,61 +422,61 @@ Partial Friend NotInheritable Class MainViewModel
 
     End Function
 
-    Private Function ExportWordFile(a As String(), b As String) As Boolean
+    Private Function ExportWordFile(imageFiles As String(), filePath As String) As Boolean
         Dim size As System.Windows.Rect = AppState.WindowRect
         ' Reports failure with its own message and still returns the result to SaveByExtension.
-        Dim result As Boolean = Evdenex.OfficeAnnotation.OfficeWord.ToFile(size.Width, size.Height, a, b)
+        Dim result As Boolean = Evdenex.OfficeAnnotation.OfficeWord.ToFile(size.Width, size.Height, imageFiles, filePath)
         If result = False Then MainController2.GetInstance().ShowMessage(UiHelpers.GetResourceString(StringDecoder.GetString(-2143493128)), String.Empty)
         Return result
     End Function
 
-    Private Function ExportPowerPointFile(ByVal a As String(), ByVal b As String) As Boolean
+    Private Function ExportPowerPointFile(ByVal imageFiles As String(), ByVal filePath As String) As Boolean
         Dim size As System.Windows.Rect = AppState.WindowRect
-        Dim result As Boolean = Evdenex.OfficeAnnotation.OfficePPT.ToFile(size.Width, size.Height, a, b)
+        Dim result As Boolean = Evdenex.OfficeAnnotation.OfficePPT.ToFile(size.Width, size.Height, imageFiles, filePath)
         If result = False Then MainController2.GetInstance().ShowMessage(UiHelpers.GetResourceString(StringDecoder.GetString(-2143493211)), String.Empty)
         Return result
     End Function
 
-    Private Function WriteWordDocument(a As String(), b As String) As Boolean
+    Private Function WriteWordDocument(imageFiles As String(), filePath As String) As Boolean
         Dim size As System.Windows.Rect = AppState.WindowRect
 
         ' Any existing file is deleted first, so the document is created fresh.
-        If System.IO.File.Exists(b) Then System.IO.File.Delete(b)
-        Using co = OpenXMLDocument.WordDocumentHelper.CreateDocument(b, CUInt(size.Width), CUInt(size.Height))
-            For i As Integer = 0 To a.Count - 1
-                OpenXMLDocument.WordDocumentHelper.AddImage(co, a(i), 0, 0, CLng(size.Width), CLng(size.Height))
+        If System.IO.File.Exists(filePath) Then System.IO.File.Delete(filePath)
+        Using co = OpenXMLDocument.WordDocumentHelper.CreateDocument(filePath, CUInt(size.Width), CUInt(size.Height))
+            For i As Integer = 0 To imageFiles.Count - 1
+                OpenXMLDocument.WordDocumentHelper.AddImage(co, imageFiles(i), 0, 0, CLng(size.Width), CLng(size.Height))
                 ' A page break goes between images but not after the last one, so N images give N
                 ' pages. Each image is placed at 0,0 at the window's size.
-                If i <> a.Count - 1 Then OpenXMLDocument.WordDocumentHelper.AppendPage(co)
+                If i <> imageFiles.Count - 1 Then OpenXMLDocument.WordDocumentHelper.AppendPage(co)
             Next
         End Using
 
         Return True
     End Function
 
-    Private Function WritePresentation(a As String(), b As String) As Boolean
+    Private Function WritePresentation(imageFiles As String(), filePath As String) As Boolean
         Dim size As System.Windows.Rect = AppState.WindowRect
 
-        If System.IO.File.Exists(b) Then System.IO.File.Delete(b)
-        Using co = OpenXMLDocument.PresentationDocumentHelper.CreateDocument(b, CInt(size.Width), CInt(size.Height))
-            For i As Integer = 0 To a.Count - 1
-                OpenXMLDocument.PresentationDocumentHelper.AddImageToLastSlide(co, a(i), 0, 0, CLng(size.Width), CLng(size.Height))
+        If System.IO.File.Exists(filePath) Then System.IO.File.Delete(filePath)
+        Using co = OpenXMLDocument.PresentationDocumentHelper.CreateDocument(filePath, CInt(size.Width), CInt(size.Height))
+            For i As Integer = 0 To imageFiles.Count - 1
+                OpenXMLDocument.PresentationDocumentHelper.AddImageToLastSlide(co, imageFiles(i), 0, 0, CLng(size.Width), CLng(size.Height))
                 ' One slide per image, with no extra slide after the last.
-                If i <> a.Count - 1 Then OpenXMLDocument.PresentationDocumentHelper.AppendSlide(co)
+                If i <> imageFiles.Count - 1 Then OpenXMLDocument.PresentationDocumentHelper.AppendSlide(co)
             Next
         End Using
 
         Return True
     End Function
 
-    Private Function WriteSpreadsheet(a As String(), b As String) As Boolean
+    Private Function WriteSpreadsheet(imageFiles As String(), filePath As String) As Boolean
         Dim size As System.Windows.Rect = AppState.WindowRect
-        If System.IO.File.Exists(b) Then System.IO.File.Delete(b)
-        Using co = OpenXMLDocument.SheetDocumentHelper.CreateDocument(b)
-            For i As Integer = 0 To a.Count - 1
-                OpenXMLDocument.SheetDocumentHelper.AddImageToLastSheet(co, a(i), 0, 0, CLng(size.Width), CLng(size.Height))
+        If System.IO.File.Exists(filePath) Then System.IO.File.Delete(filePath)
+        Using co = OpenXMLDocument.SheetDocumentHelper.CreateDocument(filePath)
+            For i As Integer = 0 To imageFiles.Count - 1
+                OpenXMLDocument.SheetDocumentHelper.AddImageToLastSheet(co, imageFiles(i), 0, 0, CLng(size.Width), CLng(size.Height))
                 ' One sheet per image, with no extra sheet after the last.
-                If i <> a.Count - 1 Then OpenXMLDocument.SheetDocumentHelper.AppendSheet(co)
+                If i <> imageFiles.Count - 1 Then OpenXMLDocument.SheetDocumentHelper.AppendSheet(co)
             Next
         End Using
         Return True
@@ -486,18 +486,18 @@ Partial Friend NotInheritable Class MainViewModel
     ''' The document is opened at window size, but each page is sized from its own image. Points =
     ''' pixels × 72 / DPI, so 1920 px at 96 DPI gives a 1440 pt page.
     ''' </summary>
-    Private Function WritePdfDocument(a As String(), b As String) As Boolean
+    Private Function WritePdfDocument(imageFiles As String(), filePath As String) As Boolean
         Dim size As System.Windows.Rect = AppState.WindowRect
-        If System.IO.File.Exists(b) Then System.IO.File.Delete(b)
-        Using co = New PdfFileWriter.PdfDocument(size.Width, size.Height, PdfFileWriter.UnitOfMeasure.Point, b)
+        If System.IO.File.Exists(filePath) Then System.IO.File.Delete(filePath)
+        Using co = New PdfFileWriter.PdfDocument(size.Width, size.Height, PdfFileWriter.UnitOfMeasure.Point, filePath)
             Dim img As PdfFileWriter.PdfImage
             Dim width As Double
             Dim heigth As Double
 
             Dim pag As PdfFileWriter.PdfPage
 
-            For i As Integer = 0 To a.Count - 1
-                img = New PdfFileWriter.PdfImage(co, a(i), Nothing)
+            For i As Integer = 0 To imageFiles.Count - 1
+                img = New PdfFileWriter.PdfImage(co, imageFiles(i), Nothing)
                 width = CDbl(img.WidthPix * 72 / Evdenex.Ex.ScreenDPI.X)
                 heigth = CDbl(img.HeightPix * 72 / Evdenex.Ex.ScreenDPI.Y)
 
