@@ -19,7 +19,7 @@ Partial Friend NotInheritable Class MainController2
     Private Shared sDrawingBoardApp As MainController2
     Private mDrawingBoardUI As ToolbarWindow
     Private mDrawingBoardFullScreenHostUI As PageToolbar
-    Private mInvisibleWindow As ToolbarWindow2
+    Private mStrokeWindow As ToolbarWindow2
     Private mKeyInputWindow As InkBoardWindow
     Private mDialogManager As DialogManager
     Private mDBNoteType As DisplayMode = DisplayMode.HomeScreen
@@ -90,7 +90,7 @@ Partial Friend NotInheritable Class MainController2
     End Function
 
     Public Function GetStrokeWindow() As ToolbarWindow2
-        Return Me.mInvisibleWindow
+        Return Me.mStrokeWindow
     End Function
 
     Public Function GetKeyInputWindow() As InkBoardWindow
@@ -414,7 +414,7 @@ Partial Friend NotInheritable Class MainController2
         End If
 
         ' This zero-sized window receives key input for the stroke window. It must exist before
-        ' the switch to CarbonPaper below, because CreateInvisibleWindow sets it as the stroke
+        ' the switch to CarbonPaper below, because CreateStrokeWindow sets it as the stroke
         ' window's Owner.
         mKeyInputWindow = New InkBoardWindow() With {.Width = 0, .Height = 0}
 
@@ -640,10 +640,10 @@ Partial Friend NotInheritable Class MainController2
         MainViewModel.Current.IDrawBoard.HideUI(False)
     End Sub
 
-    Private Function CreateInvisibleWindow() As ToolbarWindow2
-        Dim invisibleWindow As New ToolbarWindow2() With {.Owner = Me.mKeyInputWindow}
-        AddHandler invisibleWindow.StateChanged, New ToolbarWindow2.StateChangedHandler(Sub(sender As Object, action As ToolbarWindow2.ToolbarAction)
-                                                                                   Dim invisibleWindowUI As ToolbarWindow2 = CType(sender, ToolbarWindow2)
+    Private Function CreateStrokeWindow() As ToolbarWindow2
+        Dim strokeWindow As New ToolbarWindow2() With {.Owner = Me.mKeyInputWindow}
+        AddHandler strokeWindow.StateChanged, New ToolbarWindow2.StateChangedHandler(Sub(sender As Object, action As ToolbarWindow2.ToolbarAction)
+                                                                                   Dim strokeWindowUI As ToolbarWindow2 = CType(sender, ToolbarWindow2)
                                                                                    Select Case action
                                                                                        ' The page-add type is set before SetMode, because
                                                                                        ' the HomeScreen transition reads it to decide what
@@ -662,12 +662,12 @@ Partial Friend NotInheritable Class MainController2
                                                                                            Me.SetMode(DisplayMode.HomeScreen)
                                                                                            Me.SetPageAction(PageAction.Normal)
                                                                                        Case ToolbarWindow2.ToolbarAction.Close
-                                                                                           invisibleWindowUI.Hide()
+                                                                                           strokeWindowUI.Hide()
                                                                                        Case ToolbarWindow2.ToolbarAction.[Exit]
                                                                                            MainViewModel.Current.FileExitCommand.Execute(Nothing)
                                                                                    End Select
                                                                                End Sub)
-        Return invisibleWindow
+        Return strokeWindow
     End Function
 
 #Region "menu icon code"
@@ -757,25 +757,25 @@ Partial Friend NotInheritable Class MainController2
 
                 Dim windowRect As Rect
 
-                If Not Me.mInvisibleWindow Is Nothing AndAlso Me.mInvisibleWindow.IsLoaded Then
+                If Not Me.mStrokeWindow Is Nothing AndAlso Me.mStrokeWindow.IsLoaded Then
                     If (originalType = DisplayMode.CarbonPaper) Then
                         ' When leaving CarbonPaper, the stroke window's position and the strokes
                         ' drawn on the key-input canvas are kept, so they can be used in the page
                         ' added below.
-                        Me.SetLastPoint(Me.mInvisibleWindow.GetLocation())
+                        Me.SetLastPoint(Me.mStrokeWindow.GetLocation())
 
-                        Me.mInvisibleWindow.SetStrokes(Me.GetKeyInputWindow().InkEraser.Strokes.Clone())
-                        Me.mInvisibleWindow.ResetPinToggle()
+                        Me.mStrokeWindow.SetStrokes(Me.GetKeyInputWindow().InkEraser.Strokes.Clone())
+                        Me.mStrokeWindow.ResetPinToggle()
                         ' On a single display, the toolbar is shown only if the stroke window was
                         ' on the primary screen. The board is also moved to that window's screen.
                         If Not MainViewModel.Current.IsDualScreenMode Then
-                            needShowToolbar = WpfScreen.GetScreenFrom(Me.mInvisibleWindow).IsPrimary
-                            windowRect = GetWindowScreenBounds(Me.mInvisibleWindow)
+                            needShowToolbar = WpfScreen.GetScreenFrom(Me.mStrokeWindow).IsPrimary
+                            windowRect = GetWindowScreenBounds(Me.mStrokeWindow)
                             GetInstance().SetScreenBounds(windowRect)
                         End If
                     End If
-                    Me.mInvisibleWindow.Hide()
-                    If Not Me.mInvisibleWindow.Strokes Is Nothing AndAlso Me.mInvisibleWindow.Strokes.Count > 0 Then
+                    Me.mStrokeWindow.Hide()
+                    If Not Me.mStrokeWindow.Strokes Is Nothing AndAlso Me.mStrokeWindow.Strokes.Count > 0 Then
                         ' If strokes exist, this pauses one second between dispatcher pumps before
                         ' the screen capture below.
                         DispatcherHelper.DoEvents()
@@ -799,8 +799,8 @@ Partial Friend NotInheritable Class MainController2
                         If Me.mDrawingPaperPageAddType = PageAction.Normal Then
                             MainViewModel.Current.PageAddCommand.Execute(New PaperBackground() With {.Type = BgType.Automaric, .PicturePosition = PicturePositionEnum.Fill})
 
-                            If (Not Me.mInvisibleWindow Is Nothing) AndAlso (Not Me.mInvisibleWindow.Strokes Is Nothing) AndAlso Me.mInvisibleWindow.Strokes.Count > 0 Then
-                                For Each s As Stroke In Me.mInvisibleWindow.Strokes
+                            If (Not Me.mStrokeWindow Is Nothing) AndAlso (Not Me.mStrokeWindow.Strokes Is Nothing) AndAlso Me.mStrokeWindow.Strokes.Count > 0 Then
+                                For Each s As Stroke In Me.mStrokeWindow.Strokes
                                     MainViewModel.Current.IDrawBoard.DrawingPapers.CurrentPaper.InsertStroke(s, s.GetBounds())
                                 Next
                             End If
@@ -854,16 +854,16 @@ Partial Friend NotInheritable Class MainController2
                     MainViewModel.Current.IDrawBoard.HideUI(True)
                     Me.mDrawingBoardUI.Hide()
                 End If
-                If Me.mInvisibleWindow Is Nothing OrElse Not Me.mInvisibleWindow.IsLoaded Then
-                    Me.mInvisibleWindow = CreateInvisibleWindow()
+                If Me.mStrokeWindow Is Nothing OrElse Not Me.mStrokeWindow.IsLoaded Then
+                    Me.mStrokeWindow = CreateStrokeWindow()
                 End If
 
                 ' The last point is clamped so the stroke window stays inside AppState.WindowRect.
                 ' For example, with a rect from 0 to 1920, a width of 300 and a last X of 1800, X
                 ' becomes min(1800, 1620) = 1620. A window that has never been laid out has
                 ' ActualWidth 0, so only Left and Right bound it.
-                Me.mInvisibleWindow.SetLocation(New Point(Math.Min(Math.Max(AppState.WindowRect.Left, Me.GetLastPoint().X), AppState.WindowRect.Right - Me.mInvisibleWindow.ActualWidth), Math.Min(Math.Max(AppState.WindowRect.Top, Me.GetLastPoint().Y), AppState.WindowRect.Bottom - Me.mInvisibleWindow.ActualHeight)))
-                Me.mInvisibleWindow.Show()
+                Me.mStrokeWindow.SetLocation(New Point(Math.Min(Math.Max(AppState.WindowRect.Left, Me.GetLastPoint().X), AppState.WindowRect.Right - Me.mStrokeWindow.ActualWidth), Math.Min(Math.Max(AppState.WindowRect.Top, Me.GetLastPoint().Y), AppState.WindowRect.Bottom - Me.mStrokeWindow.ActualHeight)))
+                Me.mStrokeWindow.Show()
                 For Each item As Window In Me.mDrawingBoardUI.OwnedWindows
                     If (item.Tag = "DrawingBoardAnnotationWindowRemark") Then
                         item.Visibility = Visibility.Visible
@@ -877,8 +877,8 @@ Partial Friend NotInheritable Class MainController2
                     MainViewModel.Current.IDrawBoard.HideUI(True)
                     Me.mDrawingBoardUI.Hide()
                 End If
-                If Not Me.mInvisibleWindow Is Nothing AndAlso Me.mInvisibleWindow.IsLoaded Then
-                    Me.mInvisibleWindow.Hide()
+                If Not Me.mStrokeWindow Is Nothing AndAlso Me.mStrokeWindow.IsLoaded Then
+                    Me.mStrokeWindow.Hide()
                 End If
                 Exit Select
         End Select
@@ -921,7 +921,7 @@ Partial Friend NotInheritable Class MainController2
             ' Only one floating toolbar is kept. Each new one closes the previous, so with several
             ' other screens only the toolbar on the last screen listed remains.
             If mode = DisplayMode.CarbonPaper Then
-                Dim strokeWindowScreen As WpfScreen = WpfScreen.GetScreenFrom(Me.mInvisibleWindow)
+                Dim strokeWindowScreen As WpfScreen = WpfScreen.GetScreenFrom(Me.mStrokeWindow)
 
                 For Each screen As WpfScreen In WpfScreen.AllScreens()
                     Dim thisScreenRect As Rect = screen.VirtualDeviceBounds
